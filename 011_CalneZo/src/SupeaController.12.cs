@@ -1,0 +1,134 @@
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using P5Common;
+using P5Common.Filter;
+using P5Common.Promise;
+using P5DbContext;
+using P5DbContext.Migrations;
+using P5Model.DIT;
+using P5Model.HST;
+using P5Model.PADMA;
+using P5Model.RCP;
+using P5Model.RSI;
+using P5Model.SUPE;
+using P5P.BAL.API.ExportJob;
+using CalneZo.Tagging;
+using P5SBAL.API;
+using P5SBAL.API.Utility;
+using P5SBAL.ISendJobEvent;
+using P5SPIofExport.SendJob;
+using P5SQuery.API;
+using P5SQuery.SQLProfilManager;
+using Sage.Eb.Common.Logging;
+using Sage.Eb.Common.Logging.Loggers;
+using Sage.Eb.SageID;
+using Swashbuckle.Swagger.Annotations;
+using System;
+using System.Collections.Concurrent;
+using System.Collections.Generic;
+#if !NETSTANDARD2_0
+using System.ComponentModel.DataAnnotations;
+using System.Data.Entity;
+#endif
+#if !NETSTANDARD2_0
+using System.Net.Http;
+#endif
+using System.Web.Http;
+using UmapiLicence;
+using UmapiLicence.API;
+using Umapi.API.Authentication;
+using Umapi.API.Group;
+using UmapiCommon;
+using UmapiCommon.Promise;
+using UmapiLib;
+using P5ItgApp.CommandProcessor;
+using UmapiCommon.Exceptions;
+using static CalneZo.IgsController;
+using P5ItgApp.ExternalScript;
+using P5P.BAL.API.VWS.Parser;
+using P5SBAL.API.FlexTag;
+using P5P.Dal.API;
+using PersoServer2.SQLProfileManager;
+
+namespace CalneZo
+{
+    public partial class SupeaController : ApiController
+    {
+        #region filter
+        #region sendFailure
+        public partial class SendFailureSupeaResponse
+        {
+            /// <summary>
+            /// generated filename
+            /// </summary>
+            public String filename { get; set; }
+        }
+
+        public class SendFailureSupeaQuery : PdsHolderPagingQuery
+        {
+            /// <summary>
+            /// List of filter conditions.
+            /// if filter.fieldType == 'ENUM' then filter.value must be a string
+            /// if filter.fieldType == 'DATE' then filter.value must be a string ('YYYY-MM-DD HH:MM:SS')
+            /// </summary>
+            [HST_TRF_FilterConditionList] //Caution : Simple attribute is only for swagger generation. Refer to FilterValidationModule.cs to check when it is used
+            public List<FilterCondition> filter { get; set; }
+        }
+
+        #endregion
+        #endregion
+
+        #region ReinitFileAccess
+        public class ReinitFileAccessQuery : PdsHolderQuery
+        {
+            /// <summary>
+            /// IDs file to be deteted
+            /// </summary>
+            [Required]
+            [EnsureOneElement(ErrorMessage = "At least one id is required")]
+            public List<int> ids { get; set; }
+        }
+        #endregion
+
+        #region Update Keyvault
+        public class UpdateKeyvaultAsyncResponse
+        {
+            /// <summary>
+            /// KeyvaultUpdaterId
+            /// </summary>
+            public String id { get; set; }
+        }
+        #endregion Update Keyvault
+
+        #region GetKeyvaultUpdateAsyncResult
+        public class GetKeyvaultUpdateAsyncResultQuery : PdsHolderQuery
+        {
+            /// <summary>
+            /// Id
+            /// </summary>
+            [Required]
+            public String id { get; set; }
+            public void validate()
+            {
+            }
+        }
+        public class GetKeyvaultUpdateAsyncResultResponse
+        {
+            /// <summary>
+            /// KeyvaultUpdaterId is done
+            /// </summary>
+            public bool done { get; set; }
+
+            /// <summary>
+            /// output
+            /// </summary>
+            public string output { get; set; }
+
+            /// <summary>
+            /// status
+            /// </summary>
+            public string status { get; set; }
+        }
+        #endregion GetKeyvaultUpdateAsyncResult
+    }
+}
