@@ -1,0 +1,22 @@
+#!/usr/bin/env bash
+# Builds the whole solution and runs every test assembly under tests/ with the xunit console
+# runner under Mono. Prints "N passed, N failed" and exits non-zero when a test fails or none ran.
+set -u
+cd "$(dirname "$0")"
+export MONO_IOMAP=all
+dotnet build Backend.slnx -nologo -v q -clp:ErrorsOnly || { echo "0 passed, 1 failed"; exit 1; }
+[ -x scripts/db.sh ] && { scripts/db.sh start || { echo "0 passed, 1 failed"; exit 1; }; }
+runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
+passed=0; failed=0
+for dll in $(ls tests/*/bin/Debug/net48/*.Tests.dll 2>/dev/null); do
+  out=$(cd "$(dirname "$dll")" && mono "$runner" "$(basename "$dll")" -noappdomain -parallel none 2>&1)
+  echo "$out"
+  line=$(echo "$out" | grep -E '^ *Total: ' | tail -1)
+  t=$(echo "$line" | sed -E 's/.*Total: ([0-9]+).*/\1/'); e=$(echo "$line" | sed -E 's/.*Errors: ([0-9]+).*/\1/')
+  f=$(echo "$line" | sed -E 's/.*Failed: ([0-9]+).*/\1/'); s=$(echo "$line" | sed -E 's/.*Skipped: ([0-9]+).*/\1/')
+  if [ -z "$line" ]; then failed=$((failed+1)); continue; fi
+  passed=$((passed+t-f-s)); failed=$((failed+f+e))
+done
+[ -x scripts/db.sh ] && scripts/db.sh stop >/dev/null 2>&1
+echo "$passed passed, $failed failed"
+[ "$failed" -eq 0 ] && [ "$passed" -gt 0 ]
