@@ -3,7 +3,8 @@
 # runner under Mono. Prints "N passed, N failed" and exits non-zero when a test fails or none ran.
 set -u
 cd "$(dirname "$0")"
-export MONO_IOMAP=all
+export MONO_IOMAP=all MONO_REGISTRY_PATH="$PWD/.data/registry"
+mkdir -p .data && rm -rf .data/registry && cp -r 011_CalneZo/settings/registry .data/registry
 dotnet build Backend.slnx -nologo -v q -clp:ErrorsOnly || { echo "0 passed, 1 failed"; exit 1; }
 [ -x scripts/db.sh ] && { scripts/db.sh start || { echo "0 passed, 1 failed"; exit 1; }; }
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
@@ -11,7 +12,7 @@ passed=0; failed=0
 for dll in $(ls tests/*/bin/Debug/net48/*.Tests.dll 2>/dev/null); do
   out=$(cd "$(dirname "$dll")" && mono "$runner" "$(basename "$dll")" -noappdomain -parallel none 2>&1)
   echo "$out"
-  line=$(echo "$out" | grep -E '^ *Total: ' | tail -1)
+  line=$(echo "$out" | grep -E 'Total: [0-9]+, Errors' | tail -1)
   t=$(echo "$line" | sed -E 's/.*Total: ([0-9]+).*/\1/'); e=$(echo "$line" | sed -E 's/.*Errors: ([0-9]+).*/\1/')
   f=$(echo "$line" | sed -E 's/.*Failed: ([0-9]+).*/\1/'); s=$(echo "$line" | sed -E 's/.*Skipped: ([0-9]+).*/\1/')
   if [ -z "$line" ]; then failed=$((failed+1)); continue; fi
