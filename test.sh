@@ -7,6 +7,7 @@ export MONO_IOMAP=all MONO_REGISTRY_PATH="$PWD/.data/registry"
 mkdir -p .data && rm -rf .data/registry && cp -r 011_CalneZo/settings/registry .data/registry
 dotnet build Backend.slnx -nologo -v q -clp:ErrorsOnly || { echo "0 passed, 1 failed"; exit 1; }
 [ -x scripts/db.sh ] && { scripts/db.sh start || { echo "0 passed, 1 failed"; exit 1; }; }
+[ -x scripts/db.sh ] && { scripts/db.sh reset || { echo "0 passed, 1 failed"; exit 1; }; }
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 passed=0; failed=0
 for dll in $(ls tests/*/bin/Debug/net48/*.Tests.dll 2>/dev/null); do

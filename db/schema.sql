@@ -1,0 +1,2 @@
+-- The tables the jobs read and write, in plain DDL (MariaDB runs it; close to what SQL Server accepts).
+-- scripts/db.sh loads it into the database named in db/db.env.
