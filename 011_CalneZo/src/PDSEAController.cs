@@ -12,27 +12,21 @@ using System.Text;
 using System.Web.Http;
 using System.Xml;
 using Microsoft.Win32;
-using Obsidian.Client.Support;
-using Org.BouncyCastle.Asn1;
-using Org.BouncyCastle.Crypto.Digests;
-using Org.BouncyCastle.Crypto.IO;
-using Org.BouncyCastle.Ocsp;
-using Org.BouncyCastle.Utilities;
-using P5.UMapiLib;
 using Swashbuckle.Swagger.Annotations;
-using Thinktecture.IdentityModel.Owin;
-using Sage.P5.Pictures;
 using System.Web.Http.Results;
 using System.Web.Http.Description;
 using System.Data.OleDb;
 using System.Threading;
-using P5.Error.Xml;
 
 namespace CalneZo
 {
     /// <summary>
     /// Classe correspondant au controller de PDS extended
     /// </summary>
+    [GroupName("PDS Extended Production Api")]
+    [RoutePrefix("v1/pdsea")]
+    [UmapiRole(UmapiRoleLevel.ExtendedApi)]
+    [LicenceMode(LicenceProfil.All)]
     public partial class PdseaController : ApiController
     {
         /// <summary>

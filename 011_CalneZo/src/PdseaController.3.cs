@@ -1,6 +1,5 @@
 using CalneZo.Requests.Common;
 using static CalneZo.Requests.Common.GetUsers;
-using Sage.Eb.SageID;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel.DataAnnotations;
@@ -11,20 +10,14 @@ using System.Web.Http.Controllers;
 using System.Web.Http.Description;
 using XSWebApiLib;
 using Newtonsoft.Json;
-using static CalneZo.XSApiTools;
-using System.Transactions;
-using static MyCompression;
+using static CalneZo.MyCompression;
 using System.Data.SqlClient;
 using System.Security.Cryptography;
-using UMAPILib;
 using System.Security;
 using System.Security.Permissions;
 using System.Security.Policy;
-using System.ServiceModel;
 using Newtonsoft.Json.Linq;
-using Obsidian.Client.Support;
 using System.Security.Cryptography.X509Certificates;
-using static CalneZo.Utils.CheckAssignReponses;
 
 
 
@@ -61,7 +54,7 @@ namespace CalneZo
 
             XSApiConnect();
 
-            object objectUM = Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("7098ED1C-B4A5-4D97-8BA6-855ED1C3477E")));
+            object objectUM = Activator.CreateInstance(typeof(XSWebApiLib.XSAPIDocManager));
             XSWebApiLib.XSAPIDocManager oAPIDocManager = (XSWebApiLib.XSAPIDocManager)objectUM;
 
             oAPIDocManager.Entity = oQuery.entitycode;
@@ -126,7 +119,7 @@ namespace CalneZo
 
             XSApiConnect();
 
-            object objectUM = Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("7098ED1C-B4A5-4D97-8BA6-855ED1C3477E")));
+            object objectUM = Activator.CreateInstance(typeof(XSWebApiLib.XSAPIDocManager));
             XSWebApiLib.XSAPIDocManager oAPIDocManager = (XSWebApiLib.XSAPIDocManager)objectUM;
 
             oAPIDocManager.Entity = oQuery.entitycode;
@@ -215,7 +208,7 @@ namespace CalneZo
 
             XSApiConnect();
 
-            object objectUM = Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("7098ED1C-B4A5-4D97-8BA6-855ED1C3477E")));
+            object objectUM = Activator.CreateInstance(typeof(XSWebApiLib.XSAPIDocManager));
             XSWebApiLib.XSAPIDocManager oAPIDocManager = (XSWebApiLib.XSAPIDocManager)objectUM;
 
             oAPIDocManager.Entity = oQuery.entitycode;
@@ -266,7 +259,7 @@ namespace CalneZo
 
             XSApiConnect();
 
-            object objectUM = Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("7098ED1C-B4A5-4D97-8BA6-855ED1C3477E")));
+            object objectUM = Activator.CreateInstance(typeof(XSWebApiLib.XSAPIDocManager));
             XSWebApiLib.XSAPIDocManager oAPIDocManager = (XSWebApiLib.XSAPIDocManager)objectUM;
 
             oAPIDocManager.Entity = oQuery.entitycode;

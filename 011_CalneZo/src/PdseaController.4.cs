@@ -1,28 +1,13 @@
-using MyCompression;
-using P5_API_DTO.DTO.Commons;
-using P5_API_DTO.DTO.Pdsea;
-using P5API_AppHelpers;
-using P5API_AppHelpers.EncodingCapability;
-using P5API_AppHelpers.Tools;
-using CalneZo.ActionInterceptors.ProductionApi;
-using CalneZo.Bank;
-using CalneZo.Data;
-using CalneZo.Exceptions;
-using CalneZo.v1_0.Verifications;
+using static CalneZo.MyCompression;
 using CalneZo;
-using CalneZo.ActionInterceptors.ExtendedApi;
 using System;
 using System.Collections.Generic;
 using System.Net.Http;
 using System.Web.Http;
-using KeyType = UMAPILib.KeyType;
-using KeyGenType = UMAPILib.KeyGenType;
-using CertType = UMAPILib.CertType;
 using System.ComponentModel.DataAnnotations;
 using System.IO.IsolatedStorage;
 using System.Runtime.Caching;
 using Newtonsoft.Json;
-using Sage.Eb.SageID;
 
 namespace CalneZo
 {
@@ -32,7 +17,7 @@ namespace CalneZo
         /// Request to delete files from the holder's storage. Each id is paired with the guid list;
         /// both lists must be present.
         /// </summary>
-        public class DeletePdseaStandardQuery : PdsHolderQuery
+        public partial class DeletePdseaStandardQuery : PdsHolderQuery
         {
             /// <summary>
             /// Required fails only on a null list. The count of entries is checked by

@@ -5,11 +5,9 @@ using System.Data.OleDb;
 using System.Security.Cryptography;
 using System.Web.Http;
 using System.Web.Http.Description;
-using System.Windows.Forms;
 using System.Xml.Linq;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Converters;
-using UMAPILib;
 
 namespace CalneZo
 {
