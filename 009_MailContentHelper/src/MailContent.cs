@@ -192,7 +192,7 @@ namespace MailContentHelper
                 {
                     // X509Certificate2 duplicates the context, so the original returned by the
                     // search can be freed at once.
-                    m_CmsSigner = new X509Certificate2(certContext);
+                    m_CmsSigner = MSCryptoApi.CertificateOfContext(certContext);
                     MSCryptoApi.CertFreeCertificateContext(certContext);
                 }
             }
@@ -330,10 +330,10 @@ namespace MailContentHelper
                             // These older RSA providers cannot compute SHA-256 signatures, so the
                             // same key container is reopened under the RSA/AES provider, which
                             // can, before the signer is built with Sha256.
-                            if (info.ProviderName.Equals("Microsoft Base Cryptographic Provider v1.0")
-                                               || info.ProviderName.Equals("Microsoft Enhanced Cryptographic Provider v1.0")
-                                               || info.ProviderName.Equals("Microsoft RSA Signature Cryptographic Provider")
-                                               || info.ProviderName.Equals("Microsoft Strong Cryptographic Provider"))
+                            if (info.ProviderName == "Microsoft Base Cryptographic Provider v1.0"
+                                               || info.ProviderName == "Microsoft Enhanced Cryptographic Provider v1.0"
+                                               || info.ProviderName == "Microsoft RSA Signature Cryptographic Provider"
+                                               || info.ProviderName == "Microsoft Strong Cryptographic Provider")
                             {
                                 using (var aes = new RSACryptoServiceProvider())
                                 {
