@@ -14,13 +14,7 @@ namespace CalneZo
 
     using Newtonsoft.Json;
 
-    using CSC = Sage.Eb.SageID.FBU.CloudSignature;
-    using CSCFI = Sage.Eb.SageID.FBU.CloudSignature.CryptographicFunctionInput;
-    using CSCFO = Sage.Eb.SageID.FBU.CloudSignature.CryptographicFunctionOutput;
-    using CSCKeySpec = Sage.Eb.SageID.FBU.CloudSignature.KeySpec;
-    using CSCSignAlgo = Sage.Eb.SageID.FBU.CloudSignature.SignAlgoInfo;
     using SwaggerAnnotation = Swashbuckle.Swagger.Annotations;
-    using UMAPILib;
     #endregion
 
     /// <summary>

@@ -16,11 +16,6 @@ namespace CalneZo
     using System.Web.Http.Description;
     using Swashbuckle.Swagger.Annotations;
     using Newtonsoft.Json;
-    using CSC = Sage.Eb.SageID.FBU.CloudSignature;
-    using CSCFI = Sage.Eb.SageID.FBU.CloudSignature.CryptographicFunctionInput;
-    using CSCFO = Sage.Eb.SageID.FBU.CloudSignature.CryptographicFunctionOutput;
-    using CSCKeySpec = Sage.Eb.SageID.FBU.CloudSignature.KeySpec;
-    using CSCSignAlgo = Sage.Eb.SageID.FBU.CloudSignature.SignAlgoInfo;
     #endregion
 
     /// <summary>
@@ -234,7 +229,7 @@ namespace CalneZo
             if (read)
             {
                 _Rec_Pwd = dr["REC_PTR_PWD"].ToString().Trim() == "0" ? false : true;
-                _Pwd_Pwd = dr["PWD_PTR_PWD"].ToString().Trim().DecryptFromb64(encoding: _Rec_Pwd ? Encoding.Unicode : Encoding.Default);
+                _Pwd_Pwd = dr["PWD_PTR_PWD"].ToString().Trim().DecryptFromb64(StringExtensions.Scrambling.DefaultScrambling, _Rec_Pwd ? Encoding.Unicode : Encoding.Default);
             }
             dr.Close();
             cmd.Dispose();
@@ -253,7 +248,7 @@ namespace CalneZo
             cmd = new OleDbCommand();
             cmd.Connection = conn;
             cmd.CommandText = @"SELECT CERTNAME
-                                        FROM S_CERT WHERE CSC_API=1 AND CSC_PROVIDER='CSC:SXBE Cloud Signature Services'
+                                        FROM S_CERT WHERE CSC_API=1 AND CSC_PROVIDER='CSC:GARTAVAN Cloud Signature Services'
                                         AND ALI_PTR IN (SELECT RTRIM(VUNAME) FROM IUT WHERE ID_UTIL=?)
                                         AND IDCERT=?";
             cmd.Parameters.Add("?", OleDbType.VarWChar, 50).Value = UserName;
@@ -422,7 +417,7 @@ namespace CalneZo
             OleDbCommand cmd = new OleDbCommand();
             cmd.Connection = conn;
             cmd.CommandText = @"SELECT CERTNAME
-                                        FROM S_CERT WHERE CSC_API=1 AND CSC_PROVIDER='CSC:SXBE Cloud Signature Services'
+                                        FROM S_CERT WHERE CSC_API=1 AND CSC_PROVIDER='CSC:GARTAVAN Cloud Signature Services'
                                         AND ALI_PTR IN (SELECT RTRIM(VUNAME) FROM IUT WHERE ID_UTIL=?)
                                         AND IDCERT=?";
             cmd.Parameters.Add("?", OleDbType.VarWChar, 50).Value = UserName;
@@ -610,7 +605,7 @@ namespace CalneZo
                 OleDbCommand cmd = new OleDbCommand();
                 cmd.Connection = conn;
                 cmd.CommandText = @"SELECT IDCERT,CERTNAME
-                                        FROM S_CERT WHERE CSC_API=1 AND CSC_PROVIDER='CSC:SXBE Cloud Signature Services'
+                                        FROM S_CERT WHERE CSC_API=1 AND CSC_PROVIDER='CSC:GARTAVAN Cloud Signature Services'
                                         AND ALI_PTR IN (SELECT RTRIM(VUNAME) FROM IUT WHERE ID_UTIL=?)";
                 cmd.Parameters.Add("?", OleDbType.VarWChar, 50).Value = UserName;
                 string CSC_CertName = "";

@@ -96,6 +96,31 @@ namespace CalneZo
         }
 
         /// <summary>
+        /// Rights clause on EBICS contracts (EBICSMD): the holder's supervision rights on the
+        /// contract's entity, service and client for the EBICS protocol. Adds its parameter to command.
+        /// </summary>
+        private string AddCloisonEbics(ref OleDbCommand command, string holdercode)
+        {
+            string sFinalWM = "EXISTS (SELECT 1 FROM WMRIGHTENTITY WHERE WMRIGHTENTITY.VPNAME = EBICSMD.VPNAME\r\n" +
+                "AND WMRIGHTENTITY.VXNAME = EBICSMD.VXNAME\r\n" +
+                "AND WMRIGHTENTITY.VCNAME = EBICSMD.VCNAME\r\n" +
+                "AND WMRIGHTENTITY.PROTOCOLE = 268435456\r\n" +
+                "AND WMRIGHTENTITY.CONTRACTMODE = 0\r\n" +
+                "AND WMRIGHTENTITY.WMREID IN(SELECT DISTINCT WMREID FROM WMRIGHTUSER WHERE VUNAME IN(SELECT IUT.VUNAME FROM IUT, UTILS WHERE IUT.VUNAME= UTILS.VUNAME\r\n" +
+                "AND IUT.ID_UTIL= (SELECT ID_UTIL FROM IUT WHERE VUNAME=?))))";
+
+            command.Parameters.Add("?", OleDbType.Char, 8).Value = holdercode;
+
+            return sFinalWM;
+        }
+
+        /// <summary>The current thread's locale identifier.</summary>
+        private static int GetThreadLocale()
+        {
+            return Thread.CurrentThread.CurrentCulture.LCID;
+        }
+
+        /// <summary>
         /// Checks if file ids exist
         /// </summary>
         /// <param name="oQuery"></param>
@@ -691,6 +716,68 @@ namespace CalneZo
             }
             return fResponse;
         }
+        /// <summary>
+        /// Get all the remittances of a doc with their totals and header data
+        /// </summary>
+        /// <param name="oQuery">Parameters of the request</param>
+        /// <returns>RemittanceAsDetailPdseaResponse</returns>
+        private RemittanceAsDetailPdseaResponse GetRemittanceAsDetailList2(RemittanceQuery oQuery)
+        {
+            RemittanceAsDetailPdseaResponse fResponse = new RemittanceAsDetailPdseaResponse();
+
+            UserEntity oUserContext = new UserEntity();
+            oUserContext.Check(this.ActionContext, oQuery.entitycode, oQuery.holdercode, oQuery.fncode);
+            Thread.CurrentThread.CurrentCulture = new CultureInfo(oUserContext.m_language);
+            this.XSApiConnect();
+
+            XSWebApiLib.XSAPIDocManager docConsult = new XSWebApiLib.XSAPIDocManager();
+            docConsult.Entity = oQuery.entitycode;
+            docConsult.UserName = oQuery.holdercode;
+
+            if (docConsult.ViewOtherFile(oQuery.id.ToString(), oQuery.guid, oQuery.linesperpage.ToString()) == 0)
+            {
+                throw new Exception(docConsult.ErrorString);
+            }
+            XmlDocument doc2 = new XmlDocument();
+            doc2.XmlResolver = null;
+            doc2.LoadXml(docConsult.FileDetail + "</root>");
+            foreach (XmlNode remiseParam in doc2.SelectNodes("//root/PDSREF"))
+            {
+                fResponse.nbremise = Convert.ToInt32(remiseParam["NREMISE"].InnerText);
+                fResponse.virement = Convert.ToInt32(remiseParam["VIREMENT"].InnerText);
+                fResponse.rang = Convert.ToInt32(remiseParam["RANG"].InnerText);
+                fResponse.decnb = Convert.ToInt32(remiseParam["DECNB"].InnerText);
+                fResponse.issortamount = remiseParam["TRI"].InnerText != "0";
+                fResponse.sepmil = string.IsNullOrEmpty(remiseParam["SEPMIL"].InnerText) ? " " : remiseParam["SEPMIL"].InnerText;
+                fResponse.sepdec = remiseParam["SEPDEC"].InnerText;
+                fResponse.ptrname = remiseParam["PTRNAME"].InnerText;
+                fResponse.currencyref = remiseParam["CURRENCYREF"].InnerText;
+            }
+            fResponse.remlist = new List<RemittanceAsDetail>();
+            foreach (XmlNode remiseItem in doc2.SelectNodes("//root/PDSREF/REMISETAB"))
+            {
+                RemittanceAsDetail oRemittance = new RemittanceAsDetail();
+                oRemittance.remid = Convert.ToInt32(remiseItem["ID"].InnerText);
+                oRemittance.hp_ref = remiseItem["HPREF"].InnerText;
+                oRemittance.hp_name = remiseItem["HPNAME"].InnerText;
+                oRemittance.hp_account = remiseItem["HPACCOUNT"].InnerText;
+                oRemittance.hp_ultimate = remiseItem["HPULTIMATE"].InnerText;
+                oRemittance.hp_date = remiseItem["HPDATE"].InnerText;
+                oRemittance.recordnb = Convert.ToInt32(remiseItem["RECORDNB"].InnerText);
+                oRemittance.currency = remiseItem["CURRENCY"].InnerText;
+                oRemittance.decnb = Convert.ToInt32(remiseItem["DECNB"].InnerText);
+                oRemittance.amountot = remiseItem["AMOUNTTOT"].InnerText;
+                oRemittance.signedtot = remiseItem["SIGNEDTOT"].InnerText;
+                oRemittance.refusedtot = remiseItem["REFUSEDTOT"].InnerText;
+                oRemittance.pendingtot = remiseItem["PENDINGTOT"].InnerText;
+                oRemittance.othptracctot = remiseItem["OTHPTRACCTOT"].InnerText;
+                oRemittance.othptrreftot = remiseItem["OTHPTRREFTOT"].InnerText;
+                oRemittance.reftransamountlist = new List<RefusedTransAmountList>();
+                fResponse.remlist.Add(oRemittance);
+            }
+            return fResponse;
+        }
+
         /// <summary>
         /// Get all the remittance of a doc with details
         /// </summary>

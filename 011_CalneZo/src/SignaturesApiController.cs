@@ -195,13 +195,13 @@ namespace CalneZo
             return signed;
         }
 
-        private X509Certificate2 SelectCertificate(string certname)
+        internal static X509Certificate2 SelectCertificate(string certname, StoreLocation storeLocation = StoreLocation.CurrentUser, StoreName storeName = StoreName.My)
         {
             string[] parts = certname.Split(new string[] { ";hash=" }, StringSplitOptions.None);
             string subjectName = parts[0];
             string thumbprint = parts.Length > 1 ? parts[1] : null;
 
-            X509Store store = new X509Store(StoreName.My, StoreLocation.CurrentUser);
+            X509Store store = new X509Store(storeName, storeLocation);
             store.Open(OpenFlags.ReadOnly | OpenFlags.OpenExistingOnly);
             X509Certificate2Collection collec = store.Certificates;
 
