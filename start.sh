@@ -4,6 +4,7 @@
 # copied to .data/registry, which MONO_REGISTRY_PATH points at).
 set -eu
 cd "$(dirname "$0")"
+. db/db.env
 export MONO_IOMAP=all MONO_REGISTRY_PATH="$PWD/.data/registry"
 dotnet build 011_CalneZo/src/CalneZo.csproj -nologo -v q -clp:ErrorsOnly
 mkdir -p .data && rm -rf .data/registry && cp -r 011_CalneZo/settings/registry .data/registry

@@ -3,6 +3,7 @@
 # runner under Mono. Prints "N passed, N failed" and exits non-zero when a test fails or none ran.
 set -u
 cd "$(dirname "$0")"
+. db/db.env
 export MONO_IOMAP=all MONO_REGISTRY_PATH="$PWD/.data/registry"
 mkdir -p .data && rm -rf .data/registry && cp -r 011_CalneZo/settings/registry .data/registry
 dotnet build Backend.slnx -nologo -v q -clp:ErrorsOnly || { echo "0 passed, 1 failed"; exit 1; }

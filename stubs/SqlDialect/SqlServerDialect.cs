@@ -19,7 +19,7 @@ namespace SqlDialect
 
         /// <summary>OLE DB form (Provider=…;Data Source=host,port;Initial Catalog=…;User ID=…;Password=…,
         /// or Server/Database/Uid/Pwd) to a MySqlConnector connection string for this machine's MariaDB.
-        /// The host is always 127.0.0.1; the port comes from "host,port" when given.</summary>
+        /// The host is always 127.0.0.1; the port comes from DB_PORT (db/db.env) when set, else from "host,port".</summary>
         internal static string ConnectionString(string p_strOleDb, string p_strUser = "", string p_strPassword = "")
         {
             var l_oIn = new DbConnectionStringBuilder { ConnectionString = p_strOleDb ?? "" };
@@ -27,6 +27,7 @@ namespace SqlDialect
             uint l_uPort = DefaultPort;
             int l_iComma = l_strSource.LastIndexOf(',');
             if (l_iComma >= 0 && uint.TryParse(l_strSource.Substring(l_iComma + 1).Trim(), out uint l_uGiven)) l_uPort = l_uGiven;
+            if (uint.TryParse(Environment.GetEnvironmentVariable("DB_PORT"), out uint l_uEnv)) l_uPort = l_uEnv;
 
             var l_oOut = new DbConnectionStringBuilder
             {

@@ -12,7 +12,7 @@ namespace CalneZo.Tests
 
         static UserEntityCheckTests()
         {
-            using (var cnx = new MySqlConnection("Server=127.0.0.1;Port=3307;Database=backend;User ID=backend;Password=backend"))
+            using (var cnx = new MySqlConnection("Server=127.0.0.1;Port=" + (System.Environment.GetEnvironmentVariable("DB_PORT") ?? "3307") + ";Database=backend;User ID=backend;Password=backend"))
             {
                 cnx.Open();
                 Insert(cnx, "INSERT INTO IUT (ID_UTIL, VUNAME) VALUES (@a, @b)", "jdoe@bank", "JDOE");
