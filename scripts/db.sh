@@ -28,7 +28,8 @@ load_schema() {
 }
 
 start() {
-  running && return 0
+  # Ours, on the port the settings now give; ours on another port is stopped first.
+  if running; then tcp -e "SELECT 1" >/dev/null 2>&1 && return 0; stop; fi
   # Another work tree's server already on the port serves as well (same settings); it is not ours to stop.
   tcp -e "SELECT 1" >/dev/null 2>&1 && { echo "using the MariaDB already on port $DB_PORT"; return 0; }
   mkdir -p "$run"
