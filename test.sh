@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # Builds the whole solution and runs every test assembly under tests/ with the xunit console
-# runner under Mono. Prints "N passed, N failed" and exits non-zero when a test fails or none ran.
+# runner under Mono (net10.0 test assemblies with dotnet). Prints "N passed, N failed" and exits non-zero when a test fails or none ran.
 set -u
 cd "$(dirname "$0")"
 . db/db.env
@@ -10,9 +10,13 @@ dotnet build Backend.slnx -nologo -v q -clp:ErrorsOnly || { echo "0 passed, 1 fa
 [ -x scripts/db.sh ] && { scripts/db.sh start || { echo "0 passed, 1 failed"; exit 1; }; }
 [ -x scripts/db.sh ] && { scripts/db.sh reset || { echo "0 passed, 1 failed"; exit 1; }; }
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
+netrunner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net6.0/xunit.console.dll)
 passed=0; failed=0
-for dll in $(ls tests/*/bin/Debug/net48/*.Tests.dll 2>/dev/null); do
-  out=$(cd "$(dirname "$dll")" && mono "$runner" "$(basename "$dll")" -noappdomain -parallel none 2>&1)
+for dll in $(ls tests/*/bin/Debug/net48/*.Tests.dll tests/*/bin/Debug/net10.0/*.Tests.dll 2>/dev/null); do
+  case "$dll" in  # net10.0 (006, PowerShell 7) runs with dotnet, the rest under Mono
+    */net10.0/*) out=$(cd "$(dirname "$dll")" && DOTNET_ROLL_FORWARD=Major dotnet "$netrunner" "$(basename "$dll")" -parallel none -nocolor 2>&1) ;;
+    *) out=$(cd "$(dirname "$dll")" && mono "$runner" "$(basename "$dll")" -noappdomain -parallel none 2>&1) ;;
+  esac
   echo "$out"
   line=$(echo "$out" | grep -E 'Total: [0-9]+, Errors' | tail -1)
   t=$(echo "$line" | sed -E 's/.*Total: ([0-9]+).*/\1/'); e=$(echo "$line" | sed -E 's/.*Errors: ([0-9]+).*/\1/')

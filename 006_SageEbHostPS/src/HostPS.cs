@@ -115,7 +115,7 @@ namespace Sage.Eb.HostPS
             try
             {
                 MyHost psHost = new MyHost(this);
-                object m_shared = System.Runtime.InteropServices.Marshal.GetObjectForIUnknown(pIUnknowPtr);
+                object m_shared = pIUnknowPtr == IntPtr.Zero ? SharedObject : System.Runtime.InteropServices.Marshal.GetObjectForIUnknown(pIUnknowPtr);
 
                 m_runspace = RunspaceFactory.CreateRunspace(psHost);
                 m_runspace.Open();
@@ -253,6 +253,11 @@ namespace Sage.Eb.HostPS
         {
             get { return _LastException; }
         }
+
+        /// <summary>
+        /// A managed object handed to the script as objname when StartScript gets no IUnknown pointer.
+        /// </summary>
+        public object SharedObject { get; set; }
 
         void DueTimer(Object stateInfo)
         {
