@@ -29,9 +29,9 @@ load_schema() {
 
 start() {
   # Ours, on the port the settings now give; ours on another port is stopped first.
-  if running; then tcp -e "SELECT 1" >/dev/null 2>&1 && return 0; stop; fi
+  if running; then tcp -e "SELECT 1" >/dev/null 2>&1 && { ensure_db; return 0; }; stop; fi
   # Another work tree's server already on the port serves as well (same settings); it is not ours to stop.
-  tcp -e "SELECT 1" >/dev/null 2>&1 && { echo "using the MariaDB already on port $DB_PORT"; return 0; }
+  tcp -e "SELECT 1" >/dev/null 2>&1 && { echo "using the MariaDB already on port $DB_PORT"; ensure_db; return 0; }
   mkdir -p "$run"
   local new=0
   if [ ! -d "$data/mysql" ]; then
@@ -52,7 +52,11 @@ start() {
             GRANT ALL ON dbo.* TO '$DB_USER'@'127.0.0.1', '$DB_USER'@'localhost';"
     load_schema
   fi
+  ensure_db
 }
+
+# A database dropped meanwhile (e.g. by another work tree's reset on a shared server) is made anew.
+ensure_db() { tcp -e "USE \`$DB_NAME\`" >/dev/null 2>&1 || load_schema; }
 
 stop() {
   running || return 0

@@ -29,6 +29,9 @@ namespace ADODB
             {
                 var l_aRow = new object[p_oReader.FieldCount];
                 p_oReader.GetValues(l_aRow);
+                // BIT comes as a number from MariaDB and as a Boolean from SQL Server.
+                for (int i = 0; i < l_aRow.Length; i++)
+                    if (l_oFields[i].Type == DataTypeEnum.adBoolean && !(l_aRow[i] is DBNull)) l_aRow[i] = Convert.ToBoolean(l_aRow[i]);
                 l_oRs.m_lstRows.Add(l_aRow);
             }
             return l_oRs;

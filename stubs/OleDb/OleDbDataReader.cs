@@ -36,13 +36,16 @@ namespace System.Data.OleDb
                 for (int i = 0; i < p_oReader.FieldCount; i++)
                 {
                     l_oResult.Names[i] = p_oReader.GetName(i);
-                    l_oResult.Types[i] = p_oReader.GetFieldType(i);
                     l_oResult.TypeNames[i] = p_oReader.GetDataTypeName(i);
+                    // BIT comes as a number from MariaDB and as a Boolean from SQL Server.
+                    l_oResult.Types[i] = l_oResult.TypeNames[i] == "BIT" ? typeof(bool) : p_oReader.GetFieldType(i);
                 }
                 while (p_oReader.Read())
                 {
                     var l_aRow = new object[p_oReader.FieldCount];
                     p_oReader.GetValues(l_aRow);
+                    for (int i = 0; i < l_aRow.Length; i++)
+                        if (l_oResult.Types[i] == typeof(bool) && !(l_aRow[i] is DBNull)) l_aRow[i] = Convert.ToBoolean(l_aRow[i]);
                     l_oResult.Rows.Add(l_aRow);
                 }
                 m_lstResults.Add(l_oResult);
