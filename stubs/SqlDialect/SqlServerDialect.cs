@@ -60,7 +60,7 @@ namespace SqlDialect
 
         /// <summary>The SQL as MariaDB runs it. String literals are set aside first, so only the
         /// statement's own words are rewritten: SELECT TOP n, @@DATEFIRST, DATEPART/DATEADD with
-        /// their date-part keywords, SUBSTRING from 0, FROM (VALUES …) S(col), OUTER APPLY, and the
+        /// their date-part keywords, SUBSTRING from 0, the day of a date through float, FROM (VALUES …) S(col), OUTER APPLY, and the
         /// column name MOD. LEN, CHARINDEX, GETDATE and the dbo. functions are stored functions
         /// (db/schema.sql).</summary>
         internal static string Rewrite(string p_strSql)
@@ -84,6 +84,9 @@ namespace SqlDialect
                 return "FROM(SELECT " + l_lstRows[0] + " AS " + m.Groups[3].Value + (l_lstRows.Count > 1 ? " UNION ALL SELECT " : "")
                     + string.Join(" UNION ALL SELECT ", l_lstRows.GetRange(1, l_lstRows.Count - 1)) + ") " + m.Groups[2].Value;
             }, RegexOptions.IgnoreCase);
+            // CAST(FLOOR(CAST(d AS float)) AS datetime) is the day of d, and "day - n" is n days earlier.
+            l_strSql = Regex.Replace(l_strSql, @"CAST\s*\(\s*FLOOR\s*\(\s*CAST\s*\((.+?)\s+AS\s+float\s*\)\s*\)\s*AS\s+datetime\s*\)(?:\s*-\s*(\d+))?",
+                m => m.Groups[2].Success ? "(DATE(" + m.Groups[1].Value + ") - INTERVAL " + m.Groups[2].Value + " DAY)" : "DATE(" + m.Groups[1].Value + ")", RegexOptions.IgnoreCase);
             l_strSql = OuterApply(l_strSql);
             l_strSql = Regex.Replace(l_strSql, @"(?<![\w.`@])MOD\b(?!\s*\()", "`MOD`", RegexOptions.IgnoreCase);
 
