@@ -11,6 +11,9 @@ cd "$(dirname "$0")/.."
 root=$PWD/.data
 data=$root/mariadb; run=$root/run
 sock=$run/mariadb.sock; pidf=$run/mariadb.pid; log=$run/mariadb.log
+if ! command -v mariadbd >/dev/null && [ ! -x /usr/sbin/mariadbd ]; then
+  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mariadb-server >/dev/null
+fi
 server=$(command -v mariadbd || echo /usr/sbin/mariadbd)
 # SQL Server reads '\' as a plain character and compares table names without case.
 opts=(--datadir="$data" --socket="$sock" --pid-file="$pidf" --bind-address=127.0.0.1 --port="$DB_PORT"
