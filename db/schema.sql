@@ -636,6 +636,25 @@ CREATE TABLE WMSTATUS_S_TFI (
   STATUS_VUNAME CHAR(8)
 );
 
+-- 003_SageEbSyncData: the mapping rows SqlServer turns into trigger and procedure scripts, one row
+-- per target column (NAME: target table) of a source table (TABSOURCE), in ORDRE within NAME.
+CREATE TABLE UP_SYNC_MAPPING (
+  TABSOURCE VARCHAR(64) NOT NULL,
+  ORDRE INTEGER NOT NULL,
+  NAME VARCHAR(64) NOT NULL,
+  ELM_INSERTED VARCHAR(64),
+  ELM_INSERTED_NAT VARCHAR(32),
+  ELM_INSERTED_LNG INTEGER,
+  ELM_TO_INSERT VARCHAR(64) NOT NULL,
+  ELM_TO_INSERT_LNG INTEGER,
+  ELM_TO_INSERT_PK CHAR(1) NOT NULL DEFAULT '0',
+  ELM_TO_INSERT_CANINSERT CHAR(1) NOT NULL DEFAULT '1',
+  ELMRULES VARCHAR(1000) NOT NULL DEFAULT 'NO',
+  FORMULITE VARCHAR(1000),
+  WINSERTED VARCHAR(1000),
+  PRIMARY KEY (TABSOURCE, NAME, ORDRE)
+);
+
 -- What SQL Server has and MariaDB lacks, as stored functions the project's SQL calls (the rest is
 -- rewritten by stubs/SqlDialect). The dbo. functions live in a database named dbo.
 CREATE FUNCTION LEN(p_s LONGTEXT) RETURNS INTEGER DETERMINISTIC RETURN CHAR_LENGTH(RTRIM(p_s));

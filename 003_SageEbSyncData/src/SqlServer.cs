@@ -271,7 +271,7 @@ namespace Sage.Eb.Sync.Data
 						// The random suffix gives the inner cursor a name different from the outer
 						// cursor curTi<tab>.
 						Random rnd = new Random();
-						l_intRandom=rnd.Next(rnd.GetHashCode()).ToString();
+						l_intRandom=rnd.Next(rnd.GetHashCode() & int.MaxValue).ToString();
 				
 	
 
@@ -753,7 +753,7 @@ namespace Sage.Eb.Sync.Data
 					
 
 						Random rnd = new Random();
-						l_strRandom=rnd.Next(rnd.GetHashCode()).ToString();
+						l_strRandom=rnd.Next(rnd.GetHashCode() & int.MaxValue).ToString();
 
 						for (int x=0;x<arrFormTableVar.Length;x++)
 						{
@@ -1127,7 +1127,7 @@ namespace Sage.Eb.Sync.Data
 						l_bolFirst=false;
 						String[] arrFormTableVar = p_oRs.get_Collect("FORMULITE").ToString().Substring(0,p_oRs.get_Collect("FORMULITE").ToString().IndexOf(";")).Split(',');
 						Random rnd = new Random();
-						l_intRandom=rnd.Next(rnd.GetHashCode()).ToString();
+						l_intRandom=rnd.Next(rnd.GetHashCode() & int.MaxValue).ToString();
 
 						for (int x=0;x<arrFormTableVar.Length;x++)
 						{
@@ -1454,7 +1454,7 @@ namespace Sage.Eb.Sync.Data
 						l_bolFirst=false;
 						String[] arrFormTableVar = p_oRs.get_Collect("FORMULITE").ToString().Substring(0,p_oRs.get_Collect("FORMULITE").ToString().IndexOf(";")).Split(',');
 						Random rnd = new Random();
-						l_intRandom=rnd.Next(rnd.GetHashCode()).ToString();
+						l_intRandom=rnd.Next(rnd.GetHashCode() & int.MaxValue).ToString();
 
 						for (int x=0;x<arrFormTableVar.Length;x++)
 						{
@@ -1991,7 +1991,7 @@ namespace Sage.Eb.Sync.Data
 			{
 				// The same column=expression pair is added only once, wherever it already appears
 				// in the list.
-				if (!p_strSqlUpdate.Contains(p_oRs.get_Collect("ELM_TO_INSERT").ToString() +"="+ p_oRs.get_Collect("ELMRULES") +",") )
+				if (!("," + p_strSqlUpdate + ",").Contains("," + p_oRs.get_Collect("ELM_TO_INSERT").ToString() +"="+ p_oRs.get_Collect("ELMRULES") +",") )
 				{
 					p_strSqlUpdate =  p_oRs.get_Collect("ELM_TO_INSERT") +"="+ p_oRs.get_Collect("ELMRULES") +"," +p_strSqlUpdate;
 				}
