@@ -12,23 +12,8 @@ namespace COMMONPAY
 	// DESCRIPTION : Classe proposant diverses fonctions utilitaires
 	// ================================================================================================
 
-	public class TOOLS
+	public partial class TOOLS
 	{
-
-		private SERVEROBRLib.Country m_objCountry;
-
-		// DLL COMMON FONCTION KERNEL32--------------------------------------------
-		[DllImport("kernel32.dll", EntryPoint = "GetThreadLocale", CharSet = CharSet.Auto)]
-		private static extern int GetThreadLocale();
-
-		[DllImport("kernel32.dll", EntryPoint = "ZeroMemory", SetLastError = true)]
-		private static extern void ZeroMemory(IntPtr handle, uint length);
-
-		// DLL COMMON FONCTION LIMITSQLW-------------------------------------------
-		[DllImport("COMMON.dll", EntryPoint = "LimitSqlW", CharSet = CharSet.Unicode)]
-		private static extern bool LimitSqlW(string p_wzSQL, int p_dwPageSize, int p_dwPageNum,
-			 IntPtr p_wzLimitSQL, int p_iLenLimitSQL, int p_iTypeDb);
-		// --------------------------------------------------------------------------
 
         public bool IsEcomotifDE(string p_strEcoMotif)
         {
