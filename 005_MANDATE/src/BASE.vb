@@ -315,7 +315,7 @@ Public Class BASE
     End Sub
 
     ' Libère les objets passés en paramètre
-    Public Sub FreeDbContext(ByRef p_oRs As ADODB.Recordset, ByRef p_oCmd As ADODB.Command, ByRef p_oConn As ADODB.Connection, Optional ByVal p_iTrans As Integer = 0)
+    Public Sub FreeDbContext(Optional ByRef p_oRs As ADODB.Recordset = Nothing, Optional ByRef p_oCmd As ADODB.Command = Nothing, Optional ByRef p_oConn As ADODB.Connection = Nothing, Optional ByVal p_iTrans As Integer = 0)
         If p_oRs IsNot Nothing Then
             If p_oRs.State = ADODB.ObjectStateEnum.adStateOpen Then p_oRs.Close()
             p_oRs = Nothing

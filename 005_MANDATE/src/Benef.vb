@@ -61,7 +61,7 @@ End Class
 
 
 Public Class ImplBENEF
-    Inherits MANDATE.BASE
+    Inherits BASE
 
     Private Declare Auto Function GetThreadLocale Lib "kernel32.dll" () As Integer
 

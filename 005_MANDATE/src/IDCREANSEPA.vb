@@ -11,10 +11,10 @@ Public Class IDCREANSEPA
     Implements _IDCREANSEPA
 
     ''' <summary>
-    ''' Omitted optional arguments arrive as empty strings.
+    ''' Omitted optional arguments arrive with the interface's defaults.
     ''' </summary>
     Public Function List(ByVal p_strCurrentPage As String, ByVal p_strPageSize As String, Optional ByVal p_strNbRef As String = "", _
-                  Optional ByVal p_strNbRefRmv As String = "", Optional ByVal p_NbRefAll As String = "", Optional ByVal p_strWhere As String = "") As String Implements _IDCREANSEPA.List
+                  Optional ByVal p_strNbRefRmv As String = "NONE", Optional ByVal p_NbRefAll As String = "AUCUN", Optional ByVal p_strWhere As String = "") As String Implements _IDCREANSEPA.List
         Return ImplList(p_strCurrentPage, p_strPageSize, p_strNbRef, p_strNbRefRmv, p_NbRefAll, p_strWhere)
     End Function
 

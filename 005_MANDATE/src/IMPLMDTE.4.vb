@@ -409,8 +409,7 @@ Partial Public Class ImplMDTE
 
         Catch ex As Exception
             If p_blnToDo Then
-                Dim ors As Recordset = Nothing
-                FreeDbContext(ors, oCmd, oCn, lngData)
+                FreeDbContext(oRs, oCmd, oCn, lngData)
             End If
             If Not WriteStackTrace Then
                 WriteStackTrace = True

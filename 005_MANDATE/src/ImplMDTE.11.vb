@@ -17,7 +17,7 @@ Imports PAYMENT
 Imports System.Web
 
 Partial Public Class ImplMDTE
-	Inherits MANDATE.BASE
+	Inherits BASE
 
     ' PGR-2524 START JUL-18 2018
     Private Sub m_RecordMandat(ByRef p_oCmd As Command, ByRef p_hwdRptRejectFile As StreamWriter, ByRef p_blnSuccess As Boolean, ByVal p_intI As Integer, ByRef p_oHashMandatValue As Hashtable, ByRef p_oHashMandatType As Hashtable, ByRef p_iMode As Integer, ByRef p_iNbOfCrea As Integer, ByRef p_iNbOfRej As Integer, ByRef p_iNbOfMod As Integer, ByVal p_blnCheckIcsKey As Boolean, ByRef p_oHashOptImp As Hashtable, ByVal p_iMigrate As Boolean)

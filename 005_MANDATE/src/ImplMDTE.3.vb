@@ -2,9 +2,9 @@ Imports System.Text
 Imports ADODB
 
 Partial Public Class ImplMDTE
-    Inherits MANDATE.BASE
+    Inherits BASE
 
-    Private Function m_CalCulRum(ByRef p_oValues As MANDATE.REQUESTDATA, ByRef p_objDateTime As Date, ByRef p_oCmd As Command) As String
+    Private Function m_CalCulRum(ByRef p_oValues As REQUESTDATA, ByRef p_objDateTime As Date, ByRef p_oCmd As Command) As String
 
         Dim strRum As String = ""
 

@@ -10,7 +10,7 @@ Imports ADODB
 Imports VB = Microsoft.VisualBasic
 
 Partial Public Class ImplMDTE
-    Inherits MANDATE.BASE
+    Inherits BASE
 
     Private Const ERROR1 As String = "Unknown Status"
 

@@ -94,13 +94,13 @@ Public Class MDTE
         End Set
     End Property
     ''' <summary>
-    ''' Paging values arrive as strings. Optional arguments left out are passed on with their
-    ''' defaults, which are empty strings and 0.
+    ''' Paging values arrive as strings. Optional arguments left out are passed on with the
+    ''' interface's defaults ("", "NONE", "AUCUN", "", 0).
     ''' </summary>
-    Public Function List(p_strCurrentPage As String, p_strPageSize As String, Optional p_strNbRef As String = "", Optional p_strNbRefRmv As String = "", Optional p_NbRefAll As String = "", Optional p_strWhere As String = "", Optional p_iFilterId As Integer = 0) As String Implements _MDTE.List
+    Public Function List(p_strCurrentPage As String, p_strPageSize As String, Optional p_strNbRef As String = "", Optional p_strNbRefRmv As String = "NONE", Optional p_NbRefAll As String = "AUCUN", Optional p_strWhere As String = "", Optional p_iFilterId As Integer = 0) As String Implements _MDTE.List
         Return ImplList(p_strCurrentPage, p_strPageSize, p_strNbRef, p_strNbRefRmv, p_NbRefAll, p_strWhere, p_iFilterId)
     End Function
-    Public Function Hst(p_strIdMandat As String, p_strCurrentPage As String, p_strPageSize As String, Optional p_strNbRef As String = "", Optional p_strNbRefRmv As String = "", Optional p_NbRefAll As String = "") As String Implements _MDTE.Hst
+    Public Function Hst(p_strIdMandat As String, p_strCurrentPage As String, p_strPageSize As String, Optional p_strNbRef As String = "", Optional p_strNbRefRmv As String = "NONE", Optional p_NbRefAll As String = "AUCUN") As String Implements _MDTE.Hst
         Return ImplHst(p_strIdMandat, p_strCurrentPage, p_strPageSize, p_strNbRef, p_strNbRefRmv, p_NbRefAll)
     End Function
     ''' <summary>

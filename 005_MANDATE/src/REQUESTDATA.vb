@@ -22,7 +22,7 @@ Public Class REQUESTDATA
     ''' <summary>
     ''' Not part of _REQUESTDATA, so COM clients cannot reach it. A missing key reads as Nothing.
     ''' </summary>
-    Public Property Item(p_Key As Object) As Object
+    Default Public Property Item(p_Key As Object) As Object
         Get
             Return m_hashTable.Item(p_Key)
         End Get
