@@ -3,10 +3,8 @@ namespace SERVERCOMLib
     using System.Runtime.InteropServices;
 
     /// <summary>
-    /// TypeIdentifier makes this enum type-equivalent to the COM type, so its numbers must match
-    /// that library.
+    /// The numbers are those of the server's type library (b0a99a23-df78-11d2-afdf-00001b242323).
     /// </summary>
-    [TypeIdentifier("b0a99a23-df78-11d2-afdf-00001b242323", "SERVERCOMLib.Ebics_Key_Template")]
     public enum Ebics_Key_Template
     {
         EBICS_3_AUT = 3,

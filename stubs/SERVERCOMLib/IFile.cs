@@ -8,7 +8,6 @@ namespace SERVERCOMLib {
 /// </summary>
 [System.Runtime.InteropServices.ComImport]
 [System.Runtime.InteropServices.Guid("3D6DA723-281D-11D3-AFF5-00001B242323")]
-[System.Runtime.InteropServices.TypeIdentifier]
 public interface IFile
 {
 	/// <summary>
