@@ -3,6 +3,7 @@ using System.Web.Http;
 using System.Web.Http.Description;
 using System.Net;
 using SERVERCOMLib;
+using File = System.IO.File;
 using CalneZo;
 using System.IO;
 using Newtonsoft.Json;

@@ -4,8 +4,6 @@ using System.Net;
 using System.Net.Http;
 using System.Web.Http;
 using System.Web.Http.Description;
-using Obsidian.Client.Support;
-using Sage.Eb.ServerCom;
 using SERVERCOMLib;
 using System.ComponentModel.DataAnnotations;
 using System.IO;
@@ -719,7 +717,7 @@ namespace CalneZo
 			// Only a compressed payload takes this branch. The decompressed output goes to a
 			// second temp file, and fileName is switched to it so the finally after Send deletes
 			// that file instead.
-			if (oQuery.filedatacompression != MyCompression.CompressionType.none)
+			if (oQuery.filedatacompression != MyCompression.CompressionType.None)
 			{
 				string decompresssFileName = null;
 				var compressedFileName = fileName;
@@ -1132,7 +1130,7 @@ namespace CalneZo
 					byte[] dataBin = File.ReadAllBytes(transformFileOut);
 					// The payload is compressed, not decompressed, on the way out. The compressor
 					// writes to a temp file, which is read back and always deleted.
-					if (oQuery.filedatacompression != MyCompression.CompressionType.none)
+					if (oQuery.filedatacompression != MyCompression.CompressionType.None)
 					{
 						string decompresssFileName = null;
 						try
@@ -1294,7 +1292,7 @@ namespace CalneZo
 				if ((bool)((IFile)comObj).GetPDFRemittanceSlip(oQuery.job.id, transformFileOut, (uint)oQuery.code))
 				{
 					byte[] dataBin = File.ReadAllBytes(transformFileOut);
-					if (oQuery.filedatacompression != MyCompression.CompressionType.none)
+					if (oQuery.filedatacompression != MyCompression.CompressionType.None)
 					{
 						string decompresssFileName = null;
 						try
