@@ -35,6 +35,10 @@ Module Program
                 l_lstPlain.Add(l_strArg)
             End If
         Next
+        ' A relative install path is taken from the program's folder.
+        If l_oContext.ContainsKey("InstallPath") AndAlso l_oContext("InstallPath") <> "" AndAlso Not Path.IsPathRooted(l_oContext("InstallPath")) Then
+            l_oContext("InstallPath") = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, l_oContext("InstallPath"))) & Path.DirectorySeparatorChar
+        End If
         If l_strCall Is Nothing OrElse l_strCall.IndexOf("."c) < 0 Then
             Console.Error.WriteLine("usage: MandateHost [/Name=value ...] Accessor.Method [argument ...] [KEY=value ...]")
             Return 2

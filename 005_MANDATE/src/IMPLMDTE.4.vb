@@ -57,7 +57,7 @@ Partial Public Class ImplMDTE
             End If
             dtDateTimeCrea = DateTime.Now
             sDateTimeCrea = dtDateTimeCrea.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", DateTimeFormatInfo.InvariantInfo)
-            sRandom = oRandon.Next(oRandon.GetHashCode).ToString()
+            sRandom = oRandon.Next(oRandon.GetHashCode And Integer.MaxValue).ToString()
 
             sb.Append("INSERT INTO MDTMASTER (REFERENCE,SCHEMASDD,IDICS,PAYE,PAYEUR,PAYEUR_EMAIL,PAYEUR_TELEPHONE,DATE_SIGN,DATE_SIGN_WHERE,RECURRENCE,DATE_MIGR_FLAG,DATE_MIGR,CNT_NUM_ID,CNT_DESC,CNT_ID_DEB,CNT_DEB_PAY_FOR_NAME,CNT_DEB_PAY_FOR_ID,CNT_CREAN_PAY_FOR_NAME,CNT_CREAN_PAY_FOR_ID,URLGEN,INFO_CPLT_BACK,INFO_CPLT_OTHER,INFO_CPLT_LANG,STATUS,DATE_TIME_CREA,RANDOM,VUNAME_CREA,FULLVUNAME_CREA,VUNAME_LAST_ACTION,FULLVUNAME_LAST_ACTION,VPNAME,ID_LAST_ACTION) values (")
 

@@ -48,7 +48,7 @@ Public Class ImplIDCREANSEPA
             ' ---------- GENERATION DES DONNES VARIABLE ------------------------------------------------------------
             crDate = System.DateTime.Now
             strCrDate = crDate.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", System.Globalization.DateTimeFormatInfo.InvariantInfo)
-            strRandom = rndForRandom.Next(rndForRandom.GetHashCode).ToString
+            strRandom = rndForRandom.Next(rndForRandom.GetHashCode And Integer.MaxValue).ToString
 
             ' ---------- CREATION DU ICS ---------------------------------------------------------------------------
             xSQL.Append("INSERT INTO ICS (CREAN,VPNAME,COUNTRY,KEYCTRL,CODE,NNE,IDCREAN,USEDEFAULT,SOURCE,DATE_TIME_CREA,RANDOM,VUNAME_CREA,FULLVUNAME_CREA) values (")
@@ -305,7 +305,7 @@ Public Class ImplIDCREANSEPA
             xml.Append("<nb_ref_rq><![CDATA[")
             xTemp.Append("SELECT IDICS AS NUMELMNT FROM ICS WHERE VPNAME = '")
             xTemp.Append(Me.Entity_Name)
-            xTemp.Append("' ")
+            xTemp.Append("' AND ")
             xTemp.Append(p_strWhere)
             xml.Append(Me.TxtToBase64(xTemp.ToString))
             xml.Append("]]></nb_ref_rq>")
@@ -1609,7 +1609,7 @@ Public Class ImplIDCREANSEPA
                 ' ---------- GENERATION DES DONNES VARIABLE ------------------------------------------------------------
                 crDate = System.DateTime.Now
                 strCrDate = crDate.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", System.Globalization.DateTimeFormatInfo.InvariantInfo)
-                strRandom = rndForRandom.Next(rndForRandom.GetHashCode).ToString
+                strRandom = rndForRandom.Next(rndForRandom.GetHashCode And Integer.MaxValue).ToString
                 p_oHashIcsValue("DATE_TIME_CREA") = strCrDate
 
                 ' ---------- CREATION DU ICS ---------------------------------------------------------------------------

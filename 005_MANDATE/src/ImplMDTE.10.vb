@@ -236,7 +236,7 @@ Partial Public Class ImplMDTE
                 ' CREATION
                 l_dtaDateTime = DateTime.Now
                 l_strDate = l_dtaDateTime.ToString("{\t\s \'yyyy-MM-dd HH:mm:ss\'}", DateTimeFormatInfo.InvariantInfo)
-                l_strRandom = l_objRandom.Next(l_objRandom.GetHashCode).ToString
+                l_strRandom = l_objRandom.Next(l_objRandom.GetHashCode And Integer.MaxValue).ToString
 
                 p_oHashMandatValue.Item("VUNAME_CREA") = User_Name
                 p_oHashMandatValue.Item("FULLVUNAME_CREA") = FullUser_Name

@@ -530,7 +530,7 @@ Partial Public Class ImplMDTE
                 Else
                     If String.IsNullOrEmpty(p_oHashMandatValue("REFERENCE").ToString) Then
                         If String.IsNullOrEmpty(p_oHashMandatValue("BENEF_LABEL").ToString) Then
-                            p_oHashMandatValue("BENEF_NAME") = m_oRd.Next(m_oRd.GetHashCode).ToString
+                            p_oHashMandatValue("BENEF_NAME") = m_oRd.Next(m_oRd.GetHashCode And Integer.MaxValue).ToString
                         Else
                             p_oHashMandatValue("BENEF_NAME") = p_oHashMandatValue("BENEF_LABEL").ToString
                         End If
