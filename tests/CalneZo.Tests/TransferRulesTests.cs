@@ -45,7 +45,8 @@ namespace CalneZo.Tests
             {
                 cnx.Open();
                 foreach (var v in values) cmd.Parameters.Add(new MySqlParameter { Value = v });
-                return cmd.ExecuteScalar();
+                var o = cmd.ExecuteScalar();
+                return o == DBNull.Value ? null : o;
             }
         }
 
