@@ -11,7 +11,7 @@ namespace CalneZo
         /// </summary>
         static String[] dbmssession = MyConfig.AppGeneralSettings("DbmsSystemSession");
 
-        public static void MyOpen(this OleDbConnection connection)
+        public static OleDbConnection MyOpen(this OleDbConnection connection)
         {
             connection.Open();
             if (dbmssession != null && dbmssession.Length != 0)
@@ -25,6 +25,7 @@ namespace CalneZo
                     }
                 }
             }
+            return connection;
         }
     }
 

@@ -8,12 +8,9 @@ namespace CalneZo
 	using System.Web.Http;
 	using System.Web.Http.Description;
 	using Swashbuckle.Swagger.Annotations;
-	using P5.REST;
 	using CalneZo.Requests.Common;
-	using CalneZo.Requests.Common.Cache.Entities;
 	using System.Net.Http;
 	using System.Runtime.InteropServices;
-	using static CalneZo.Filters;
 	using System.Data.OleDb;
 	using System.Linq;
 
@@ -88,7 +85,7 @@ namespace CalneZo
 		GetReportFileeaResponse GetReport2(GetReportFileeaStandardQuery oQuery)
 		{
 			var oResponse = new GetReportFileeaResponse();
-			var oUser = new CalneZo.Requests.Common.UserEntity();
+			var oUser = new CalneZo.UserEntity();
 			oUser.Check(ActionContext, oQuery.entitycode, oQuery.holdercode, oQuery.fncode);
 
 			using (var oConnection = new OleDbConnection(ActionContext.ActionArguments["ConnectionString"] as string).MyOpen())
@@ -104,9 +101,9 @@ namespace CalneZo
 			// A fresh GUID name keeps concurrent requests from writing to the same temporary PDF.
 			var pdffilename = Guid.NewGuid().ToString() + ".pdf";
 			var reportfile = Path.Combine(Path.GetTempPath(), pdffilename);
-			// The report is rendered by a COM component created from its class id; it reads the
-			// file itself through the same connection string, so only the file id is passed.
-			var cObj = (SERVERCOMLib.File)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("3D6DA724-281D-11D3-AFF5-00001B242323")));
+			// The report is rendered by the transfer server's class (CLSID 3D6DA724-281D-11D3-AFF5-00001B242323); it reads
+			// the file itself through the same connection string, so only the file id is passed.
+			var cObj = (SERVERCOMLib.File)Activator.CreateInstance(typeof(SERVERCOMLib.File));
 			cObj.Dsn = ActionContext.ActionArguments["ConnectionString"] as string;
 			cObj.FileID = oQuery.id;
 
@@ -819,7 +816,7 @@ STFMS.ACCESWEB=1");
 		/// <returns></returns>
 		[Route("savepreferences")]
 		[System.Web.Http.HttpPost]
-		[ResponseType(typeof(CalneZo.Requests.Common.NoPayloadResponse))]
+		[ResponseType(typeof(CalneZo.NoPayloadResponse))]
 		[SwaggerResponse(HttpStatusCode.OK)]
 		[SwaggerResponse(HttpStatusCode.BadRequest, Type = typeof(BadRequestResult))]
 		[SwaggerResponse(HttpStatusCode.Unauthorized)]

@@ -1,7 +1,4 @@
 using static CalneZo.Requests.Common.Model;
-using CalneZo.Models;
-using CalneZo.Requests.Common.ProCom;
-using CalneZo.Requests.Common.ProMet;
 using CalneZo.Requests.Common;
 using System;
 using System.Collections.Generic;
@@ -19,7 +16,6 @@ using SERVERCOMLib;
 using Newtonsoft.Json;
 using XSWebApiLib;
 using XSWebApiLib.XSAPI;
-using TMSC4TelecomLib;
 
 namespace CalneZo
 {

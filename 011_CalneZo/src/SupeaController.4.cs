@@ -11,7 +11,6 @@ using System.Net.Http.Headers;
 using System.Web.Http;
 using System.Web.Http.Description;
 using System.Web.Http.ModelBinding;
-using P5RAPI.NgSax;
 
 namespace CalneZo
 {

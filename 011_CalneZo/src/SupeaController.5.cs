@@ -1,11 +1,5 @@
-using Microsoft.Owin.Security.OAuth;
 using Newtonsoft.Json.Serialization;
-using CalneZo.Models;
 using CalneZo.Requests.Common;
-using CalneZo.Utilities;
-using Sage.Eb.SageID;
-using Sage.Eb.Umapi.P5;
-using Sage.Eb.Umapi.P5Common;
 using Swashbuckle.Swagger.Annotations;
 using System;
 using System.Data.OleDb;
@@ -32,9 +26,6 @@ using DB = System.Data;
 using System.Linq;
 using System.Collections.Generic;
 using SC =  System.Collections.Concurrent;
-using UMAPILib;
-using P5Client.Config;
-using Sage.Eb.SageID.DataServices.INativePermissionServices.DTO.OutputDTO;
 using SW = System.Windows;
 
 namespace CalneZo
@@ -710,7 +701,7 @@ AND IUT.ID_UTIL=(SELECT ID_UTIL FROM IUT WHERE VUNAME=?)))";
                     try
                     {
                         // Type P starts a pre-exit; every other exit type starts a normal exit.
-                        if (oQuery.type == ExitType.P)
+                        if (oQuery.type == ExitType.Pre)
                         {
                             oFile.StartPreExit(exitorder);
                         }

@@ -9,7 +9,6 @@ using System.Net.Http.Headers;
 using System.Runtime.InteropServices;
 using System.Web;
 using System.Web.Http;
-using Thinktecture.IdentityModel.Owin;
 
 
 namespace CalneZo
@@ -131,14 +130,6 @@ namespace CalneZo
 
 
 		#region Ntf & Transmission - Re-écoulement Notification
-		/// <summary>
-		/// Carries the id of one notification history entry to resend, plus the rights fields
-		/// checked before the resend.
-		/// </summary>
-		public class ResentNtfQuery : PdsRightQuery
-		{
-			public int id { get; set; }
-		}
 		[Route("resendntf")]
 		[HttpPost]
 		[System.Web.Http.Description.ResponseType(typeof(NoPayloadResponse))]
@@ -180,9 +171,8 @@ namespace CalneZo
 
 			//-- Rejeu notif
 			var connectionString = ActionContext.ActionArguments["ConnectionString"] as string;
-			// The resend component is created as a COM object from its class id. Creation fails if
-			// that class is not registered on the server.
-			var oType = Type.GetTypeFromCLSID(new Guid("39A1F5D2-0ED4-11D3-8B65-00A024A7D848"));
+			// The resend component is the notification server's class (CLSID 39A1F5D2-0ED4-11D3-8B65-00A024A7D848).
+			var oType = typeof(SERVERNTFLib.Report);
 			var oTools = Activator.CreateInstance(oType);
 			((SERVERNTFLib.Report)oTools).ReSend(oQuery.id, connectionString);
 			
@@ -190,13 +180,6 @@ namespace CalneZo
 		#endregion
 
 		#region Purge historique Transmission
-		/// <summary>
-		/// Ids of history rows to delete. The list must hold at least one id.
-		/// </summary>
-		public class PurgeItemQuery : PdsRightQuery
-		{
-			public List<int> ids { get; set; }
-		}
 
 		[Route("purgetrnhisto")]
 		[HttpPost]
@@ -402,25 +385,7 @@ namespace CalneZo
 
 		#region Transmission - Exit liste Detail
 		#region Data - Detail Exit Liste
-		public class ExitSupeaQuery : PdsRightQuery
-		{
-			public Int32 id { get; set; }
-		}
 
-		public class ExitSupeaResponse : PdsResponse
-		{
-			public string id { get; set; }
-			public ExitType? type { get; set; }
-			public Int32? order { get; set; }
-			public string name { get; set; }
-			public DateTime? date { get; set; }
-			public Int32? retry { get; set; }
-			public string user { get; set; }
-			public DateTime? start { get; set; }
-			public DateTime? end { get; set; }
-			public Int32? rc { get; set; }
-			public string detail { get; set; }
-		}
 		#endregion
 		
 		[Route("getexitlist")]
@@ -509,18 +474,7 @@ namespace CalneZo
 
 		#region Transmission - Mailing Detail
 		#region Data - Detail Mailing
-		public class NtfHstDetailQuery : PdsRightQuery
-		{
-			public Int32 id { get; set; }
-		}
 
-		public class NtfHstDetailSupeaResponse : PdsResponse
-		{
-			public Int32? id { get; set; }
-			public string body { get; set; }
-			public IEnumerable<string> attachedfilenames { get; set; }
-			public IEnumerable<string> attachedfiles { get; set; }
-		}
 		#endregion
 		
 		[Route("getntfhstdetail")]
@@ -622,27 +576,7 @@ namespace CalneZo
 
 		#region Transmission - Mailing Liste
 		#region Data - Mailing Liste
-		public class NtfHstQuery : PdsRightQuery
-		{
-			public PdsFilter filter;
-		}
 
-		public class NtfHstSupeaResponse : PdsResponse
-		{
-			public Int32? id { get; set; }
-			public HstType? type { get; set; }
-			public DateTime? date { get; set; }
-			public string tabentitycode { get; set; }
-			public string entityname { get; set; }
-			public string alias { get; set; }
-			public string objet { get; set; }
-			public string tracefile { get; set; }
-			public string traceinfo { get; set; }
-			public string domain { get; set; }
-			public NtfProtocol? protocolname { get; set; }
-			public string internalref { get; set; }
-			public string externalref { get; set; }
-		}
 		#endregion
 		[Route("getntfhst")]
 		[HttpPost]
@@ -749,25 +683,7 @@ namespace CalneZo
 
 		#region Transmission - Historique de Trame Liste
 		#region Data - Historique de trame Liste
-		public class TransHstQuery : PdsRightQuery
-		{
-			public PdsFilter filter;
-		}
 
-		public class TransHstSupeaResponse : PdsResponse
-		{
-			public Int32? id { get; set; }
-			public HstType? type { get; set; }
-			public DateTime? date { get; set; }
-			public string AFTNcoordinates { get; set; }
-			public string tabentitycode { get; set; }
-			public string entityname { get; set; }
-			public string LINcoordinates { get; set; }
-			public string trs { get; set; }
-			public string alias { get; set; }
-			public TransStatus? transstatus { get; set; }
-			public string domain { get; set; }
-		}
 		#endregion
 		[Route("gettranshst")]
 		[HttpPost]
