@@ -12,9 +12,7 @@ using System.Xml;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Converters;
 using CalneZo.Requests.Common;
-using CalneZo.Responses.Common;
 using Swashbuckle.Swagger.Annotations;
-using UMAPILib;
 
 namespace CalneZo
 {

@@ -16,7 +16,7 @@ namespace CalneZo.Requests.Common
         private readonly Random _random = new Random();
         public int getModelType(string type) {
             int t = 0;
-            if (webServiceName == WebServiceName.CM)
+            if (webServiceName == WebServiceName.Signature)
             {
                 switch (type)
                 {
