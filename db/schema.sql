@@ -835,10 +835,9 @@ CREATE OR REPLACE FUNCTION dbo.genRum(p_id INTEGER, p_migr INTEGER, p_schema INT
     DATE_FORMAT(NOW(), '%y%m'), IF(p_cnt IS NULL, IFNULL(p_paye, ''), LEFT(p_cnt, 8)), p_id);
 
 -- 011_CalneZo provisioning (v1/admin): what the provisioning server stand-in (stubs/SERVERSOBLib)
--- writes beside ENTITE/SIGN_ENT, WMCONTRACT/EBICSMD and UTILS/IUT/PRU/S_PTR: bank agencies,
--- accounts and the signature rules of a contract.
-CREATE TABLE AGENCE (
-  CODEAGENCE VARCHAR(30),
+-- writes beside ENTITE/SIGN_ENT, WMCONTRACT/EBICSMD and UTILS/IUT/PRU/S_PTR: what it keeps of bank
+-- agencies and accounts (AGENCE, CPTE above), and the signature rules of a contract.
+ALTER TABLE AGENCE ADD (
   VPNAME CHAR(8),
   NOM NVARCHAR(128),
   TYPE_AUTRE_IDENT VARCHAR(20),
@@ -848,14 +847,10 @@ CREATE TABLE AGENCE (
   ADRESSE3 VARCHAR(50),
   CODE_POSTAL VARCHAR(10),
   REGION VARCHAR(50),
-  CODEPAYS VARCHAR(3),
   DOMICILIATION VARCHAR(50),
   IDBIC VARCHAR(11)
 );
-CREATE TABLE CPTE (
-  COMPTE VARCHAR(50),
-  CODEAGENCE VARCHAR(30),
-  IBAN_KEY VARCHAR(2),
+ALTER TABLE CPTE ADD (
   VPNAME CHAR(8),
   LIBELLE NVARCHAR(128),
   DEVISE VARCHAR(3),
