@@ -269,27 +269,34 @@ namespace XSWebApiLib
 
         /// <summary>
         /// Applies the signature rule to the given orders: one waiting for signatures that already has
-        /// the number it needs becomes signed. FileDetail lists each order as JSON (paths as stored).
+        /// the number it needs becomes signed. FileDetail is the JSON result (ids handled, one message
+        /// per error with file paths as stored, end code and message).
         /// </summary>
         public int ApplyRules(string ids)
         {
             return Run(conn =>
             {
-                var files = new List<object>();
+                var handled = new List<string>();
+                var errors = new List<string>();
                 foreach (int reference in Refs(ids))
                 {
                     var row = ReadOrder(conn, reference);
                     if (row == null)
-                        throw new Exception($"Order {reference} not found");
-                    int cntr = Int(row["CNTR_TFI"]);
-                    if (cntr == CntrPrepared && Int(row["RAN_TFI"]) >= Int(row["NBPTR_TFI"]))
                     {
-                        cntr = CntrSigned;
-                        Command(conn, "UPDATE S_TFI SET CNTR_TFI=? WHERE REF_TFI=?", cntr, reference).ExecuteNonQuery();
+                        errors.Add($"Order {reference} not found");
+                        continue;
                     }
-                    files.Add(new { id = reference, filename = Str(row["FILN_TFI"]), rank = Int(row["RAN_TFI"]), nbptr = Int(row["NBPTR_TFI"]), state = cntr });
+                    if (!File.Exists(Str(row["FILN_TFI"])))
+                    {
+                        errors.Add($"Order {reference}: file {Str(row["FILN_TFI"])} not found");
+                        continue;
+                    }
+                    if (Int(row["CNTR_TFI"]) == CntrPrepared && Int(row["RAN_TFI"]) >= Int(row["NBPTR_TFI"]))
+                        Command(conn, "UPDATE S_TFI SET CNTR_TFI=? WHERE REF_TFI=?", CntrSigned, reference).ExecuteNonQuery();
+                    handled.Add(reference.ToString(CultureInfo.InvariantCulture));
                 }
-                FileDetail = Newtonsoft.Json.JsonConvert.SerializeObject(new { files }).Replace("\\\\", "\\");
+                var result = new { ids = handled, errorlist = errors, enderrcode = errors.Count == 0 ? "0" : "1", endmessage = $"{handled.Count} order(s) processed, {errors.Count} error(s)" };
+                FileDetail = Newtonsoft.Json.JsonConvert.SerializeObject(result).Replace("\\\\", "\\");
                 return 1;
             });
         }
