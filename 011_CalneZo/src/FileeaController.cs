@@ -31,13 +31,13 @@ namespace CalneZo
 
 			/// <summary>Compression</summary>
 			[EnumDataType(typeof(MyCompression.CompressionType))]
-			public MyCompression.CompressionType filedatacompression { get; set; } = MyCompression.CompressionType.none;
+			public MyCompression.CompressionType filedatacompression { get; set; } = MyCompression.CompressionType.None;
 		}
 
 		public class GetReportFileeaResponse
 		{
 			/// <summary>Compression</summary>
-			public MyCompression.CompressionType filedatacompression { get; set; } = MyCompression.CompressionType.none;
+			public MyCompression.CompressionType filedatacompression { get; set; } = MyCompression.CompressionType.None;
 
 			/// <summary>Contenu du fichier afficher dans le navigateur (converti en pdf )</summary>
 			public string filedata { get; set; }
@@ -126,7 +126,7 @@ namespace CalneZo
 			{
 				var bytes = File.ReadAllBytes(reportfile);
 
-				if (oQuery.filedatacompression != MyCompression.CompressionType.none)
+				if (oQuery.filedatacompression != MyCompression.CompressionType.None)
 				{
 					// GetTempFileName creates an empty file on disk; it is removed in the finally
 					// block even if compression or reading fails.
