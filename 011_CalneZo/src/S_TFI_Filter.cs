@@ -1,6 +1,5 @@
 using System;
 using System.Linq;
-using OleDbUtils.Core;
 using OleDbType = System.Data.OleDb.OleDbType;
 using DataRow = System.Data.DataRow;
 

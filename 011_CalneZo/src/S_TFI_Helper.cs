@@ -51,7 +51,7 @@ namespace CalneZo
 
                 SignCircuitStep step1 = new SignCircuitStep
                 {
-                    action = validation ? Action.validation : Action.signing,
+                    action = validation ? Action.validate : Action.sign,
                     rank = 1
                 };
 
@@ -109,7 +109,7 @@ namespace CalneZo
                 {
                     SignCircuitStep step2 = new SignCircuitStep
                     {
-                        action = validation ? Action.validation : Action.signing,
+                        action = validation ? Action.validate : Action.sign,
                         rank = step1.rank == 2 ? 1 : 2
                     };
 
@@ -143,7 +143,7 @@ namespace CalneZo
                 {
                     SignCircuitStep step = new SignCircuitStep
                     {
-                        action = validation ? Action.validation : Action.signing,
+                        action = validation ? Action.validate : Action.sign,
                         rank = i
                     };
 
