@@ -35,10 +35,12 @@ namespace SERVERCOMLib
             return l_strPath;
         }
 
+        /// <summary>The tenant's database: Dsn, else (as the server knows its own database when a caller
+        /// such as 008 sets none) the setting SERVERCOM_DSN, else the data settings' database.</summary>
         protected MySqlConnection Open()
         {
-            if (string.IsNullOrEmpty(Dsn)) throw new InvalidOperationException("Dsn is not set");
-            var l_oConn = new MySqlConnection(SqlDialect.SqlServerDialect.ConnectionString(Dsn));
+            var l_oConn = new MySqlConnection(SqlDialect.SqlServerDialect.ConnectionString(
+                string.IsNullOrEmpty(Dsn) ? Environment.GetEnvironmentVariable("SERVERCOM_DSN") : Dsn));
             l_oConn.Open();
             return l_oConn;
         }
