@@ -1,0 +1,114 @@
+Imports System.Collections.Generic
+Imports System.Configuration
+Imports System.Reflection
+
+''' <summary>
+''' The host's part: creates a class of ADMIN or WEBMONITOR by its name, sets its BASE context from
+''' the settings (App.config) and /Name=value arguments, and calls the method named on the command line:
+'''   AdminMonitorHost [/Name=value ...] Namespace.Class.Method [argument ...] [KEY=value ...]
+''' Plain arguments fill the method's parameters in order (left-out optional ones keep their
+''' defaults); KEY=value arguments go into the REQUESTDATA handed as the method's request parameter.
+''' Prints what the method returns.
+''' </summary>
+Module Program
+
+    Function Main(ByVal p_aArgs() As String) As Integer
+        Dim l_oContext As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Dim l_strCall As String = Nothing
+        Dim l_lstPlain As New List(Of String)
+        Dim l_lstRequest As New List(Of KeyValuePair(Of String, String))
+
+        For Each l_strKey As String In ConfigurationManager.AppSettings.AllKeys
+            l_oContext(l_strKey) = ConfigurationManager.AppSettings(l_strKey)
+        Next
+        For Each l_strArg As String In p_aArgs
+            Dim l_iEq As Integer = l_strArg.IndexOf("="c)
+            If l_strCall Is Nothing AndAlso l_strArg.StartsWith("/") AndAlso l_iEq > 0 Then
+                l_oContext(l_strArg.Substring(1, l_iEq - 1)) = l_strArg.Substring(l_iEq + 1)
+            ElseIf l_strCall Is Nothing Then
+                l_strCall = l_strArg
+            ElseIf l_iEq > 0 AndAlso System.Text.RegularExpressions.Regex.IsMatch(l_strArg.Substring(0, l_iEq), "^[A-Za-z0-9_]+$") Then
+                l_lstRequest.Add(New KeyValuePair(Of String, String)(l_strArg.Substring(0, l_iEq), l_strArg.Substring(l_iEq + 1)))
+            Else
+                l_lstPlain.Add(l_strArg)
+            End If
+        Next
+        If l_strCall Is Nothing OrElse l_strCall.LastIndexOf("."c) < 0 Then
+            Console.Error.WriteLine("usage: AdminMonitorHost [/Name=value ...] Namespace.Class.Method [argument ...] [KEY=value ...]")
+            Return 2
+        End If
+
+        Try
+            Dim l_oTarget As Object = CreateObject(l_strCall.Substring(0, l_strCall.LastIndexOf("."c)))
+            For Each l_kv In l_oContext
+                Dim l_oProp As PropertyInfo = l_oTarget.GetType().GetProperty(l_kv.Key)
+                If l_oProp IsNot Nothing Then l_oProp.SetValue(l_oTarget, Convert.ChangeType(l_kv.Value, l_oProp.PropertyType))
+            Next
+
+            Dim l_strMethod As String = l_strCall.Substring(l_strCall.LastIndexOf("."c) + 1)
+            Dim l_oMethod As MethodInfo = l_oTarget.GetType().GetMethod(l_strMethod)
+            If l_oMethod Is Nothing Then Throw New MissingMethodException(l_oTarget.GetType().Name, l_strMethod)
+
+            Dim l_aParams() As ParameterInfo = l_oMethod.GetParameters()
+            Dim l_aValues(l_aParams.Length - 1) As Object
+            Dim l_iPlain As Integer = 0
+            For i As Integer = 0 To l_aParams.Length - 1
+                Dim l_oType As Type = l_aParams(i).ParameterType
+                If l_oType.IsByRef Then l_oType = l_oType.GetElementType()
+                If l_oType.Name = "REQUESTDATA" Then
+                    ' The part's own REQUESTDATA, by its full name (the ProgId MANDATE.REQUESTDATA is on all three).
+                    Dim l_oRequest As Object = CreateObject(l_oType.FullName)
+                    For Each l_kv In l_lstRequest
+                        l_oRequest(l_kv.Key) = l_kv.Value
+                    Next
+                    l_aValues(i) = l_oRequest
+                ElseIf l_iPlain < l_lstPlain.Count Then
+                    l_aValues(i) = Convert.ChangeType(l_lstPlain(l_iPlain), l_oType)
+                    l_iPlain += 1
+                ElseIf l_aParams(i).IsOptional Then
+                    l_aValues(i) = l_aParams(i).DefaultValue
+                ElseIf l_oType.IsValueType Then
+                    l_aValues(i) = Activator.CreateInstance(l_oType)
+                End If
+            Next
+
+            Dim l_oResult As Object = l_oMethod.Invoke(l_oTarget, l_aValues)
+            If l_oResult IsNot Nothing Then Console.WriteLine(l_oResult)
+            Return 0
+        Catch l_oEx As Exception
+            Dim l_oErr As Exception = If(TypeOf l_oEx Is TargetInvocationException AndAlso l_oEx.InnerException IsNot Nothing, l_oEx.InnerException, l_oEx)
+            Console.Error.WriteLine("error: " & l_oErr.Message)
+            Return 1
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' There is no COM here: makes the class of the program whose full name is p_strName, else the
+    ''' first whose ProgId attribute is p_strName (the full name comes first, so that a name several
+    ''' classes carry as ProgId still names one class).
+    ''' </summary>
+    Function CreateObject(ByVal p_strName As String) As Object
+        Dim l_lstAssemblies As New List(Of Assembly)(AppDomain.CurrentDomain.GetAssemblies())
+        l_lstAssemblies.Add(GetType(ADMIN.BASE).Assembly)
+        l_lstAssemblies.Add(GetType(WEBMONITOR.BASE).Assembly)
+        For Each l_blnByProgId As Boolean In {False, True}
+            For Each l_oAssembly As Assembly In l_lstAssemblies
+                Dim l_aTypes() As Type
+                Try
+                    l_aTypes = l_oAssembly.GetTypes()
+                Catch l_oEx As ReflectionTypeLoadException
+                    Continue For
+                End Try
+                For Each l_oType As Type In l_aTypes
+                    Dim l_oProgId = l_oType.GetCustomAttribute(Of System.Runtime.InteropServices.ProgIdAttribute)()
+                    If If(l_blnByProgId, l_oProgId IsNot Nothing AndAlso String.Equals(l_oProgId.Value, p_strName, StringComparison.OrdinalIgnoreCase),
+                          String.Equals(l_oType.FullName, p_strName, StringComparison.OrdinalIgnoreCase)) Then
+                        Return Activator.CreateInstance(l_oType)
+                    End If
+                Next
+            Next
+        Next
+        Throw New TypeLoadException("No class has the name or ProgId " & p_strName)
+    End Function
+
+End Module
