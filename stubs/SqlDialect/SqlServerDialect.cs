@@ -39,6 +39,9 @@ namespace SqlDialect
                 ["Allow User Variables"] = true,
                 ["GUID Format"] = "None",
                 ["SSL Mode"] = "None",
+                // The server runs with NO_BACKSLASH_ESCAPES (scripts/db.sh): binary and text values
+                // are then sent without backslash escapes, else a BLOB comes back altered.
+                ["No Backslash Escapes"] = true,
             };
             return l_oOut.ConnectionString;
         }
