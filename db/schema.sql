@@ -886,6 +886,7 @@ CREATE TABLE BAM_PLAN (
   MAINTENANCENAME VARCHAR(64),
   STATEMENT VARCHAR(2000)
 );
+
 -- 008_WEBMONITOR: the display models of the monitored-file list (BASE.FormatField): a model's
 -- columns (WMFILE column names) in ORDRE, each with the code of its list column (FIELDID).
 CREATE TABLE WMDISPMODEL (
