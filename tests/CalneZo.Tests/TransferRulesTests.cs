@@ -40,7 +40,7 @@ namespace CalneZo.Tests
 
         internal static object Scalar(string sql, params object[] values)
         {
-            using (var cnx = new MySqlConnection("Server=127.0.0.1;Port=3307;Database=backend;User ID=backend;Password=backend"))
+            using (var cnx = new MySqlConnection("Server=127.0.0.1;Port=" + (Environment.GetEnvironmentVariable("DB_PORT") ?? "3307") + ";Database=backend;User ID=backend;Password=backend"))
             using (var cmd = new MySqlCommand(sql, cnx))
             {
                 cnx.Open();
