@@ -15,6 +15,11 @@ Public Class MandateJobTests
         xml = m.MDT().List("1", "20", "", "NONE", "AUCUN", " AND MDTMASTER.PAYEUR = 'D1'")
         Assert.Contains("<numelmt>1</numelmt>", xml)
         Assert.DoesNotContain("D2", xml)
+        ' A saved search (ELEMENTPAY) of the user.
+        Exec("DELETE FROM ELEMENTPAY WHERE IDFILTER = 9101", "INSERT INTO ELEMENTPAY (IDFILTER, NATURE, SELECTION) VALUES (9101, 1, 'MDTMASTER.PAYEUR in (''D2'')')")
+        xml = m.MDT().List("1", "20", "", "NONE", "AUCUN", "", 9101)
+        Assert.Contains("<numelmt>1</numelmt>", xml)
+        Assert.Contains("<payeur><![CDATA[D2]]></payeur>", xml)
     End Sub
 
     <Fact>

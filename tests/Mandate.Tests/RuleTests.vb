@@ -69,6 +69,17 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub ListsWaitForASearchWhenTheEntitySaysSo()
+        Dim m As Object = NewMandate("RVIEW")
+        NewMdt(m, NewIcs(m), "D1")
+        Exec("DELETE FROM OPTVIEWLIST WHERE VPNAME = 'RVIEW'", "INSERT INTO OPTVIEWLIST (SERVICE, LIST, DIRTYREAD, ONLYSEARCH, VPNAME) VALUES ('MANDATFR', 1, 0, 1, 'RVIEW')")
+        Dim xml As String = m.MDT().List("1", "")
+        Assert.Contains("<numelmt>0</numelmt>", xml)
+        Assert.DoesNotContain("<row>", xml)
+        Assert.Contains("<numelmt>1</numelmt>", m.MDT().List("1", "20"))
+    End Sub
+
+    <Fact>
     Public Sub AnEntityUnderAMasterMandateIsRefused()
         Dim m As Object = NewMandate("RACC")
         Exec("INSERT INTO MANDAT (IDMANDAT, IDMANDATORI, VPNAME) VALUES (1, NULL, 'RACC')")
