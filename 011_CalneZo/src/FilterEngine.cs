@@ -85,6 +85,47 @@ namespace CalneZo
             return string.Format("{0} AND {1}", ToSqlFormattedDate(start, false), ToSqlFormattedDate(end.AddSeconds(-1), false));
         }
 
+        /// <summary>
+        /// Values of a plain column: two or more values under eq/neq become an IN / NOT IN list,
+        /// eq/neq values are quoted (quotes doubled), other operators take the bare value; a field
+        /// stored as a number gives its enum names to toNumber.
+        /// </summary>
+        protected string FormatValues(FilterCondition condition, Func<string, string> toNumber = null)
+        {
+            Func<string, string> quoted = v => toNumber != null ? toNumber(v) : string.Format("'{0}'", v.Replace("'", "''"));
+            if (condition.values.Length > 1 && (condition.op == "eq" || condition.op == "neq"))
+            {
+                condition.op = condition.op == "eq" ? "in" : "notin";
+                return "(" + string.Join(",", Array.ConvertAll(condition.values, v => quoted(v))) + ")";
+            }
+            if (toNumber != null || condition.op == "eq" || condition.op == "neq")
+                return quoted(condition.values[0]);
+            return condition.values[0].Replace("'", "''");
+        }
+
+        /// <summary>A date: a named period under eq, else the literal date.</summary>
+        protected string FormatDate(FilterCondition condition)
+        {
+            if (condition.op == "eq")
+                return GetIncludedDateValue(condition);
+            try
+            {
+                return ToSqlFormattedDate(condition.values[0].ToDateTime(), false);
+            }
+            catch
+            {
+                throw new Exception(condition.field);
+            }
+        }
+
+        /// <summary>The number stored for an enum name; a name that does not parse stops the filter.</summary>
+        protected static string EnumNumber<T>(string value) where T : struct
+        {
+            if (Enum.TryParse(value, true, out T e))
+                return Convert.ToInt64(e).ToString();
+            throw new Exception(value);
+        }
+
         internal DsnType DsnType { get { return dsnType; } }
     }
 

@@ -45,6 +45,7 @@ namespace CalneZo
 
         public static IDisposable StartHost(string url)
         {
+            RequestPipelineFilter.ReadLicence();
             return WebApp.Start<Startup>(url);
         }
     }
@@ -53,9 +54,13 @@ namespace CalneZo
     {
         public void Configuration(IAppBuilder app)
         {
+            RequestPipelineFilter.UseListenerScheme(app);
             var config = new HttpConfiguration();
             config.MapHttpAttributeRoutes();
             config.Formatters.Remove(config.Formatters.XmlFormatter);
+            config.Formatters.JsonFormatter.SerializerSettings.ContractResolver = new LowerCaseContractResolver();
+            config.Filters.Add(new RequestPipelineFilter());
+            config.Filters.Add(new ActionArgumentsFilter());
             config.EnsureInitialized();
             app.UseWebApi(config);
         }

@@ -1,26 +1,5 @@
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using P5Common;
-using P5Common.Filter;
-using P5Common.Promise;
-using P5DbContext;
-using P5DbContext.Migrations;
-using P5Model.DIT;
-using P5Model.HST;
-using P5Model.PADMA;
-using P5Model.RCP;
-using P5Model.RSI;
-using P5Model.SUPE;
-using P5P.BAL.API.ExportJob;
-using CalneZo.Tagging;
-using P5SBAL.API;
-using P5SBAL.API.Utility;
-using P5SBAL.ISendJobEvent;
-using P5SPIofExport.SendJob;
-using P5SQuery.API;
-using P5SQuery.SQLProfilManager;
-using Sage.Eb.Common.Logging;
-using Sage.Eb.Common.Logging.Loggers;
 using Sage.Eb.SageID;
 using Swashbuckle.Swagger.Annotations;
 using System;
@@ -28,27 +7,11 @@ using System.Collections.Concurrent;
 using System.Collections.Generic;
 #if !NETSTANDARD2_0
 using System.ComponentModel.DataAnnotations;
-using System.Data.Entity;
 #endif
 #if !NETSTANDARD2_0
 using System.Net.Http;
 #endif
 using System.Web.Http;
-using UmapiLicence;
-using UmapiLicence.API;
-using Umapi.API.Authentication;
-using Umapi.API.Group;
-using UmapiCommon;
-using UmapiCommon.Promise;
-using UmapiLib;
-using P5ItgApp.CommandProcessor;
-using UmapiCommon.Exceptions;
-using static CalneZo.IgsController;
-using P5ItgApp.ExternalScript;
-using P5P.BAL.API.VWS.Parser;
-using P5SBAL.API.FlexTag;
-using P5P.Dal.API;
-using PersoServer2.SQLProfileManager;
 
 namespace CalneZo
 {

@@ -439,7 +439,7 @@ INNER JOIN SRVC S ON S.VXNAME=A.VXNAME
 INNER JOIN INFSFIC I ON I.VXNAME=A.VXNAME
 LEFT OUTER JOIN ENTITE E ON E.VPNAME=A.VCNAME {0}
 WHERE A.VCNAME<>'$AA$' AND A.CONTRACTMODE=0", exist);
-                if (oQuery.dir == direction.emit)
+                if (oQuery.dir == HstDirection.Send)
                 {
                     cmd.CommandText += " AND I.EMITONLY=1";
                 }

@@ -123,7 +123,7 @@ namespace CalneZo
                             // PROTOV values other than H003, H004 and H005, including an empty or
                             // NULL column, fall back to H003, so the response always carries a
                             // version.
-                            oBank.version = sVersion == "H003" ? EbicsVersion.H003 : sVersion == "H005" ? EbicsVersion.H005 : sVersion == "H004" ? EbicsVersion.H004 : EbicsVersion.H003;
+                            oBank.version = sVersion == "H003" ? EbicsVersion.v24 : sVersion == "H005" ? EbicsVersion.v30 : sVersion == "H004" ? EbicsVersion.v25 : EbicsVersion.v24;
 
                             oList.Add(oBank);
                         }

@@ -1,6 +1,5 @@
 #pragma warning disable CS1591
 
-using P5.Common;
 using System;
 using System.Collections.Generic;
 using System.Data.OleDb;
@@ -449,10 +448,10 @@ namespace CalneZo
 
                     // An empty lock type with no holder is reported as Unlock; an empty lock type
                     // that still has a holder leaves locktype at its default value.
-                    if (val == DBLockType.OW_DBLOCK_EMPTY)
+                    if (val == DBLockType.ERROR)
                     {
                         if (strHolder == "")
-                            orderLockHstSupeaResponse.locktype = (int)StatusLockType.Unlock;
+                            orderLockHstSupeaResponse.locktype = (int)LockType.UNLOCK;
                     }
                     else
                     {

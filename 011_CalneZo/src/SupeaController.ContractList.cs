@@ -1,12 +1,7 @@
 using System.Collections.Generic;
 using System.Web.Http;
-using ClassLibrary1;
-using NswagHelper;
 using System.ComponentModel.DataAnnotations;
 
-using MyControllerHelper;
-using static CalneZo.EbicsTHelper;
-using static CalneZo.SV_TFI_Helper;
 
 namespace CalneZo
 {

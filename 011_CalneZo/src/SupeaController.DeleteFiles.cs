@@ -1,15 +1,7 @@
 using System.Collections.Generic;
 using System.Web.Http;
 using System.ComponentModel.DataAnnotations;
-using NswagHelper;
-using UMAPIAssemblies;
 
-using static CalneZo.ControllerHelper;
-using MyControllerHelper;
-using static CalneZo.SV_TFI_Helper;
-using static CalneZo.Common.XML.XmlHelper;
-using static CalneZo.Common.IO.FileHelper;
-using P5RAPI;
 
 namespace CalneZo
 {

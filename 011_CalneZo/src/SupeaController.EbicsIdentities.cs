@@ -1,12 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.Web.Http;
-using ClassLibrary1;
 using System.ComponentModel.DataAnnotations;
 
-using static CalneZo.ControllerHelper;
-using MyControllerHelper;
-using static CalneZo.EbicsTHelper;
 
 
 namespace CalneZo

@@ -3,8 +3,6 @@ using System.Collections.Generic;
 using System.Web.Http;
 using System.ComponentModel.DataAnnotations;
 
-using MyControllerHelper;
-using static CalneZo.SV_DQM_Helper;
 
 namespace CalneZo
 {

@@ -2,7 +2,6 @@ using System.Collections.Generic;
 using System.ComponentModel.DataAnnotations;
 using System.Web.Http;
 
-using static CalneZo.SV_TFM_Helper;
 
 namespace CalneZo
 {

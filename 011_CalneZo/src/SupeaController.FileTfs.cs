@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Web.Http;
 using System.ComponentModel.DataAnnotations;
 
-using MyControllerHelper;
 
 namespace CalneZo
 {

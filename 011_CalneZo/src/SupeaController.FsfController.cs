@@ -3,9 +3,6 @@ using System.Collections.Generic;
 using System.Web.Http;
 using System.ComponentModel.DataAnnotations;
 
-using static CalneZo.ControllerHelper;
-using MyControllerHelper;
-using P5RAPI;
 
 namespace CalneZo
 {

@@ -3,11 +3,6 @@ using System.Collections.Generic;
 using System.Web.Http;
 using System.ComponentModel.DataAnnotations;
 
-using MyControllerHelper;
-using static CalneZo.SV_DQM_Helper;
-using ClassLibrary1.Exceptions;
-using UMAPIAssemblies;
-using P5RAPI;
 
 namespace CalneZo
 {

@@ -1,16 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.Web.Http;
-using ClassLibrary1;
-using UMAPIAssemblies;
-using static UMAPIAssemblies.HttpStatus;
 using Newtonsoft.Json;
-using P5RAPI;
 
-using static CalneZo.ControllerHelper;
-using MyControllerHelper;
-using static CalneZo.SV_TFI_Helper;
-using static CalneZo.SV_TFI_DQM_Helper;
 
 namespace CalneZo
 {

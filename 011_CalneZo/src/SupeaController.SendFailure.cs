@@ -1,14 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.Web.Http;
-using ClassLibrary1;
 using System.ComponentModel.DataAnnotations;
 
-using static CalneZo.ControllerHelper;
-using MyControllerHelper;
-using static CalneZo.ReceiveFailure;
-using UMAPIAssemblies;
-using P5RAPI;
 using System.Web.UI;
 
 namespace CalneZo

@@ -5,7 +5,6 @@ using System.Data;
 using System.Data.OleDb;
 using System.Web;
 using System.Web.Http.Controllers;
-using SageID.WS.Core;
 
 namespace CalneZo.Requests.Common
 {
