@@ -23,7 +23,7 @@ namespace Umapi.StandIn
 
         static Dictionary<string, User> Load()
         {
-            string path = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "umapi-users.xml");
+            string path = Path.Combine(Path.GetDirectoryName(typeof(UmapiUserService).Assembly.Location), "umapi-users.xml");
             var d = new Dictionary<string, User>(StringComparer.OrdinalIgnoreCase);
             if (!File.Exists(path))
                 return d;
