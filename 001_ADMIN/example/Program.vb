@@ -10,7 +10,7 @@ Imports System.Reflection
 ''' defaults); KEY=value arguments go into the REQUESTDATA handed as the method's request parameter.
 ''' Prints what the method returns.
 ''' </summary>
-Module Program
+Public Module Program
 
     Function Main(ByVal p_aArgs() As String) As Integer
         Dim l_oContext As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
