@@ -132,8 +132,11 @@ namespace CalneZo
             }
             listener.AuthenticationSchemeSelectorDelegate = request =>
             {
+                // The route is the path after a listening prefix's own path (e.g. "/srp/"): csc/v1/credentials/info
+                // is no csc/v1/info nor info.
                 string path = request.Url.AbsolutePath.TrimEnd('/');
-                return paths.Any(p => path.EndsWith("/" + p, StringComparison.OrdinalIgnoreCase))
+                var bases = listener.Prefixes.Select(x => x.Substring(x.IndexOf('/', x.IndexOf("://") + 3)).TrimEnd('/'));
+                return paths.Any(p => bases.Any(b => path.Equals(b + "/" + p, StringComparison.OrdinalIgnoreCase)))
                     ? AuthenticationSchemes.Anonymous : JsonRestDevice.ListenerScheme;
             };
         }
