@@ -67,7 +67,7 @@ namespace p5wcert
                     rd.Close();
                     foreach (var link in gone) { removed += Exec(conn, "DELETE FROM KEYVAULT WHERE LINK=?", link); Console.WriteLine(link.Substring(4).Split(';')[0] + " removed"); }
                 }
-                Console.WriteLine($"({names.Count} certificate(s) exported, {removed} removed)");
+                Console.WriteLine($"({names.Count} certificates exported, {removed} removed)");
             }
             return 0;
         }

@@ -17,7 +17,7 @@ namespace CalneZo.Tests
     /// and rows in MariaDB. Each test uses entities of its own.</summary>
     public class TransferRulesTests
     {
-        internal const string Dsn = "Provider=SQLOLEDB;Data Source=127.0.0.1,3307;Initial Catalog=backend;User ID=backend;Password=backend";
+        internal static readonly string Dsn = Db.Dsn;
         internal const string Tenant = "TESTS";
         internal static string Root => Environment.GetEnvironmentVariable("SERVERCOM_ROOT") ?? Path.Combine(Path.GetTempPath(), "servercom");
 
