@@ -103,5 +103,103 @@ namespace CalneZo.Tests
             Assert.NotNull(Scalar("SELECT LINK FROM KEYVAULT WHERE LINK LIKE ?", "PFX:" + made[0] + ";hash=%"));
             Assert.Equal("id", Refused("v1/supea/getkeyvaultupdateasyncresult", Holder + $",\"id\":\"{id}\""));
         }
+
+        static string Inbox(string entity, string service)
+        {
+            string dir = Path.Combine(Root, "default", "in", entity, service);
+            Directory.CreateDirectory(dir);
+            return dir;
+        }
+
+        static int HstOf(JToken job) => Convert.ToInt32(Scalar("SELECT HSTID FROM HST_TRF WHERE NUMREQINT=?", (string)job["id"]));
+
+        [Fact]
+        public void J04_ReceivedFilesAndAReceptionRunAgain()
+        {
+            string entity = Unique("HR"), inbox = Inbox(entity, "STMT");
+            File.WriteAllText(Path.Combine(inbox, "s1.txt"), "s1");
+            File.WriteAllText(Path.Combine(inbox, "s2.txt"), "s2");
+            string recv = $"\"entitycode\":\"{entity}\",\"servicecode\":\"STMT\",\"clientcode\":\"CLI\",\"protocol\":\"Ftp\"";
+            var first = Post("v1/supea/recvfile", recv);
+            File.WriteAllText(Path.Combine(inbox, "s3.txt"), "s3");
+            var again = Post("v1/supea/rerecvfile", Holder + $",\"jobs\":[{{{recv},\"id\":{HstOf(first)}}}]");
+
+            Assert.NotEqual((string)first["id"], (string)again[0]["id"]);
+            var files = Post("v1/commsa/getfilelist", $"\"entitycode\":\"{entity}\",\"servicecode\":\"STMT\"")["filelist"];
+            Assert.Equal(new[] { "s1.txt", "s2.txt", "s3.txt" }, files.Select(f => (string)f["filename"]));
+            Assert.Equal("Transfer 999999 not found", Refused("v1/supea/rerecvfile", Holder + $",\"jobs\":[{{{recv},\"id\":999999}}]"));
+        }
+
+        [Fact]
+        public void J05_ASentFileIsSentAgain()
+        {
+            string entity = Unique("HE");
+            string send = $"\"entitycode\":\"{entity}\",\"servicecode\":\"PAY\",\"clientcode\":\"CLI\",\"protocol\":\"Ftp\"";
+            var a = Post("v1/commsa/sendfile", send + $",\"filename\":\"a.xml\",\"filedata\":\"{Data("a")}\"");
+            var b = Post("v1/commsa/sendfile", send + $",\"filename\":\"b.xml\",\"filedata\":\"{Data("b")}\"");
+            var again = Post("v1/supea/resendfile", Holder + $",\"jobs\":[{{{send},\"id\":{HstOf(a)}}},{{{send},\"id\":{HstOf(b)}}}]");
+
+            Assert.Equal(2, again.Count());
+            Assert.Equal(new[] { "a", "a", "b", "b" }, Directory.GetFiles(Path.Combine(Out, entity, "PAY")).Select(File.ReadAllText).OrderBy(x => x));
+            Assert.Equal((string)a["id"], (string)Scalar("SELECT NUMREQREL FROM HST_TRF WHERE NUMREQINT=?", (string)again[0]["id"]));
+            Assert.Equal("Transfer 999999 not found", Refused("v1/supea/resendfile", Holder + $",\"jobs\":[{{{send},\"id\":999999}}]"));
+        }
+
+        /// <summary>An entity open to the web portal for service WEB, the ADMIN holder allowed on it.</summary>
+        static string PortalEntity(string prefix)
+        {
+            string entity = Unique(prefix);
+            Scalar("INSERT INTO ENTITE (VPNAME, NOM) VALUES (?, ?)", entity, "Portal " + entity);
+            Scalar("INSERT INTO STFMS (VPNAME, VXNAME, TYPE_PTC_STFMS, ACCESWEB, TYPESIGNE_L, SIGNE_L, CHIFFRE_L, TYPESIGNE_E, SIGNE_E, CHIFFRE_E) VALUES (?, 'WEB', 131072, 1, 0, 0, 0, 0, 0, 0)", entity);
+            Scalar("INSERT INTO UTILS (VUNAME, VPNAME, LCID, EMAIL_UTIL) VALUES ('ADMIN', ?, 1033, 'admin@bank')", entity);
+            if (Scalar("SELECT VXNAME FROM SRVC WHERE VXNAME='WEB'") == null)
+            {
+                Scalar("INSERT INTO SRVC (VXNAME, LIBELLE) VALUES ('WEB', 'Web exchange')");
+                Scalar("INSERT INTO INFSFIC (VXNAME, NB_RELECT_AUTORISE, ACCES_ECRIT_OK) VALUES ('WEB', -1, 1)");
+            }
+            return entity;
+        }
+
+        [Fact]
+        public void J06_J09_StagedFilesAreOfferedOnTheEntitysPortal()
+        {
+            string entity = PortalEntity("HP"), other = PortalEntity("HQ");
+            string holder = $"\"entitycode\":\"{entity}\",\"holdercode\":\"ADMIN\",\"fncode\":\"SUPE@\"";
+            Post("v1/supea/prepfile", $"\"entitycode\":\"{entity}\",\"servicecode\":\"WEB\",\"filename\":\"a.txt\",\"alias\":\"A\",\"filedata\":\"{Data("a")}\"");
+            Post("v1/commsa/prepfile", $"\"entitycode\":\"{entity}\",\"servicecode\":\"WEB\",\"filename\":\"b.txt\",\"filedata\":\"{Data("b")}\"");
+            Post("v1/commsa/prepfile", $"\"entitycode\":\"{other}\",\"servicecode\":\"WEB\",\"filename\":\"c.txt\",\"filedata\":\"{Data("c")}\"");
+
+            var files = Post("v1/fileea/getfilelist", holder + ",\"filter\":[]");
+            Assert.Equal(new[] { "A", "b.txt" }, files.Select(f => (string)f["aliasfic"]).OrderBy(x => x));
+            int id = (int)files[0]["id"];
+            Scalar("INSERT INTO HST_TRF (HSTID, IDFICVFS, VPNAME, VFNAME, TYPE_PTC, MODETRF, TYPE, DATETIME) VALUES (?, ?, ?, 'WEB', 131072, 1, 0, NOW())", 900000 + id, id, entity);
+            Assert.Equal(id, (int)Post("v1/fileea/getcomhst", holder + ",\"filter\":[]").Single()["fileid"]);
+            Assert.Contains("WEB", Post("v1/fileea/getsrvcontractlist", holder)["contracts"].Select(c => (string)c["code"]));
+            Assert.StartsWith("%PDF", Pdf(Post("v1/fileea/getrpt", holder + $",\"id\":{id}")));
+            int foreign = Convert.ToInt32(Scalar("SELECT ID_FIC FROM TRF_FIC WHERE VPNAMEFIC=?", other));
+            Assert.Equal(HttpStatusCode.Unauthorized, Call("v1/fileea/getrpt", holder + $",\"id\":{foreign}").StatusCode);
+        }
+
+        [Fact]
+        public void J08_FilesHeldAreListedRenamedReadAndDeleted()
+        {
+            string entity = PortalEntity("HF");
+            string filter = $",\"filter\":[{{\"field\":\"entitycode\",\"op\":\"eq\",\"values\":[\"{entity}\"]}}]";
+            Post("v1/commsa/prepfile", $"\"entitycode\":\"{entity}\",\"servicecode\":\"WEB\",\"filename\":\"a.txt\",\"filedata\":\"{Data("a")}\"");
+            Post("v1/commsa/prepfile", $"\"entitycode\":\"{entity}\",\"servicecode\":\"WEB\",\"filename\":\"b.txt\",\"filedata\":\"{Data("b")}\"");
+            var files = Post("v1/supea/getfilelist", Holder + filter);
+            Assert.Equal(2, files.Count());
+            int a = (int)files.First(f => (string)f["aliasfic"] == "a.txt")["id"], b = (int)files.First(f => (string)f["aliasfic"] == "b.txt")["id"];
+
+            Post("v1/supea/updatefilealias", Holder + $",\"files\":[{{\"id\":{a},\"alias\":\"RENAMED\"}}]");
+            Scalar("UPDATE TRF_FIC SET NBRACCACK=3 WHERE ID_FIC=?", a);
+            Post("v1/supea/reinitfileaccess", Holder + $",\"ids\":[{a}]");
+            var after = Post("v1/supea/getfilelist", Holder + filter).First(f => (int)f["id"] == a);
+            Assert.Equal(("RENAMED", 0), ((string)after["aliasfic"], (int)after["ackcount"]));
+
+            Post("v1/supea/deletesrvfile", Holder + $",\"ids\":[{b}]");
+            Assert.Equal(new[] { a }, Post("v1/supea/getfilelist", Holder + filter).Select(f => (int)f["id"]));
+            Assert.Equal(HttpStatusCode.BadRequest, Call("v1/supea/getfilelist", Holder).StatusCode);
+        }
     }
 }
