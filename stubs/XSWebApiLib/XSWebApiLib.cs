@@ -207,14 +207,20 @@ namespace XSWebApiLib
         {
             return Run(conn =>
             {
-                foreach (var pdsref in PdsRefs(xml))
+                var refs = PdsRefs(xml).ToList();
+                var rows = new List<Dictionary<string, object>>();
+                foreach (var pdsref in refs)
                 {
                     var row = CheckOrder(conn, pdsref, true);
-                    int reference = RefOf(pdsref);
                     if (Int(row["CNTR_TFI"]) != CntrPrepared)
-                        throw new Exception($"Order {reference} is not waiting for signatures");
+                        throw new Exception($"Order {RefOf(pdsref)} is not waiting for signatures");
                     if (Str(row["S1A_TFI"]) == UserName)
-                        throw new Exception($"Order {reference} is already signed by {UserName}");
+                        throw new Exception($"Order {RefOf(pdsref)} is already signed by {UserName}");
+                    rows.Add(row);
+                }
+                foreach (var row in rows)
+                {
+                    int reference = Int(row["REF_TFI"]);
                     int rank = Int(row["RAN_TFI"]) + 1;
                     var now = DateTime.Now;
                     int day = (int)(now.Date - new DateTime(1970, 1, 1)).TotalDays + 2440588, seconds = (int)now.TimeOfDay.TotalSeconds;
@@ -229,23 +235,25 @@ namespace XSWebApiLib
             });
         }
 
-        /// <summary>Hands fully signed orders over for transmission: they are archived and unlocked.</summary>
+        /// <summary>
+        /// Hands fully signed orders over for transmission: they are archived and unlocked. When one
+        /// of them is not fully signed, none is sent and all are unlocked.
+        /// </summary>
         public int SendFile(string xml)
         {
             return Run(conn =>
             {
-                foreach (var pdsref in PdsRefs(xml))
+                var refs = PdsRefs(xml).ToList();
+                var rows = refs.Select(r => CheckOrder(conn, r, true)).ToList();
+                int unsigned = rows.FindIndex(row => Int(row["CNTR_TFI"]) != CntrSigned);
+                foreach (var pdsref in refs)
                 {
-                    var row = CheckOrder(conn, pdsref, true);
-                    int reference = RefOf(pdsref);
-                    if (Int(row["CNTR_TFI"]) != CntrSigned)
-                    {
-                        Unlock(conn, reference);
-                        throw new Exception($"Order {reference} is not fully signed");
-                    }
-                    Command(conn, "UPDATE S_TFI SET CNTR_TFI=? WHERE REF_TFI=?", CntrArchived, reference).ExecuteNonQuery();
-                    Unlock(conn, reference);
+                    if (unsigned < 0)
+                        Command(conn, "UPDATE S_TFI SET CNTR_TFI=? WHERE REF_TFI=?", CntrArchived, RefOf(pdsref)).ExecuteNonQuery();
+                    Unlock(conn, RefOf(pdsref));
                 }
+                if (unsigned >= 0)
+                    throw new Exception($"Order {RefOf(refs[unsigned])} is not fully signed");
                 return 1;
             });
         }

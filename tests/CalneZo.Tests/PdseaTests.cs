@@ -232,9 +232,12 @@ namespace CalneZo.Tests
             Ok(Post("storesignaturelist", Q(new { ids = new[] { 96051 }, guids = new[] { g }, signatures = new[] { "A1" }, secprottypes = new[] { "Ebics" } })));
             // The same holder has nothing left to seal on it: the list answers no seal and unlocks.
             Assert.Equal("{}", Post("getseallist", Q(new { ids = new[] { 96051 }, guids = new[] { g } })).Content.ReadAsStringAsync().Result);
-            var send = Post("send", Q(new { ids = new[] { 96051 }, guids = new[] { g } }));
+            // Sent with a fully signed order, neither goes: the signed one stays signed, both are unlocked.
+            string gs = Order(96053, cntr: 32);
+            var send = Post("send", Q(new { ids = new[] { 96053, 96051 }, guids = new[] { gs, g } }));
             Assert.Equal(HttpStatusCode.BadRequest, send.StatusCode);
-            Assert.Contains("not fully signed", send.Content.ReadAsStringAsync().Result);
+            Assert.Contains("Order 96051 is not fully signed", send.Content.ReadAsStringAsync().Result);
+            Assert.Equal(32, Convert.ToInt32(TestDb.Scalar("SELECT CNTR_TFI FROM S_TFI WHERE REF_TFI=96053")));
             Assert.Empty(Ids("getlockedorderslist"));
             // An order locked by another holder can't be sealed.
             string g2 = Order(96052, lockedBy: Other);
