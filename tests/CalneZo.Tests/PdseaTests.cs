@@ -216,6 +216,23 @@ namespace CalneZo.Tests
         }
 
         [Fact]
+        public void UpdateRulesSignsTheOrdersThatHaveTheirSignatures()
+        {
+            Order(96061);
+            TestDb.Exec("UPDATE S_TFI SET RAN_TFI=1 WHERE REF_TFI=96061");
+            Order(96062, nbptr: 2);
+            Order(96063);
+            TestDb.Exec("UPDATE S_TFI SET FILN_TFI='/tmp/pds/lost.xml' WHERE REF_TFI=96063");
+            var result = Ok(TestDb.Post(client, "v1/supea/updaterules", Q(new { ids = new[] { 96061, 96062, 96063, 96069 } })));
+            Assert.Equal(new[] { "96061", "96062" }, result.Value<JArray>("ids").Select(i => (string)i));
+            // Paths are answered relative to the PDS workspace.
+            Assert.Equal(new[] { "Order 96063: file lost.xml not found", "Order 96069 not found" }, result.Value<JArray>("errorlist").Select(e => (string)e));
+            Assert.Equal("1", (string)result["enderrcode"]);
+            Assert.Equal(32, Convert.ToInt32(TestDb.Scalar("SELECT CNTR_TFI FROM S_TFI WHERE REF_TFI=96061")));
+            Assert.Equal(2, Convert.ToInt32(TestDb.Scalar("SELECT CNTR_TFI FROM S_TFI WHERE REF_TFI=96062")));
+        }
+
+        [Fact]
         public void HolderWithoutRightsIsForbiddenAndMissingFieldsAreRefused()
         {
             Order(96041, rejected: 1);
