@@ -27,7 +27,7 @@ namespace SERVERNTFLib
         public object Send()
         {
             if (string.IsNullOrWhiteSpace(Recipients)) throw new ArgumentException("No recipient");
-            Deliver(Recipients, Subject, Message);
+            string l_strMail = Deliver(Recipients, Subject, Message);
             if (string.IsNullOrEmpty(Dsn)) return true;
             var l_oNtf = new XmlDocument();
             var l_oRoot = (XmlElement)l_oNtf.AppendChild(l_oNtf.CreateElement("NTF"));
@@ -36,8 +36,8 @@ namespace SERVERNTFLib
             using (var l_oConn = Open())
             {
                 int l_iId = NextId(l_oConn, "HST_NTF", "IDHSTNTF");
-                Exec(l_oConn, "INSERT INTO HST_NTF (IDHSTNTF,DATENTF,ALIASNTF,VPNAME,OBJECT,NOMDOM,TYPE,TYPENTF) VALUES (?,?,?,?,?,?,0,?)",
-                    l_iId, DateTime.Now, Alias, EntityName, Subject, ComputerName, RegroupMode);
+                Exec(l_oConn, "INSERT INTO HST_NTF (IDHSTNTF,DATENTF,ALIASNTF,VPNAME,OBJECT,NOMDOM,TYPE,TYPENTF,NOMFICTRACE,PTCEXTRAINFO) VALUES (?,?,?,?,?,?,0,?,?,?)",
+                    l_iId, DateTime.Now, Alias, EntityName, Subject, ComputerName, RegroupMode, l_strMail, Encoding.UTF8.GetBytes("delivered to " + Recipients));
                 Exec(l_oConn, "INSERT INTO DATANTF (IDHSTNTF,DATANTF) VALUES (?,?)", l_iId, Encoding.UTF8.GetBytes(l_oNtf.OuterXml));
             }
             return true;
@@ -56,16 +56,18 @@ namespace SERVERNTFLib
                 string l_strTo = l_oNtf.SelectSingleNode("//NTF/TO")?.InnerText;
                 if (string.IsNullOrWhiteSpace(l_strTo)) throw new Exception("Notification " + p_iId + " has no recipient");
                 string l_strSubject = Scalar(l_oConn, "SELECT OBJECT FROM HST_NTF WHERE IDHSTNTF=?", p_iId) as string ?? "";
-                Deliver(l_strTo, l_strSubject, l_oNtf.SelectSingleNode("//NTF/BODY")?.InnerText ?? "");
+                string l_strMail = Deliver(l_strTo, l_strSubject, l_oNtf.SelectSingleNode("//NTF/BODY")?.InnerText ?? "");
                 int l_iNew = NextId(l_oConn, "HST_NTF", "IDHSTNTF");
-                Exec(l_oConn, @"INSERT INTO HST_NTF (IDHSTNTF,DATENTF,ALIASNTF,VPNAME,OBJECT,NOMDOM,TYPE,TYPENTF,NUMREQINT,NUMREQEX)
-SELECT ?,?,ALIASNTF,VPNAME,OBJECT,NOMDOM,TYPE,TYPENTF,NUMREQINT,NUMREQEX FROM HST_NTF WHERE IDHSTNTF=?", l_iNew, DateTime.Now, p_iId);
+                Exec(l_oConn, @"INSERT INTO HST_NTF (IDHSTNTF,DATENTF,ALIASNTF,VPNAME,OBJECT,NOMDOM,TYPE,TYPENTF,NUMREQINT,NUMREQEX,NOMFICTRACE,PTCEXTRAINFO)
+SELECT ?,?,ALIASNTF,VPNAME,OBJECT,NOMDOM,TYPE,TYPENTF,NUMREQINT,NUMREQEX,?,? FROM HST_NTF WHERE IDHSTNTF=?",
+                    l_iNew, DateTime.Now, l_strMail, Encoding.UTF8.GetBytes("delivered again to " + l_strTo), p_iId);
                 Exec(l_oConn, "INSERT INTO DATANTF (IDHSTNTF,DATANTF) VALUES (?,?)", l_iNew, l_aData);
             }
             return true;
         }
 
-        private void Deliver(string p_strTo, string p_strSubject, string p_strBody)
+        /// <summary>Writes the mail into the mail/ folder; returns its path.</summary>
+        private string Deliver(string p_strTo, string p_strSubject, string p_strBody)
         {
             var l_sb = new StringBuilder();
             l_sb.Append("To: ").Append(p_strTo.Replace(';', ',')).Append("\r\n");
@@ -73,7 +75,9 @@ SELECT ?,?,ALIASNTF,VPNAME,OBJECT,NOMDOM,TYPE,TYPENTF,NUMREQINT,NUMREQEX FROM HS
             l_sb.Append("Date: ").Append(DateTime.UtcNow.ToString("r")).Append("\r\n");
             l_sb.Append("MIME-Version: 1.0\r\nContent-Type: text/html; charset=utf-8\r\nContent-Transfer-Encoding: base64\r\n\r\n");
             l_sb.Append(Convert.ToBase64String(Encoding.UTF8.GetBytes(p_strBody ?? ""), Base64FormattingOptions.InsertLineBreaks)).Append("\r\n");
-            File.WriteAllText(Path.Combine(Folder("mail"), $"{DateTime.Now:yyyyMMddHHmmssfff}_{Guid.NewGuid():N}.eml"), l_sb.ToString());
+            string l_strPath = Path.Combine(Folder("mail"), $"{DateTime.Now:yyyyMMddHHmmssfff}_{Guid.NewGuid():N}.eml");
+            File.WriteAllText(l_strPath, l_sb.ToString());
+            return l_strPath;
         }
     }
 

@@ -201,5 +201,90 @@ namespace CalneZo.Tests
             Assert.Equal(new[] { a }, Post("v1/supea/getfilelist", Holder + filter).Select(f => (int)f["id"]));
             Assert.Equal(HttpStatusCode.BadRequest, Call("v1/supea/getfilelist", Holder).StatusCode);
         }
+
+        static string Eq(string field, object value) => $",\"filter\":[{{\"field\":\"{field}\",\"op\":\"eq\",\"values\":[\"{value}\"]}}]";
+
+        [Fact]
+        public void J10_TransfersAndTheirFailuresTracesAndExitsAreSupervised()
+        {
+            string entity = Unique("HT");
+            var sent = Post("v1/commsa/sendfile", $"\"entitycode\":\"{entity}\",\"servicecode\":\"PAY\",\"clientcode\":\"CLI\",\"protocol\":\"Ftp\",\"filename\":\"a.xml\",\"filedata\":\"{Data("a" + entity)}\"");
+            var empty = Post("v1/supea/recvfile", $"\"entitycode\":\"{entity}\",\"servicecode\":\"STMT\",\"clientcode\":\"CLI\",\"protocol\":\"Ftp\"");
+            Scalar("INSERT INTO HST_TRF (HSTID, IDFICVFS, NUMREQINT, VPNAME, VFNAME, VCNAME, ACCES, MODETRF, TYPE, TYPE_PTC, DATETIME, PTCLIBRC) VALUES (?, 0, ?, ?, 'PAY', 'CLI', 0, 0, 2, 128, NOW(), 'refused by the bank')",
+                HstOf(sent) + 500000, "F" + entity, entity);
+
+            Assert.Equal(3, Post("v1/supea/getcomhst", Holder + Eq("entitycode", entity)).Count());
+            Assert.Equal(HstOf(empty).ToString(), (string)Post("v1/supea/getreceivefailures", Holder + Eq("entitycode", entity)).Single()["id"]);
+            Assert.Equal((HstOf(sent) + 500000).ToString(), (string)Post("v1/supea/getsendfailures", Holder + Eq("entitycode", entity)).Single()["id"]);
+            string trace = Encoding.UTF8.GetString(Convert.FromBase64String((string)Post("v1/supea/gettracedata", Holder + $",\"hstid\":{HstOf(empty)},\"histoname\":\"transfert\"")["filedata"]));
+            Assert.Contains("No file to receive", trace);
+
+            int file = Convert.ToInt32(Scalar("SELECT IDFICVFS FROM HST_TRF WHERE NUMREQINT=?", (string)sent["id"]));
+            foreach (int order in new[] { 1, 2 })
+                Scalar("INSERT INTO HST_EXITS (ID_FIC, TYPEEXIT, ORDEREXIT, EXITNAME, NBRETRY, RCEXIT, DATE_REC, DATETIMEDEB, DATETIMEFIN) VALUES (?, 1, ?, ?, 0, 8, NOW(), NOW(), NOW())", file, order, "exit" + order);
+            Assert.Equal(2, Post("v1/supea/getexitlist", Holder + $",\"id\":{file}").Count());
+            Post("v1/supea/reexit", Holder + $",\"fileid\":{file},\"type\":\"post\",\"exits\":[1,2]");
+            Assert.Equal(2L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM HST_EXITS WHERE ID_FIC=? AND NBRETRY=1 AND RCEXIT=0", file)));
+            Assert.Equal($"Order 9 : No exit 9 for file {file}", Refused("v1/supea/reexit", Holder + $",\"fileid\":{file},\"type\":\"post\",\"exits\":[9]"));
+            Assert.Equal("nodata", Refused("v1/supea/gettracedata", Holder + ",\"hstid\":-5,\"histoname\":\"transfert\""));
+        }
+
+        static string Between(int id) => $",\"filter\":[{{\"field\":\"id\",\"op\":\"gte\",\"values\":[\"{id}\"]}},{{\"field\":\"id\",\"op\":\"lte\",\"values\":[\"{id + 1}\"]}}]";
+
+        [Fact]
+        public void J12_NotificationTransactionAndAuditLogsAreReadResentAndPurged()
+        {
+            int ntf = 700000 + (int)(DateTime.Now.Ticks % 100000);
+            string mail = Path.Combine(Root, "default", "mail");
+            Scalar("INSERT INTO HST_NTF (IDHSTNTF, DATENTF, TYPE, VPNAME, ALIASNTF, OBJECT, TYPENTF, PTCEXTRAINFO) VALUES (?, NOW(), 0, '$AA$', 'MAIL', 'Statement ready', 1, ''), (?, NOW(), 0, '$AA$', 'MAIL', 'Second', 1, '')", ntf, ntf + 1);
+            Scalar("INSERT INTO DATANTF (IDHSTNTF, DATANTF) VALUES (?, ?)", ntf, Encoding.UTF8.GetBytes("<NTF><TO>ops@bank</TO><BODY>Your statement is ready</BODY></NTF>"));
+            Assert.Equal(2, Post("v1/supea/getntfhst", Holder + Between(ntf)).Count());
+            Assert.Equal("Your statement is ready", (string)Post("v1/supea/getntfhstdetail", Holder + $",\"id\":{ntf}")["body"]);
+            int mails = Directory.Exists(mail) ? Directory.GetFiles(mail).Length : 0, last = Convert.ToInt32(Scalar("SELECT MAX(IDHSTNTF) FROM HST_NTF"));
+            Post("v1/supea/resendntf", Holder + $",\"id\":{ntf}");
+            Assert.Equal(mails + 1, Directory.GetFiles(mail).Length);
+            Assert.Equal("Statement ready", Scalar("SELECT OBJECT FROM HST_NTF WHERE IDHSTNTF>?", last));
+            Assert.Equal($"Notification {ntf + 1} not found", Refused("v1/supea/resendntf", Holder + $",\"id\":{ntf + 1}"));
+            Post("v1/supea/purgentfhisto", Holder + $",\"ids\":[{ntf},{ntf + 1}]");
+            Assert.Null(Scalar("SELECT IDHSTNTF FROM HST_NTF WHERE IDHSTNTF IN (?, ?)", ntf, ntf + 1));
+
+            Scalar("INSERT INTO HST_TRS (HSTTRSID, DATETIME, TYPE, TYPE_PTC, VPNAME, VUNAME, VTNAME) VALUES (?, NOW(), 0, 0, 'ENT1', 'ADMIN', 'LOGIN'), (?, NOW(), 2, 0, 'ENT1', 'ADMIN', 'SIGN')", ntf, ntf + 1);
+            Assert.Equal(2, Post("v1/supea/gettranshst", Holder + Between(ntf)).Count());
+            Post("v1/supea/purgetrnhisto", Holder + $",\"ids\":[{ntf}]");
+            Assert.Equal(ntf + 1, Convert.ToInt32(Scalar("SELECT HSTTRSID FROM HST_TRS WHERE HSTTRSID IN (?, ?)", ntf, ntf + 1)));
+
+            Scalar("INSERT INTO EVENT (AUDITID, DATETIME_EVT, TYPE_EVT, NOMDOM, NOMMODULE, NOMUTILISATEUR, LIBELLE1) VALUES (?, NOW(), 0, 'DOM', 'P5COM', 'admin', 'sent'), (?, NOW(), 2, 'DOM', 'P5COM', 'admin', 'failed')", ntf, ntf + 1);
+            Assert.Equal(2, Post("v1/supea/getauditlog", Holder + Between(ntf)).Count());
+            Post("v1/supea/purgeeventlog", Holder + $",\"ids\":[{ntf},{ntf + 1}]");
+            Assert.Null(Scalar("SELECT AUDITID FROM EVENT WHERE AUDITID IN (?, ?)", ntf, ntf + 1));
+        }
+
+        [Fact]
+        public void J17_AnEbicsIdentityIsRenewedInitialisedPrintedAndRevoked()
+        {
+            string bank = Unique("HK"), user = "U" + bank;
+            Scalar("INSERT INTO ENTITE (VPNAME, NOM) VALUES (?, 'Bank')", bank);
+            Scalar("INSERT INTO EBICSUSERS_DEM (VPNAME, ALIAS, USERID, HOSTID, PARTNERID, STATE) VALUES (?, 'ID1', ?, 'HOST1', 'PART1', 0), (?, 'ID1', ?, 'HOST1', 'PART1', 0)", bank, user, bank, user + "B");
+            Scalar("INSERT INTO EBICSMD (VPNAME, ALIAS, VXNAME, VCNAME, OPPOSITION_SERVICE) VALUES (?, 'ID1', 'EBX', 'CLI', 0)", bank);
+            if (Scalar("SELECT VXNAME FROM SRVC WHERE VXNAME='EBX'") == null) Scalar("INSERT INTO SRVC (VXNAME, LIBELLE) VALUES ('EBX', 'EBICS')");
+            string ids = $"\"bankcode\":\"{bank}\",\"servicecode\":\"EBX\",\"clientcode\":\"CLI\",\"identitycode\":\"ID1\"";
+            string keys = $"\"entitycode\":\"{bank}\",\"servicecode\":\"EBX\",\"clientcode\":\"CLI\",\"identitycode\":\"ID1\",\"userid\":\"{user}\"";
+
+            Post("v1/supea/renewebicstid", Holder + "," + ids + $",\"userid\":\"{user}\"");
+            Post("v1/commea/ebicsinitialisationkeys", keys);
+            var list = Post("v1/supea/getebicstidlist", Holder + Eq("userid", user))["ids"];
+            var id = list.Single();
+            Assert.Equal("Ready", (string)id["state"]);
+            string sig = (string)id["sig"]["name"];
+            Assert.StartsWith("SIG_" + user, sig);
+            Assert.Equal(2, Post("v1/supea/getebicstidlist", Holder + Eq("hostid", "HOST1"))["ids"].Count(i => ((string)i["userid"]).StartsWith(user)));
+
+            var letter = Post("v1/commea/ebicseditionkeys", $"\"entitycode\":\"{bank}\",\"servicecode\":\"EBX\",\"clientcode\":\"CLI\",\"hostid\":\"HOST1\",\"partnerid\":\"PART1\",\"userid\":\"{user}\","
+                + $"\"signaturecertificate\":\"{sig}\",\"authenticationcertificate\":\"{id["aut"]["name"]}\",\"ciphercertificate\":\"{id["enc"]["name"]}\"");
+            Assert.Contains(sig, Pdf(letter));
+            Post("v1/commea/ebicsrevokationkeys", keys);
+            Assert.Equal(4, Convert.ToInt32(Scalar("SELECT STATE FROM EBICSUSERS_DEM WHERE USERID=?", user)));
+            Assert.StartsWith("Unknown EBICS subscriber", Refused("v1/supea/renewebicstid", Holder + "," + ids + ",\"userid\":\"NOBODY\""));
+        }
     }
 }
