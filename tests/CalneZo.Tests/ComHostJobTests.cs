@@ -286,5 +286,22 @@ namespace CalneZo.Tests
             Assert.Equal(4, Convert.ToInt32(Scalar("SELECT STATE FROM EBICSUSERS_DEM WHERE USERID=?", user)));
             Assert.StartsWith("Unknown EBICS subscriber", Refused("v1/supea/renewebicstid", Holder + "," + ids + ",\"userid\":\"NOBODY\""));
         }
+
+        [Fact]
+        public void ServerActionsOfSupervisionAreRefusedToAHolderWithoutTheFunction()
+        {
+            string entity = Unique("HN"), job = $"\"entitycode\":\"{entity}\",\"servicecode\":\"PAY\",\"clientcode\":\"CLI\",\"protocol\":\"Ftp\"";
+            var sent = Post("v1/commsa/sendfile", job + $",\"filename\":\"a.xml\",\"filedata\":\"{Data("a" + entity)}\"");
+            string stranger = "\"entitycode\":\"$AA$\",\"holdercode\":\"ADMIN\",\"fncode\":\"NOPE@\"";
+            foreach (var (route, body) in new[]
+            {
+                ("v1/supea/resendfile", $",\"jobs\":[{{{job},\"id\":{HstOf(sent)}}}]"),
+                ("v1/supea/rerecvfile", $",\"jobs\":[{{{job},\"id\":{HstOf(sent)}}}]"),
+                ("v1/supea/resendntf", ",\"id\":1"),
+                ("v1/supea/renewebicstid", $",\"bankcode\":\"{entity}\",\"servicecode\":\"EBX\",\"clientcode\":\"CLI\",\"identitycode\":\"ID1\",\"userid\":\"U1\""),
+            })
+                Assert.True(Call(route, stranger + body).StatusCode == HttpStatusCode.Forbidden, route);
+            Assert.Single(Directory.GetFiles(Path.Combine(Out, entity, "PAY")));
+        }
     }
 }
