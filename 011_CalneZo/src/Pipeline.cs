@@ -192,7 +192,8 @@ namespace CalneZo
             args["Tenant"] = tenant;
             SetIfAny(args, "UserName", user);
             SetIfAny(args, "ConnectionString", MyConfig.AppSettings(tenant, "Dsn"));
-            SetIfAny(args, "ComComputerName", MyConfig.AppSettings(tenant, "ComComputerName"));
+            // No machine name: the transfer server of this machine.
+            args["ComComputerName"] = MyConfig.AppSettings(tenant, "ComComputerName") ?? "";
             SetIfAny(args, "CodeID", UmapiUserService.GetCode(user));
             IEnumerable<string> csrf;
             if (actionContext.Request.Headers.TryGetValues("X-CSRF-Token", out csrf))
