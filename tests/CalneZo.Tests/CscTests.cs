@@ -82,6 +82,8 @@ namespace CalneZo.Tests
         public void Dispose()
         {
             TestDb.Exec("DELETE FROM S_CERT WHERE ALI_PTR=?", Holder);
+            TestDb.Exec("DELETE FROM S_PTR_PWD WHERE ALI_PTR=?", Holder);
+            TestDb.Exec("DELETE FROM IUT WHERE VUNAME=?", Holder);
         }
 
         HttpResponseMessage Post(string route, object body) => TestDb.Post(client, "csc/v1/" + route, body, Logon, "signer-pwd");
