@@ -73,7 +73,7 @@ namespace CalneZo.Tests
         [Fact]
         public void J22_FilesPutIntoTheSignatureWorkflowAreFollowed()
         {
-            string entity = Unique("HW"), bic = "W" + entity.Substring(2) + "FRPPX";
+            string entity = Unique("HW"), bic = "W" + entity.Substring(2) + "FRPP";
             Scalar("INSERT INTO SIGN_ENT (VPNAME, IDBIC) VALUES (?, ?)", entity, bic);
             var a = Post("v1/pdssa/addfile", $"\"entitycode\":\"{entity}\",\"servicecode\":\"PAY\",\"clientcode\":\"CLI\",\"protocol\":\"Ftp\",\"useinternalworkflow\":true,\"filename\":\"a.xml\",\"filedata\":\"{Data("pay a")}\"");
             var b = Post("v1/pdssa/addfilebybic", $"\"biccode\":\"{bic}\",\"servicecode\":\"PAY\",\"clientcode\":\"CLI\",\"protocol\":\"Ftp\",\"filename\":\"b.xml\",\"filedata\":\"{Data("pay b")}\"");

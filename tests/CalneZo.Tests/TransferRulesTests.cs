@@ -50,7 +50,7 @@ namespace CalneZo.Tests
             }
         }
 
-        internal static string Unique(string prefix) => prefix + (DateTime.Now.Ticks % 100000).ToString("D5");
+        internal static string Unique(string prefix) => prefix + Guid.NewGuid().ToString("N").Substring(0, 6).ToUpperInvariant();
 
         static byte[] Gzip(byte[] data)
         {
