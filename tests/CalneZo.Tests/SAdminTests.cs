@@ -47,6 +47,7 @@ namespace CalneZo.Tests
             controller.ActionContext.ActionArguments["ConnectionString"] = Dsn;
             controller.ActionContext.ActionArguments["CodeID"] = user;
             controller.ActionContext.ActionArguments["UserName"] = user;
+            controller.ActionContext.ActionArguments["ComComputerName"] = "localhost";
             return controller;
         }
 

@@ -85,6 +85,24 @@ namespace CalneZo.Tests
         }
 
         [Fact]
+        public void J03_J07_SendAFileToTheBankOfTheBicThenFollowItsJob()
+        {
+            var comm = Db.Behind(new SfbcommController());
+            var sent = Assert.IsType<NegotiatedContentResult<SfbcommController.SendCommResponse>>(comm.Sendex(new SfbcommController.SendCommQuery
+            {
+                octaveid = Bank, socid = Socid, service = "VIRSEPA", bic = "SFBKFRPP", protocol = SfbcommController.SendCommQuery.SFBProtocol.Ebics,
+                reference = "REF1", filename = "sepa.xml", filedata = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("<Document/>"))
+            }));
+            Assert.Equal(HttpStatusCode.Created, sent.StatusCode);
+            Assert.Equal(Client, Db.Scalar("SELECT VCNAMEFIC FROM TRF_FIC WHERE VPNAMEFIC=@a AND VXNAMEFIC='VIRSEPA' AND NOMFICORG='sepa.xml'", Bank));
+            var status = Db.Ok<SfbcommController.JobStatusResponse>(comm.getjobstatus(new SfbcommController.JobID { id = sent.Content.id }));
+            Assert.Equal(SfbcommController.Jobstatus.Terminated, status.state);
+            Assert.Equal(100, status.percent);
+            Assert.Equal("unknown socid " + Guid.Empty, Db.Refused(comm.Sendex(new SfbcommController.SendCommQuery
+            { octaveid = Bank, socid = Guid.Empty.ToString(), service = "VIRSEPA", bic = "SFBKFRPP", filename = "x", filedata = "eA==" })));
+        }
+
+        [Fact]
         public void J29_CreateAHoldingOnceThenItExists()
         {
             var prov = Db.Behind(new SfbprovController());

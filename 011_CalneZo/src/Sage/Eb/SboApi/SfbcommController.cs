@@ -417,7 +417,7 @@ namespace Sage.Eb.SboApi
             {
                 // retour status envoi
 
-                string t_sJobStatus = o.GetJobStatus(IdJob: oQuery.id);
+                string t_sJobStatus = o.GetJobStatus(RequestID: oQuery.id);
                 XmlDocument doc = new XmlDocument();
                 doc.XmlResolver = null;
                 doc.LoadXml(t_sJobStatus);
@@ -431,7 +431,7 @@ namespace Sage.Eb.SboApi
                         // c'est un job de preparation de jobs
                         // on trouve le status du job de transmission
                         string idjob2 = node[0]["idcomm"].InnerText;
-                        string r2 = o.GetJobStatus(IdJob: idjob2);
+                        string r2 = o.GetJobStatus(RequestID: idjob2);
                         doc.LoadXml(r2);
                         var node2 = doc.SelectNodes("//jobstatus");
                         if (node2.Count == 1)
@@ -535,7 +535,7 @@ namespace Sage.Eb.SboApi
             try
             {
                 // retour status liste
-                string t_sJobStatus = o.GetPDSListStatus(IdJob: oQuery.id);
+                string t_sJobStatus = o.GetPDSListStatus(RequestID: oQuery.id);
                 var xmldoc = new XmlDocument { XmlResolver = null };
                 xmldoc.LoadXml(t_sJobStatus);
                 foreach (XmlNode node in xmldoc.SelectNodes("//jobliststatus/item"))
@@ -551,7 +551,7 @@ namespace Sage.Eb.SboApi
             {
                 JobStatusList item = new JobStatusList();
                 item.state = Jobstatus.UnDeterminated;
-                string t_sJobStatus = o.GetJobStatus(IdJob: oQuery.id);
+                string t_sJobStatus = o.GetJobStatus(RequestID: oQuery.id);
                 XmlDocument doc = new XmlDocument { XmlResolver = null };
                 doc.LoadXml(t_sJobStatus);
                 var node = doc.SelectNodes("//jobstatus");
@@ -627,7 +627,7 @@ namespace Sage.Eb.SboApi
             try
             {
                 // delete du batch si c'est possible
-                string t_sJobStatus = o.GetJobStatus(IdJob: oQuery.id);
+                string t_sJobStatus = o.GetJobStatus(RequestID: oQuery.id);
                 XmlDocument doc = new XmlDocument { XmlResolver = null };
                 doc.LoadXml(t_sJobStatus);
                 var node = doc.SelectNodes("//jobstatus");
@@ -775,7 +775,7 @@ namespace Sage.Eb.SboApi
             try
             {
                 // solde du job
-                string t_sJobStatus = o.GetJobStatus(IdJob: oQuery.id);
+                string t_sJobStatus = o.GetJobStatus(RequestID: oQuery.id);
                 XmlDocument doc = new XmlDocument { XmlResolver = null };
                 doc.LoadXml(t_sJobStatus);
                 var node = doc.SelectNodes("//jobstatus");

@@ -39,6 +39,34 @@ namespace Sage.Eb.SboApi
             }
         }
 
+        /// <summary>Sends the file (a path on this server) of the client company socid to the bank of
+        /// the BIC on the service, through the transfer server; id is then the job's request id.</summary>
+        public void SendComm(string ComputerName, string FileName, SfbcommController.SendCommQuery oQuery)
+        {
+            string client;
+            using (OleDbConnection oConnection = Open())
+            using (OleDbCommand oCommand = new OleDbCommand("SELECT VPNAME FROM SIGN_ENT WHERE TYPE_AUTRE_IDENT=11 AND ID_ENTREPRISE_OTHE=?", oConnection))
+            {
+                oCommand.Parameters.Add("?", OleDbType.VarWChar, 50).Value = Regex.Replace(oQuery.socid ?? "", @"[\{\-\}]", "");
+                client = (oCommand.ExecuteScalar() as string)?.Trim() ?? throw new Exception("unknown socid " + oQuery.socid);
+            }
+            SERVERCOMLib.File oFile = new SERVERCOMLib.File
+            {
+                Dsn = MyConfig.AppSettings(tenant, "Dsn"),
+                ServerName = tenant,
+                ComputerName = ComputerName ?? "",
+                BicCode = oQuery.bic,
+                ServiceName = oQuery.service,
+                ClientName = client,
+                Protocol = (int)oQuery.protocol,
+                Reference = oQuery.reference ?? "",
+                LogicalFileName = oQuery.filename ?? "",
+                FileName = FileName
+            };
+            oFile.Send();
+            id = oFile.RequestID;
+        }
+
         /// <summary>The unread files of the store: &lt;filelist&gt;&lt;item&gt;&lt;id/&gt;&lt;physfilename/&gt;&lt;bic/&gt;&lt;/item&gt;…</summary>
         public string getStoreList(SfbstoreController.ListStoreQuery oQuery)
         {
