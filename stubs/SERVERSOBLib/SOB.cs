@@ -174,6 +174,8 @@ namespace SERVERSOBLib
                 if (!Exists(conn, "SELECT 1 FROM PRF WHERE IDPRF=? AND (VPNAME=? OR VPNAME='$AA$')", int.Parse(idprf), entitycode))
                     throw new Exception("profil not exist");
                 string code = AddUser(conn, entitycode, lastname, firstname, email, int.Parse(lcid));
+                // The user signs in with his mail (his code without one).
+                Execute(conn, "INSERT INTO IUT(VUNAME,ID_UTIL) VALUES (?,?)", code, string.IsNullOrEmpty(email) ? code : email);
                 Execute(conn, "INSERT INTO PRU(VUNAME,IDPRF,ACTIF) VALUES (?,?,1)", code, int.Parse(idprf));
                 return code;
             }
@@ -261,7 +263,6 @@ namespace SERVERSOBLib
             string code = NewCode(conn, "SELECT 1 FROM UTILS WHERE VUNAME=?", lastname);
             Execute(conn, "INSERT INTO UTILS(VUNAME,VPNAME,NOM_UTIL,PRENOM_UTIL,EMAIL_UTIL,LCID) VALUES (?,?,?,?,?,?)",
                 code, entitycode, lastname, firstname, email, lcid);
-            Execute(conn, "INSERT INTO IUT(VUNAME,ID_UTIL) VALUES (?,?)", code, string.IsNullOrEmpty(email) ? code : email);
             return code;
         }
 

@@ -2,15 +2,21 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.IO.Compression;
+using System.Linq;
+using System.Net;
 using System.Text;
 using Xunit;
 
 namespace CalneZo.Tests
 {
     /// <summary>J30: business activity monitoring through v1/bam on the reporting server stand-in,
-    /// the async routes through the p5bam.exe stand-in program, started behind the pipeline.</summary>
+    /// the async routes through the p5bam.exe stand-in program, over HTTP as an administrator.</summary>
+    [Collection("host")]
     public class BamTests
     {
+        readonly HostFixture host;
+        public BamTests(HostFixture host) { this.host = host; Db.UseAsDsn(); }
+
         static BamTests()
         {
             Db.Exec("INSERT INTO ENTITE(VPNAME,NOM,TYPE_PARTENAIRE) VALUES ('BAMT0001','Alpha',4),('BAMT0002','Beta',4),('BAMP0001','Purge me',4)");
@@ -34,30 +40,28 @@ namespace CalneZo.Tests
         [Fact]
         public void J30_ListsExportsAndBackgroundExports()
         {
-            var models = Db.Ok<List<BamController.ModelListResponse>>(Bam().getmodellist(new BamController.ModelListBamStandardQuery()));
-            var model = Assert.Single(models, m => m.name == "Activite");
-            Assert.Equal(new[] { "Liste", "Nombre" }, model.analytic[0].widget.ConvertAll(w => w.name).ToArray());
+            var model = Assert.Single(Http.Post(host, "v1/bam/getmodellist", new { }), m => (string)m["name"] == "Activite");
+            Assert.Equal(new[] { "Liste", "Nombre" }, model["analytic"][0]["widget"].Select(w => (string)w["name"]).ToArray());
 
-            var csv = Db.Ok<BamController.StartModelBamResponse>(Bam().startmodel(new BamController.StartModelBamStandardQuery { modelname = "Activite", format = BamController.AnalyticExportationFormat.Csv }));
-            Assert.Contains("VPNAME;NOM\r\nBAMT0001;Alpha\r\nBAMT0002;Beta", Text(csv.filedata));
+            var csv = Http.Post(host, "v1/bam/startmodel", new { modelname = "Activite", format = "Csv" });
+            Assert.Contains("VPNAME;NOM\r\nBAMT0001;Alpha\r\nBAMT0002;Beta", Text((string)csv["filedata"]));
 
-            var json = Db.Ok<BamController.StartAnalyticBamResponse>(Bam().startanalytic(new BamController.StartAnalyticBamStandardQuery
-            { analyticname = "Entites", widgetname = "Nombre", format = BamController.AnalyticExportationFormat.Json, filedatacompression = MyCompression.CompressionType.Gzip }));
-            Assert.Equal("{\"Entites/Nombre\":[{\"N\":\"2\"}]}", Text(json.filedata, MyCompression.CompressionType.Gzip));
+            var json = Http.Post(host, "v1/bam/startanalytic", new { analyticname = "Entites", widgetname = "Nombre", format = "Json", filedatacompression = "Gzip" });
+            Assert.Equal("{\"Entites/Nombre\":[{\"N\":\"2\"}]}", Text((string)json["filedata"], MyCompression.CompressionType.Gzip));
 
-            var id = Db.Ok<BamController.StartModelAsyncBamResponse>(Bam().startmodelasync(new BamController.StartModelBamStandardQuery { modelname = "Activite", format = BamController.AnalyticExportationFormat.Txt })).id;
-            // The result waits for the program to end.
-            var done = Db.Ok<BamController.GetAsyncResultBamResponse>(Bam().getasyncresult(new BamController.GetAsyncResultBamStandardQuery { id = id }));
-            Assert.True(done.terminatedstate);
-            Assert.Contains("VPNAME\tNOM", Text(done.filedata));
-            // Each id gives its data once.
-            Assert.Equal("oQuery.id invalid", Db.Refused(Bam().getasyncresult(new BamController.GetAsyncResultBamStandardQuery { id = id })));
+            // The background export runs p5bam.exe; its result waits for the program to end, once.
+            string id = (string)Http.Post(host, "v1/bam/startmodelasync", new { modelname = "Activite", format = "Text" })["id"];
+            var done = Http.Post(host, "v1/bam/getasyncresult", new { id });
+            Assert.True((bool)done["terminatedstate"]);
+            Assert.Contains("VPNAME\tNOM", Text((string)done["filedata"]));
+            Assert.Equal("oQuery.id invalid", (string)Http.Post(host, "v1/bam/getasyncresult", new { id }, HttpStatusCode.BadRequest)["message"]);
 
-            var plans = Db.Ok<List<BamController.PlanListResponse>>(Bam().getplanlist(new BamController.PlanListBamStandardQuery()));
-            Assert.Equal("Purge", Assert.Single(plans, p => p.name == "Nuit").maintenance[0].name);
-            var plan = Db.Ok<BamController.StartPlanBamResponse>(Bam().startplan(new BamController.StartPlanBamStandardQuery { planname = "Nuit", format = BamController.AnalyticExportationFormat.Xml }));
-            Assert.Contains("<col name=\"rows\">1</col>", Text(plan.filedata));
+            Assert.Equal("Purge", (string)Assert.Single(Http.Post(host, "v1/bam/getplanlist", new { }), p => (string)p["name"] == "Nuit")["maintenance"][0]["name"]);
+            var plan = Http.Post(host, "v1/bam/startplan", new { planname = "Nuit", format = "Xml" });
+            Assert.Contains("<col name=\"rows\">1</col>", Text((string)plan["filedata"]));
             Assert.Null(Db.Scalar("SELECT NOM FROM ENTITE WHERE VPNAME='BAMP0001'"));
+            string id2 = (string)Http.Post(host, "v1/bam/startplanasync", new { planname = "Nuit", format = "Csv" })["id"];
+            Assert.Contains("Purge;0", Text((string)Http.Post(host, "v1/bam/getasyncresult", new { id = id2 })["filedata"]));
         }
 
         [Fact]

@@ -1,10 +1,16 @@
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Net;
+using System.Net.Http;
+using System.Net.Http.Headers;
+using System.Text;
 using System.Web.Http;
 using System.Web.Http.Controllers;
 using System.Web.Http.Results;
 using MySqlConnector;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
 using Xunit;
 
 namespace CalneZo.Tests
@@ -60,16 +66,45 @@ namespace CalneZo.Tests
         public static string Refused(IHttpActionResult r) { return Assert.IsType<BadRequestErrorMessageResult>(r).Message; }
     }
 
-    /// <summary>J23-J26: provisioning through v1/admin on the provisioning server stand-in, started
-    /// behind the pipeline (tenant and connection set as it sets them).</summary>
+    /// <summary>Calls to the service the host fixture runs, signed in as a user of the UMAPI stand-in.</summary>
+    static class Http
+    {
+        public static HttpResponseMessage Send(HostFixture host, string path, object body, string user = "admin", bool redirect = true)
+        {
+            var req = new HttpRequestMessage(HttpMethod.Post, path) { Content = new StringContent(JsonConvert.SerializeObject(body), Encoding.UTF8, "application/json") };
+            req.Headers.Authorization = new AuthenticationHeaderValue("Basic", System.Convert.ToBase64String(Encoding.ASCII.GetBytes(user + ":" + user)));
+            if (redirect)
+                return host.Client.SendAsync(req).Result;
+            using (var client = new HttpClient(new HttpClientHandler { AllowAutoRedirect = false }) { BaseAddress = host.Client.BaseAddress })
+                return client.SendAsync(req).Result;
+        }
+
+        /// <summary>The JSON answer of a call that must give the status expected.</summary>
+        public static JToken Post(HostFixture host, string path, object body, HttpStatusCode expected = HttpStatusCode.OK)
+        {
+            var resp = Send(host, path, body);
+            string text = resp.Content.ReadAsStringAsync().Result;
+            Assert.True(resp.StatusCode == expected, path + ": " + resp.StatusCode + " " + text);
+            return text.Length == 0 ? null : JToken.Parse(text);
+        }
+    }
+
+    /// <summary>J23-J26: provisioning through v1/admin on the provisioning server stand-in, over HTTP
+    /// as an administrator; the rules behind the pipeline (tenant and connection set as it sets them).</summary>
+    [Collection("host")]
     public class SAdminTests
     {
+        readonly HostFixture host;
+        public SAdminTests(HostFixture host) { this.host = host; Db.UseAsDsn(); }
+
         static SAdminController Admin() { return Db.Behind(new SAdminController()); }
 
         static string Holding(string name)
         {
             return Db.Ok<SAdminController.ProvResponse>(Admin().ProvHolding(new SAdminController.ProvHoldingQuery { holdingname = name, town = "Lyon", isocountrycode = "FR" })).entitycode;
         }
+
+        string Code(string path, object body, string field = "entitycode") { return (string)Http.Post(host, "v1/admin/" + path, body)[field]; }
 
         /// <summary>An EBICS bank with its host id and a service offered to SaaS clients.</summary>
         static string EbicsBank(string code, string bic)
@@ -85,25 +120,31 @@ namespace CalneZo.Tests
         [Fact]
         public void J23_HoldingAgencyAccountEnterpriseSubsidiary()
         {
-            string holding = Holding("Banque du Rhone");
+            string holding = Code("provholding", new { holdingname = "Banque du Rhone", town = "Lyon", isocountrycode = "FR" });
             Assert.StartsWith("BANQUE", holding);
             Assert.Equal(2, System.Convert.ToInt32(Db.Scalar("SELECT TYPE_PARTENAIRE FROM ENTITE WHERE VPNAME=@a", holding)));
 
-            string agency = Db.Ok<SAdminController.CreateAgencyResponse>(Admin().CreatAgency(new SAdminController.CreateAgencyQuery
-            { bankcode = holding, agencyname = "Lyon Part-Dieu", biccode = "BDRHFRPP", otheridtype = OtherID.SIREN, otherid = "552100554", isocountrycode = "FR" })).agencycode;
+            string agency = Code("creatagency", new { bankcode = holding, agencyname = "Lyon Part-Dieu", biccode = "BDRHFRPP", otheridtype = "SIREN", otherid = "552100554", isocountrycode = "FR" }, "agencycode");
             Assert.Equal("SIREN", Db.Scalar("SELECT TYPE_AUTRE_IDENT FROM AGENCE WHERE CODEAGENCE=@a AND VPNAME=@b", agency, holding));
 
-            string enterprise = Db.Ok<SAdminController.ProvResponse>(Admin().ProvEnterprise(new SAdminController.ProvEnterpriseQuery { enterprisename = "Acme Industrie", isocountrycode = "FR" })).entitycode;
-            string subsidiary = Db.Ok<SAdminController.ProvResponse>(Admin().ProvSubsidiary(new SAdminController.ProvSubsidiaryQuery { entitycode = enterprise, subsidiaryname = "Acme Sud", isocountrycode = "FR" })).entitycode;
+            string enterprise = Code("proventerprise", new { enterprisename = "Acme Industrie", isocountrycode = "FR" });
+            string subsidiary = Code("provsubsidiary", new { entitycode = enterprise, subsidiaryname = "Acme Sud", isocountrycode = "FR" });
             Assert.Equal(enterprise, Db.Scalar("SELECT ATTACH_ENTITY FROM ENTITE WHERE VPNAME=@a", subsidiary));
 
-            Db.Ok<SAdminController.CreateAccountResponse>(Admin().CreateAccount(new SAdminController.CreateAccountQuery
-            { entitycode = subsidiary, agencycode = agency, accountname = "Courant", accountnumber = "00012345678", currencycode = "EUR", isocountrycode = "FR" }));
+            var account = new { entitycode = subsidiary, agencycode = agency, accountname = "Courant", accountnumber = "00012345678", currencycode = "EUR", isocountrycode = "FR" };
+            Http.Post(host, "v1/admin/createaccount", account);
             Assert.Equal(subsidiary, Db.Scalar("SELECT VPNAME FROM CPTE WHERE CODEAGENCE=@a AND COMPTE='00012345678'", agency));
-
             // The same account number in the same agency is not created a second time.
-            Assert.Equal("account number not created", Db.Refused(Admin().CreateAccount(new SAdminController.CreateAccountQuery
-            { entitycode = subsidiary, agencycode = agency, accountname = "Courant", accountnumber = "00012345678", currencycode = "EUR", isocountrycode = "FR" })));
+            Assert.Equal("account number not created", (string)Http.Post(host, "v1/admin/createaccount", account, HttpStatusCode.BadRequest)["message"]);
+        }
+
+        [Fact]
+        public void EmptyFieldIsRefusedBeforeTheServerIsAsked()
+        {
+            var state = Http.Post(host, "v1/admin/provholding", new { holdingname = "", isocountrycode = "FR" }, HttpStatusCode.BadRequest)["modelstate"];
+            Assert.NotNull(state["oQuery.holdingname"]);
+            Assert.Null(Db.Scalar("SELECT VPNAME FROM ENTITE WHERE NOM=''"));
+            Assert.Equal(HttpStatusCode.Unauthorized, Http.Send(host, "v1/admin/provholding", new { holdingname = "X", isocountrycode = "FR" }, "nobody").StatusCode);
         }
 
         [Fact]
@@ -120,33 +161,41 @@ namespace CalneZo.Tests
         public void J24_BankListsContractsAndSignatureRules()
         {
             string bank = EbicsBank("BKEBICS1", "EBICFRPP");
-            string client = Db.Ok<SAdminController.ProvResponse>(Admin().ProvEnterprise(new SAdminController.ProvEnterpriseQuery { enterprisename = "Client Ebics", isocountrycode = "FR" })).entitycode;
+            string client = Code("proventerprise", new { enterprisename = "Client Ebics", isocountrycode = "FR" });
 
-            var banks = Db.Ok<List<SAdminController.BankListResponse>>(Admin().BankList(new SAdminController.BankListQuery { protocol = Protocol.Ebics }));
-            Assert.Contains(banks, b => b.entitycode == bank && b.bic == "EBICFRPP" && b.isocountrycode == "FR");
-            var urls = Db.Ok<List<SAdminController.ContractBankListResponse>>(Admin().ContractBankList(new SAdminController.ContractBankListQuery { protocol = Protocol.Ebics }));
-            Assert.Contains(urls, u => u.entitycode == bank && u.servicecode == "RELEVES" && u.url == "https://ebics.bkebics1.example/ebics");
+            Assert.Contains(Http.Post(host, "v1/admin/banklist", new { protocol = "Ebics" }),
+                b => (string)b["entitycode"] == bank && (string)b["bic"] == "EBICFRPP" && (string)b["isocountrycode"] == "FR");
+            Assert.Contains(Http.Post(host, "v1/admin/contractbanklist", new { protocol = "Ebics" }),
+                u => (string)u["entitycode"] == bank && (string)u["servicecode"] == "RELEVES" && (string)u["url"] == "https://ebics.bkebics1.example/ebics");
 
-            var ebics = new SAdminController.CreatEbicsContractQuery { entitycode = client, bankcode = bank, servicecode = "RELEVES", ebicsformat = "camt.053", ebicspartnerid = "P1", ebicsuserid = "U1" };
-            Db.Ok<SAdminController.CreatEbicsContractResponse>(Admin().CreateEbicsContract(ebics));
-            Db.Ok<SAdminController.CreatFtpContractResponse>(Admin().CreateFtpContract(new SAdminController.CreatFtpContractQuery { entitycode = client, bankcode = bank, servicecode = "VIREMENT", userid = "u", password = "p", account = "a" }));
-            Db.Ok<SAdminController.CreatSftpContractResponse>(Admin().CreateSftpContract(new SAdminController.CreatSftpContractQuery { entitycode = client, bankcode = bank, servicecode = "VIREMENT", userid = "u", password = "p" }));
-            Db.Ok<SAdminController.CreatSwiftContractResponse>(Admin().CreateSwiftContract(new SAdminController.CreatSwiftContractQuery { entitycode = client, bankcode = bank, servicecode = "MT940", requestordn = "o=bank", requesttype = "pacs", fileinfo = "x" }));
+            var flags = new { internalsignature = true, realsignature = false, autotransmission = false, maxamountmode = 0, maxamount = 0 };
+            var ebics = new { entitycode = client, bankcode = bank, servicecode = "RELEVES", ebicsformat = "camt.053", ebicspartnerid = "P1", ebicsuserid = "U1", ebicstestmode = false,
+                flags.internalsignature, flags.realsignature, flags.autotransmission, flags.maxamountmode, flags.maxamount };
+            Http.Post(host, "v1/admin/createebicscontract", ebics);
+            Http.Post(host, "v1/admin/createftpcontract", new { entitycode = client, bankcode = bank, servicecode = "VIREMENT", userid = "u", password = "p", account = "a",
+                flags.internalsignature, flags.realsignature, flags.autotransmission, flags.maxamountmode, flags.maxamount });
+            Http.Post(host, "v1/admin/createsftpcontract", new { entitycode = client, bankcode = bank, servicecode = "VIREMENT", userid = "u", password = "p",
+                flags.internalsignature, flags.realsignature, flags.autotransmission, flags.maxamountmode, flags.maxamount });
+            Http.Post(host, "v1/admin/createswiftcontract", new { entitycode = client, bankcode = bank, servicecode = "MT940", requestordn = "o=bank", requesttype = "pacs", fileinfo = "x",
+                flags.internalsignature, flags.realsignature, flags.autotransmission, flags.maxamountmode, flags.maxamount });
             Assert.Equal(4L, Db.Scalar("SELECT COUNT(*) FROM WMCONTRACT WHERE VPNAME=@a AND VCNAME=@b", bank, client));
-            Assert.Equal("already exist", Db.Refused(Admin().CreateEbicsContract(ebics)));
+            Assert.Equal("already exist", (string)Http.Post(host, "v1/admin/createebicscontract", ebics, HttpStatusCode.BadRequest)["message"]);
 
-            var rules = new SAdminController.SignatureRulesQuery
+            var none = new string[0];
+            Http.Post(host, "v1/admin/signaturerules", new
             {
-                entitycode = client, bankcode = bank, servicecode = "RELEVES", protocol = Protocol.Ebics, rankinternalsig = 1, rankrealsig = 2,
-                internalvisurights = new List<string> { "*" }, realvisurights = new List<string> { "A1", "B2" }, realarchiverights = new List<string>(),
-                internalrank1rights = new List<SAdminController.rankright> { new SAdminController.rankright { usercode = "U1", amount = 500, detail = true } },
-                internalrank2rights = new List<SAdminController.rankright>(), realrank1rights = new List<SAdminController.rankright>(), realrank2rights = new List<SAdminController.rankright>()
-            };
-            Db.Ok<SAdminController.SignatureRulesResponse>(Admin().SignatureRules(rules));
+                entitycode = client, bankcode = bank, servicecode = "RELEVES", protocol = "Ebics", rankinternalsig = 1, rankrealsig = 2,
+                internalvisurights = new[] { "*" }, realvisurights = new[] { "A1", "B2" }, realarchiverights = none,
+                internalrank1rights = new[] { new { usercode = "U1", amount = 500, detail = true } }, internalrank2rights = none, realrank1rights = none, realrank2rights = none,
+                notifyinternalsig = true, joinfileinternalsig = false, notifyrealsig = false, joinfilerealsig = false, internalparaph = false, realparaph = false, autotranmission = true, detailsession = false
+            });
+            // The lists as the server takes them: * gives type 3, a list type 1 with each entry and
+            // ':', an empty one type 2; rank rights are user;amount;detail entries.
             Assert.Equal("3|", Db.Scalar("SELECT VISU_INTERNE FROM CONTRACTRULES WHERE VPNAME=@a AND VCNAME=@b", bank, client));
             Assert.Equal("1|A1:B2:", Db.Scalar("SELECT VISU_REEL FROM CONTRACTRULES WHERE VPNAME=@a AND VCNAME=@b", bank, client));
             Assert.Equal("2|", Db.Scalar("SELECT ARCHIVE_REEL FROM CONTRACTRULES WHERE VPNAME=@a AND VCNAME=@b", bank, client));
             Assert.Equal("1|U1;500;1:|0|", Db.Scalar("SELECT RANG_INTERNE FROM CONTRACTRULES WHERE VPNAME=@a AND VCNAME=@b", bank, client));
+            Assert.Equal("10000010", Db.Scalar("SELECT OPTIONS FROM CONTRACTRULES WHERE VPNAME=@a AND VCNAME=@b", bank, client));
         }
 
         [Fact]
@@ -173,30 +222,30 @@ namespace CalneZo.Tests
         {
             string entity = Holding("Banque Profils");
             Db.Exec("INSERT INTO PRF(IDPRF,PROFIL,VPNAME) VALUES (901,'Administrateur',@a)", entity);
-            var profils = Db.Ok<List<SAdminController.ProfilListResponse>>(Admin().ProfilList(new SAdminController.ProfilListQuery { entitycode = entity }));
-            Assert.Contains(profils, p => p.id == "901" && p.name == "Administrateur");
+            Assert.Contains(Http.Post(host, "v1/admin/profillist", new { entitycode = entity }), p => (string)p["id"] == "901" && (string)p["name"] == "Administrateur");
 
-            string user = Db.Ok<SAdminController.CreateUserResponse>(Admin().CreateUser(new SAdminController.CreateUserQuery
-            { entitycode = entity, lastname = "Martin", firstname = "Claire", email = "claire.martin@example.org", idprf = "901", lcid = 1036 })).usercode;
+            string user = Code("createuser", new { entitycode = entity, lastname = "Martin", firstname = "Claire", email = "claire.martin@example.org", idprf = "901", lcid = 1036 }, "usercode");
             Assert.StartsWith("MARTIN", user);
             Assert.Equal(901, System.Convert.ToInt32(Db.Scalar("SELECT IDPRF FROM PRU WHERE VUNAME=@a", user)));
             Assert.Equal("profil not exist", Db.Refused(Admin().CreateUser(new SAdminController.CreateUserQuery { entitycode = entity, lastname = "Autre", idprf = "999" })));
 
-            string signer = Db.Ok<SAdminController.ProvSignerResponse>(Admin().ProvSigner(new SAdminController.ProvSignerQuery { entitycode = entity, email = "sig@example.org" })).usercode;
+            string signer = Code("provsigner", new { entitycode = entity, email = "sig@example.org" }, "usercode");
             Assert.Equal(signer, Db.Scalar("SELECT ALI_PTR FROM S_PTR WHERE ALI_PTR=@a", signer));
 
-            // The signer signs in with his mail and may add certificates (function SIGNER@CERT).
+            // The administrator's identity holds the signer and may add its certificates (function SIGNER@CERT).
+            Db.Exec("INSERT INTO IUT(ID_UTIL,VUNAME) VALUES ('admin',@a)", signer);
             Db.Exec("INSERT INTO PRU(VUNAME,IDPRF,ACTIF) VALUES (@a,902,1)", signer);
             Db.Exec("INSERT INTO PRF_FN(IDPRF,VXNAME,FNNAME) VALUES (902,'SIGNER','CERT')");
-            var add = new Requests.Common.AddCertSigner.AddCertSignerQuery { entitycode = entity, holdercode = signer, fncode = "SIGNER@CERT", certid = "CN=Signer;hash=AB12" };
-            Assert.Equal(signer, Db.Ok<Requests.Common.AddCertSigner.Response>(Db.Behind(new SAdminController(), "sig@example.org").AddCertSigner(add)).usercode);
-            Assert.Equal("", Db.Ok<Requests.Common.AddCertSigner.Response>(Db.Behind(new SAdminController(), "sig@example.org").AddCertSigner(add)).usercode);
+            var add = new { entitycode = entity, holdercode = signer, fncode = "SIGNER@CERT", certid = "CN=Signer;hash=AB12" };
+            Assert.Equal(signer, Code("addcertsigner", add, "usercode"));
+            Assert.Equal("CN=Signer;hash=AB12", Db.Scalar("SELECT CERTNAME FROM S_CERT WHERE ALI_PTR=@a", signer));
+            Assert.Equal("", Code("addcertsigner", add, "usercode"));
 
-            Db.Ok<SAdminController.SendMailUserResponse>(Admin().SendMailUser(new SAdminController.SendMailUserQuery { usercode = user }));
+            Http.Post(host, "v1/admin/sendmailuser", new { usercode = user });
             // The notification server stand-in delivers the mail as an .eml file in the tenant's mail folder.
             string folder = Path.Combine(System.Environment.GetEnvironmentVariable("SERVERCOM_ROOT") ?? Path.Combine(Path.GetTempPath(), "servercom"), "default", "mail");
             string eml = Directory.GetFiles(folder, "*.eml").Where(f => File.ReadAllText(f).StartsWith("To: claire.martin@example.org\r\n")).OrderBy(f => f).Last();
-            string body = System.Text.Encoding.UTF8.GetString(System.Convert.FromBase64String(File.ReadAllText(eml).Split(new[] { "\r\n\r\n" }, 2, System.StringSplitOptions.None)[1]));
+            string body = Encoding.UTF8.GetString(System.Convert.FromBase64String(File.ReadAllText(eml).Split(new[] { "\r\n\r\n" }, 2, System.StringSplitOptions.None)[1]));
             Assert.Contains("Claire Martin", body);
             Assert.Contains(user, body);
         }
@@ -204,10 +253,10 @@ namespace CalneZo.Tests
         [Fact]
         public void J26_UrlOfTheLegacyPage()
         {
-            var res = Db.Ok<SAdminController.UrlWkPageAdmfonaaResponse>(Admin().geturlwkpage(new SAdminController.UrlWkPageAdmFonPdsaaQuery { type = SAdminController.wkpageadmfontype.agency }));
-            Assert.Equal("http://127.0.0.1/p5/cgi/isapi.dll/FrameMain?REDIRECT_SERVICE=AFAGENCE&FRAMEMODE=NONE", res.url);
-            var redirect = Assert.IsType<RedirectResult>(Admin().geturlwkpage(new SAdminController.UrlWkPageAdmFonPdsaaQuery { type = SAdminController.wkpageadmfontype.contract, frame = true, mode = urlcallbackmode.redirectresult }));
-            Assert.EndsWith("REDIRECT_SERVICE=AFCONTRA", redirect.Location.ToString());
+            Assert.Equal("http://127.0.0.1/p5/cgi/isapi.dll/FrameMain?REDIRECT_SERVICE=AFAGENCE&FRAMEMODE=NONE", (string)Http.Post(host, "v1/admin/geturlwkpage", new { type = "agency" })["url"]);
+            var redirect = Http.Send(host, "v1/admin/geturlwkpage", new { type = "contract", frame = true, mode = "redirectresult" }, redirect: false);
+            Assert.Equal(HttpStatusCode.Redirect, redirect.StatusCode);
+            Assert.Equal("http://127.0.0.1/p5/cgi/isapi.dll/FrameMain?REDIRECT_SERVICE=AFCONTRA", redirect.Headers.Location.ToString());
         }
     }
 }

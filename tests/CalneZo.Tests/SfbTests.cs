@@ -10,8 +10,12 @@ namespace CalneZo.Tests
 {
     /// <summary>J27-J29: the SFB controllers, [LicenceMode(SfbOnly)], started behind the licence check
     /// (the licence stand-in refuses, so over HTTP they answer the refusal).</summary>
+    [Collection("host")]
     public class SfbTests
     {
+        readonly HostFixture host;
+        public SfbTests(HostFixture host) { this.host = host; }
+
         const string Socid = "{6F9619FF-8B86-D011-B42D-00C04FC964FF}";
         const string Bank = "SFBBANK1";
         const string Client = "SFBCLI01";
@@ -42,6 +46,14 @@ namespace CalneZo.Tests
         static List<SfbstoreController.ListStoreResponse> List()
         {
             return Db.Ok<List<SfbstoreController.ListStoreResponse>>(Store().List(new SfbstoreController.ListStoreQuery { octaveid = Bank, socid = Socid, service = "RELEVE" }));
+        }
+
+        [Fact]
+        public void OverHttpTheLicenceRefuses()
+        {
+            Assert.Equal(HttpStatusCode.Forbidden, Http.Send(host, "v1/store/list", new { octaveid = Bank, socid = Socid, service = "RELEVE" }).StatusCode);
+            Assert.Equal(HttpStatusCode.Forbidden, Http.Send(host, "v1/prov/createhld", new { octaveid = "HLDHTTP", holdingname = "x" }).StatusCode);
+            Assert.Null(Db.Scalar("SELECT NOM FROM ENTITE WHERE VPNAME='HLDHTTP'"));
         }
 
         [Fact]
