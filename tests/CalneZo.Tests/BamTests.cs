@@ -54,7 +54,7 @@ namespace CalneZo.Tests
             var done = Http.Post(host, "v1/bam/getasyncresult", new { id });
             Assert.True((bool)done["terminatedstate"]);
             Assert.Contains("VPNAME\tNOM", Text((string)done["filedata"]));
-            Assert.Equal("oQuery.id invalid", (string)Http.Post(host, "v1/bam/getasyncresult", new { id }, HttpStatusCode.BadRequest)["message"]);
+            Assert.Equal("oQuery.id invalid", (string)Http.Post(host, "v1/bam/getasyncresult", new { id }, HttpStatusCode.BadRequest)["Message"]);
 
             Assert.Equal("Purge", (string)Assert.Single(Http.Post(host, "v1/bam/getplanlist", new { }), p => (string)p["name"] == "Nuit")["maintenance"][0]["name"]);
             var plan = Http.Post(host, "v1/bam/startplan", new { planname = "Nuit", format = "Xml" });

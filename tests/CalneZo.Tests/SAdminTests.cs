@@ -135,13 +135,13 @@ namespace CalneZo.Tests
             Http.Post(host, "v1/admin/createaccount", account);
             Assert.Equal(subsidiary, Db.Scalar("SELECT VPNAME FROM CPTE WHERE CODEAGENCE=@a AND COMPTE='00012345678'", agency));
             // The same account number in the same agency is not created a second time.
-            Assert.Equal("account number not created", (string)Http.Post(host, "v1/admin/createaccount", account, HttpStatusCode.BadRequest)["message"]);
+            Assert.Equal("account number not created", (string)Http.Post(host, "v1/admin/createaccount", account, HttpStatusCode.BadRequest)["Message"]);
         }
 
         [Fact]
         public void EmptyFieldIsRefusedBeforeTheServerIsAsked()
         {
-            var state = Http.Post(host, "v1/admin/provholding", new { holdingname = "", isocountrycode = "FR" }, HttpStatusCode.BadRequest)["modelstate"];
+            var state = Http.Post(host, "v1/admin/provholding", new { holdingname = "", isocountrycode = "FR" }, HttpStatusCode.BadRequest)["ModelState"];
             Assert.NotNull(state["oQuery.holdingname"]);
             Assert.Null(Db.Scalar("SELECT VPNAME FROM ENTITE WHERE NOM=''"));
             Assert.Equal(HttpStatusCode.Unauthorized, Http.Send(host, "v1/admin/provholding", new { holdingname = "X", isocountrycode = "FR" }, "nobody").StatusCode);
@@ -179,7 +179,7 @@ namespace CalneZo.Tests
             Http.Post(host, "v1/admin/createswiftcontract", new { entitycode = client, bankcode = bank, servicecode = "MT940", requestordn = "o=bank", requesttype = "pacs", fileinfo = "x",
                 flags.internalsignature, flags.realsignature, flags.autotransmission, flags.maxamountmode, flags.maxamount });
             Assert.Equal(4L, Db.Scalar("SELECT COUNT(*) FROM WMCONTRACT WHERE VPNAME=@a AND VCNAME=@b", bank, client));
-            Assert.Equal("already exist", (string)Http.Post(host, "v1/admin/createebicscontract", ebics, HttpStatusCode.BadRequest)["message"]);
+            Assert.Equal("already exist", (string)Http.Post(host, "v1/admin/createebicscontract", ebics, HttpStatusCode.BadRequest)["Message"]);
 
             var none = new string[0];
             Http.Post(host, "v1/admin/signaturerules", new
