@@ -8,11 +8,12 @@ export MONO_IOMAP=all MONO_REGISTRY_PATH="$PWD/.data/registry"
 mkdir -p .data && rm -rf .data/registry && cp -r 011_CalneZo/settings/registry .data/registry
 dotnet build Backend.slnx -nologo -v q -clp:ErrorsOnly || { echo "0 passed, 1 failed"; exit 1; }
 [ -x scripts/db.sh ] && { scripts/db.sh start || { echo "0 passed, 1 failed"; exit 1; }; }
-[ -x scripts/db.sh ] && { scripts/db.sh reset || { echo "0 passed, 1 failed"; exit 1; }; }
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 netrunner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net6.0/xunit.console.dll)
 passed=0; failed=0
 for dll in $(ls tests/*/bin/Debug/net48/*.Tests.dll tests/*/bin/Debug/net10.0/*.Tests.dll 2>/dev/null); do
+  # Each test assembly starts on a fresh database, so one part's rows don't meet another's.
+  scripts/db.sh reset >/dev/null || { failed=$((failed+1)); continue; }
   case "$dll" in  # net10.0 (006, PowerShell 7) runs with dotnet, the rest under Mono
     */net10.0/*) out=$(cd "$(dirname "$dll")" && DOTNET_ROLL_FORWARD=Major dotnet "$netrunner" "$(basename "$dll")" -parallel none -nocolor 2>&1) ;;
     *) out=$(cd "$(dirname "$dll")" && mono "$runner" "$(basename "$dll")" -noappdomain -parallel none 2>&1) ;;
