@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.Diagnostics.Tracing;
 using System.IO;
 using System.Linq;
@@ -45,47 +46,59 @@ namespace CalneZo
         }
     }
 
+    /// <summary>
+    /// The service's events. Besides the EventSource (which Mono does not dispatch), each event is
+    /// written as one line to the LogFile setting by a plain trace listener.
+    /// </summary>
     [EventSource(Name = "CalneZo-Api")]
     public sealed class ApiEventSource : EventSource
     {
         public static readonly ApiEventSource Log = new ApiEventSource();
 
-        static readonly LogFileListener listener = new LogFileListener(MyConfig.AppSettings("LogFile"));
+        static readonly string logFile = MyConfig.AppSettings("LogFile");
+        static readonly TraceListener listener = string.IsNullOrEmpty(logFile) ? null : new TextWriterTraceListener(logFile);
+
+        static void Write(EventLevel level, string format, params object[] args)
+        {
+            if (listener == null)
+                return;
+            lock (listener)
+            {
+                listener.WriteLine(string.Format("{0:yyyy-MM-dd HH:mm:ss} {1} ", DateTime.Now, level) + string.Format(format, args));
+                listener.Flush();
+            }
+        }
 
         [Event(1, Level = EventLevel.Informational, Message = "{0}")]
-        public void Information(string message) { WriteEvent(1, message); }
+        public void Information(string message)
+        {
+            WriteEvent(1, message);
+            Write(EventLevel.Informational, "{0}", message);
+        }
 
         [Event(2, Level = EventLevel.Warning, Message = "{0}")]
-        public void Warning(string message) { WriteEvent(2, message); }
+        public void Warning(string message)
+        {
+            WriteEvent(2, message);
+            Write(EventLevel.Warning, "{0}", message);
+        }
 
         [Event(3, Level = EventLevel.Error, Message = "{0} ({1}) {2}")]
-        public void Failure(string message, string source, string stackTrace) { WriteEvent(3, message, source, stackTrace); }
+        public void Failure(string message, string source, string stackTrace)
+        {
+            WriteEvent(3, message, source, stackTrace);
+            Write(EventLevel.Error, "{0} ({1}) {2}", message, source, stackTrace);
+        }
 
-        [Event(4, Level = EventLevel.Informational, Message = "Transaction level {0} session {1} entity {2} holder {3} function {4}@{5} transactions {6} amount {7} {8} signature {9}")]
+        const string TransactionMessage = "Transaction level {0} session {1} entity {2} holder {3} function {4}@{5} transactions {6} amount {7} {8} signature {9}";
+
+        [Event(4, Level = EventLevel.Informational, Message = TransactionMessage)]
         public void HttpTransaction(int level, string idsession, string entitycode, string holdercode, string fncode, string fnsuffix,
             long nbtrn, double amount, string description, string idsignature)
         {
             WriteEvent(4, level, idsession, entitycode, holdercode, fncode, fnsuffix, nbtrn, amount, description, idsignature);
-        }
-
-        /// <summary>Writes the events of ApiEventSource, one line each, to the LogFile setting.</summary>
-        class LogFileListener : EventListener
-        {
-            readonly string path;
-
-            public LogFileListener(string path)
-            {
-                this.path = path;
-                if (!string.IsNullOrEmpty(path))
-                    EnableEvents(Log, EventLevel.Verbose);
-            }
-
-            protected override void OnEventWritten(EventWrittenEventArgs e)
-            {
-                string text = e.Message != null ? string.Format(e.Message, e.Payload.ToArray()) : string.Join(" ", e.Payload);
-                lock (this)
-                    File.AppendAllText(path, string.Format("{0:yyyy-MM-dd HH:mm:ss} {1} {2}{3}", DateTime.Now, e.Level, text, Environment.NewLine));
-            }
+            Write(EventLevel.Informational, TransactionMessage, level, idsession, entitycode, holdercode, fncode, fnsuffix,
+                nbtrn, amount.ToString(System.Globalization.CultureInfo.InvariantCulture), description, idsignature);
         }
     }
 
