@@ -110,6 +110,10 @@ namespace CalneZo.Tests
             var status = Db.Ok<SfbcommController.JobStatusResponse>(comm.getjobstatus(new SfbcommController.JobID { id = sent.Content.id }));
             Assert.Equal(SfbcommController.Jobstatus.Terminated, status.state);
             Assert.Equal(100, status.percent);
+            // A transfer job is not in the signature workflow: its list is the job itself.
+            var list = Db.Ok<SfbcommController.JobStatusListResponse>(comm.getjobstatuslist(new SfbcommController.JobID { id = sent.Content.id })).jobstatus;
+            Assert.Equal(SfbcommController.Jobstatus.Terminated, Assert.Single(list).state);
+            Assert.Equal(status.timestate, list[0].timestate);
             Assert.Equal("unknown socid " + Guid.Empty, Db.Refused(comm.Sendex(new SfbcommController.SendCommQuery
             { octaveid = Bank, socid = Guid.Empty.ToString(), service = "VIRSEPA", bic = "SFBKFRPP", filename = "x", filedata = "eA==" })));
         }
