@@ -128,8 +128,8 @@ namespace CalneZo.Tests
                 "DELETE FROM WMCONTRACT WHERE VPNAME='SUPENT2'; DELETE FROM EVENT WHERE NOMMODULE='SUPTEST';" +
                 "INSERT INTO ENTITE(VPNAME,NOM,TYPE_PARTENAIRE) VALUES('SUPENT2','Entity two',2),('SUPCLI2','Client two',3);" +
                 "INSERT INTO SRVC(VXNAME,LIBELLE,TYPE_SERVICE) VALUES('SUPSRVE','Emission',0),('SUPSRVR','Reception',0);" +
-                "INSERT INTO INFSFIC(VXNAME,EMITONLY,RECEPTONLY) VALUES('SUPSRVE',1,0),('SUPSRVR',0,1);" +
-                "INSERT INTO WMCONTRACT(VPNAME,VXNAME,VCNAME,PROTOCOLE,CONTRACTMODE) VALUES('SUPENT2','SUPSRVE','SUPCLI2',268435456,0),('SUPENT2','SUPSRVR','SUPCLI2',128,0);" +
+                "INSERT INTO INFSFIC(VXNAME,EMITONLY,RECEPTONLY,ACCES_LECT_OK) VALUES('SUPSRVE',1,0,0),('SUPSRVR',0,1,1);" +
+                "INSERT INTO WMCONTRACT(VPNAME,VXNAME,VCNAME,PROTOCOLE,CONTRACTMODE) VALUES('SUPENT2','SUPSRVE','SUPCLI2',268435456,0),('SUPENT2','SUPSRVR','SUPCLI2',128,0),('SUPENT2','SUPSRVR','$AA$',128,1);" +
                 "INSERT INTO EVENT(AUDITID,DATETIME_EVT,TYPE_EVT,NOMMODULE) VALUES(9010,NOW(),0,'SUPTEST');");
 
             JToken send = ((JArray)Ok("getcontractlist", Holder + ",\"dir\":\"Send\"")["contracts"]).Single(c => (string)c["code"] == "SUPENT2");
@@ -142,6 +142,8 @@ namespace CalneZo.Tests
             Assert.Contains("SUPTEST", values["modules"].Select(m => (string)m));
             Assert.Contains("SUPENT2", Ids(values["entitytable"]));
             Assert.Contains("SUPENT2", Ids(Ok("getentityuserlist", Holder)["entities"], "code"));
+            // Server contracts: those of readable services only.
+            Assert.Equal(new[] { "SUPSRVR" }, ((JArray)Ok("getsrvcontractlist", Holder)["contracts"]).Single(c => (string)c["code"] == "SUPENT2")["svc"].Select(x => (string)x).ToArray());
             Assert.Subset(new System.Collections.Generic.HashSet<string>(Ids(Ok("getservicelist", Holder), "code")), new System.Collections.Generic.HashSet<string> { "SUPSRVE", "SUPSRVR" });
         }
 
@@ -214,6 +216,19 @@ namespace CalneZo.Tests
             Ok("setreport", Holder.Replace("SUPE@", "SUPE@SIG") + ",\"level\":\"Info\",\"idsession\":\"" + session + "\",\"nbtrn\":3,\"amount\":12.5,\"description\":\"three signed\",\"idsignature\":\"S1\"");
             string log = System.IO.File.ReadAllText(MyConfig.AppSettings("LogFile"));
             Assert.Contains("session " + session + " entity $AA$ holder ADMIN function SUPE@SIG transactions 3 amount 12.5 three signed signature S1", log);
+        }
+
+        [Fact]
+        public void TheShippedDsnSettingReadsBackAsTheConnectionString()
+        {
+            string values = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(typeof(SupervisionTests).Assembly.Location),
+                "../../../../../011_CalneZo/settings/registry/LocalMachine/software/raldevio/smp_p5/values.xml");
+            string scrambled = System.Xml.Linq.XDocument.Load(values).Root.Elements("value")
+                .Single(v => (string)v.Attribute("name") == "Pilot 5 ODBC Connection string for decisional database").Value;
+            // StringExtensions of the service itself (p5bam and p5wcert compile in their own copies).
+            var decrypt = typeof(MyConfig).Assembly.GetType("CalneZo.StringExtensions").GetMethod("DecryptFromb64", new[] { typeof(string), typeof(MyConfig).Assembly.GetType("CalneZo.StringExtensions+Scrambling") });
+            Assert.Equal("Provider=SQLOLEDB;Data Source=127.0.0.1,3307;Initial Catalog=backend;User ID=backend;Password=backend",
+                decrypt.Invoke(null, new object[] { scrambled, -2 }));
         }
 
         [Fact]
