@@ -233,6 +233,24 @@ namespace CalneZo.Tests
         }
 
         [Fact]
+        public void DelJobCancelsAnOrderStillInTheSignatureWorkflow()
+        {
+            // v1/comm/deljob is SfbOnly: over HTTP the licence refuses it; behind that check the SFB
+            // logon (CodeID) whose holder belongs to the order's client cancels it.
+            string g = Order(96071);
+            TestDb.Exec("DELETE FROM SRVCOM_JOB WHERE REQUESTID='PDS000096071'");
+            TestDb.Exec("INSERT INTO SRVCOM_JOB (REQUESTID,KIND,STATE,PERCENT,PTCRC,REF_TFI,USERNAME,DATETIME) VALUES ('PDS000096071','PDS','AddforRealSignature',0,0,96071,?,NOW())", Holder);
+            TestDb.Holder("pdsea.sfb", "PDSSFB1", "PDSCLI1", null);
+            Assert.Equal(HttpStatusCode.Forbidden, TestDb.Post(client, "v1/comm/deljob", new { id = "PDS000096071" }).StatusCode);
+            var comm = Db.Behind(new Sage.Eb.SboApi.SfbcommController(), "pdsea.sfb");
+            var job = new Sage.Eb.SboApi.SfbcommController.DeleteJob { id = "PDS000096071", comment = "not to be paid" };
+            Assert.IsType<System.Web.Http.Results.OkResult>(comm.deljob(job));
+            Assert.Null(TestDb.Scalar("SELECT REF_TFI FROM S_TFI WHERE REF_TFI=96071"));
+            // Once gone, the reference matches no order of the logon's holders.
+            Assert.IsType<System.Web.Http.Results.StatusCodeResult>(comm.deljob(job));
+        }
+
+        [Fact]
         public void HolderWithoutRightsIsForbiddenAndMissingFieldsAreRefused()
         {
             Order(96041, rejected: 1);
