@@ -113,6 +113,8 @@ namespace CalneZo.Tests
             Assert.Empty(Ids(Ok("gettransmittedfile", Holder + mine.TrimEnd(']') + ",{\"field\":\"statusdate\",\"op\":\"lt\",\"values\":[\"2020-01-01\"]}]")));
             Assert.Equal(new[] { "7002", "7001" }, Ids(Ok("gettransmittedfile", Holder + mine.TrimEnd(']') + ",{\"field\":\"statusdate\",\"op\":\"eq\",\"values\":[\"today\"]}]")));
 
+            Assert.Equal(new[] { "7002", "7001" }, Ids(Ok("getbeingsignedfile", Holder + mine)));
+            Assert.Equal(new[] { "7001" }, Ids(Ok("getbeingsignedfile", Holder + mine.TrimEnd(']') + ",{\"field\":\"vtotamount\",\"op\":\"gte\",\"values\":[\"1,500.50\"]}]")));
             var locked = (JArray)Ok("getlockedorderslist", Holder + mine);
             Assert.Equal(new[] { "7002" }, Ids(locked));
             Assert.Equal("ADMIN", (string)locked[0]["holdercodelock"]);
