@@ -1,3 +1,5 @@
+// SignatureProtocol is another version's name of Protocol: its callers use Protocol.
+global using SignatureProtocol = CalneZo.Protocol;
 using System.Runtime.Serialization;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Converters;
@@ -387,31 +389,6 @@ namespace CalneZo
         Etebac3 = 32,
         [EnumMember(Value = "All")]
         All = -1
-    }
-
-    // The protocol of a signature order (S_TFI.PROL_TFI, WMFILE.TYPEPTC): the same codes as Protocol.
-    [JsonConverter(typeof(StringEnumConverter))]
-    public enum SignatureProtocol
-    {
-        None = Protocol.None,
-        Ebics = Protocol.Ebics,
-        Swift = Protocol.Swift,
-        PeSITD = Protocol.PeSITD,
-        PeSITE = Protocol.PeSITE,
-        Ftp = Protocol.Ftp,
-        Sftp = Protocol.Sftp,
-        Soap = Protocol.Soap,
-        X400 = Protocol.X400,
-        OFtp = Protocol.OFtp,
-        Mom = Protocol.Mom,
-        As2 = Protocol.As2,
-        Http = Protocol.Http,
-        Email = Protocol.Email,
-        Padef = Protocol.Padef,
-        External = Protocol.External,
-        File = Protocol.File,
-        Etebac3 = Protocol.Etebac3,
-        All = Protocol.All
     }
 
     //SERVER
