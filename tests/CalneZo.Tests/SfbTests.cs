@@ -119,6 +119,31 @@ namespace CalneZo.Tests
         }
 
         [Fact]
+        public void J05_RetryASentJobSendsItsFileAgainUnderANewReference()
+        {
+            var comm = Db.Behind(new SfbcommController());
+            string id = Assert.IsType<NegotiatedContentResult<SfbcommController.SendCommResponse>>(comm.Sendex(new SfbcommController.SendCommQuery
+            {
+                octaveid = Bank, socid = Socid, service = "VIRSEPA", bic = "SFBKFRPP", protocol = SfbcommController.SendCommQuery.SFBProtocol.Ebics,
+                reference = "REF1", filename = "retry.xml", filedata = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("<Document>retry</Document>"))
+            })).Content.id;
+            Assert.IsType<OkResult>(comm.retryjob(new SfbcommController.RetryJob { id = id, reference = "REF2" }));
+            // a new transfer of the same file re-runs the job, under the new reference, and delivers the file again
+            string again = (string)Db.Scalar("SELECT NUMREQINT FROM HST_TRF WHERE NUMREQREL=@a AND NUMREQEX='REF2'", id);
+            Assert.Equal("<Document>retry</Document>", System.IO.File.ReadAllText(Path.Combine(TransferRulesTests.Root, "default", "out", Bank, "VIRSEPA", again + "_retry.xml")));
+        }
+
+        [Fact]
+        public void RetryOfAnUnknownJobOrOfAnOrderNotSentIsRefused()
+        {
+            var comm = Db.Behind(new SfbcommController());
+            Assert.Equal("Unknown job REQ999999999", Db.Refused(comm.retryjob(new SfbcommController.RetryJob { id = "REQ999999999" })));
+            // a job of the signature workflow has a reference but no file sent under it
+            Db.Exec("INSERT INTO SRVCOM_JOB (REQUESTID,KIND,STATE,PERCENT,PTCRC,REF_TFI,DATETIME) VALUES ('PDS000097001','PDS','AddforRealSignature',0,0,97001,NOW())");
+            Assert.Equal(HttpStatusCode.Forbidden, Assert.IsType<StatusCodeResult>(comm.retryjob(new SfbcommController.RetryJob { id = "PDS000097001" })).StatusCode);
+        }
+
+        [Fact]
         public void J29_CreateAHoldingOnceThenItExists()
         {
             var prov = Db.Behind(new SfbprovController());
