@@ -7,15 +7,35 @@ Imports System.Reflection
 ''' the settings (App.config) and /Name=value arguments, and calls the method named on the command line:
 '''   AdminMonitorHost [/Name=value ...] Namespace.Class.Method [argument ...] [KEY=value ...]
 ''' Plain arguments fill the method's parameters in order (left-out optional ones keep their
-''' defaults); KEY=value arguments go into the REQUESTDATA handed as the method's request parameter.
-''' Prints what the method returns.
+''' defaults); KEY=value arguments go into the REQUESTDATA handed as the method's request parameter,
+''' when the method takes one. Prints what the method returns.
+''' With no call on the command line, the calls come from standard input, one a line in the same
+''' words (split at spaces, "" an empty word), all in this one process, as in the long-running host
+''' the components were made for (a selection one call encrypts can be handed to the next).
 ''' </summary>
 Public Module Program
 
     Function Main(ByVal p_aArgs() As String) As Integer
+        If Array.Exists(p_aArgs, Function(a) Not (a.StartsWith("/") AndAlso a.IndexOf("="c) > 0)) Then Return Run(p_aArgs)
+        Dim l_iResult As Integer = 0
+        Dim l_strLine As String = Console.ReadLine()
+        Do While l_strLine IsNot Nothing
+            Dim l_lstWords As New List(Of String)(p_aArgs)
+            For Each l_strWord As String In l_strLine.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+                l_lstWords.Add(If(l_strWord = """""", "", l_strWord))
+            Next
+            If l_lstWords.Count > p_aArgs.Length Then l_iResult = Math.Max(l_iResult, Run(l_lstWords.ToArray()))
+            Console.Out.Flush()
+            l_strLine = Console.ReadLine()
+        Loop
+        Return l_iResult
+    End Function
+
+    Function Run(ByVal p_aArgs() As String) As Integer
         Dim l_oContext As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Dim l_strCall As String = Nothing
         Dim l_lstPlain As New List(Of String)
+        Dim l_lstArgs As New List(Of String)
         Dim l_lstRequest As New List(Of KeyValuePair(Of String, String))
 
         For Each l_strKey As String In ConfigurationManager.AppSettings.AllKeys
@@ -27,10 +47,8 @@ Public Module Program
                 l_oContext(l_strArg.Substring(1, l_iEq - 1)) = l_strArg.Substring(l_iEq + 1)
             ElseIf l_strCall Is Nothing Then
                 l_strCall = l_strArg
-            ElseIf l_iEq > 0 AndAlso System.Text.RegularExpressions.Regex.IsMatch(l_strArg.Substring(0, l_iEq), "^[A-Za-z0-9_]+$") Then
-                l_lstRequest.Add(New KeyValuePair(Of String, String)(l_strArg.Substring(0, l_iEq), l_strArg.Substring(l_iEq + 1)))
             Else
-                l_lstPlain.Add(l_strArg)
+                l_lstArgs.Add(l_strArg)
             End If
         Next
         If l_strCall Is Nothing OrElse l_strCall.LastIndexOf("."c) < 0 Then
@@ -50,6 +68,15 @@ Public Module Program
             If l_oMethod Is Nothing Then Throw New MissingMethodException(l_oTarget.GetType().Name, l_strMethod)
 
             Dim l_aParams() As ParameterInfo = l_oMethod.GetParameters()
+            Dim l_blnRequest As Boolean = Array.Exists(l_aParams, Function(p) p.ParameterType.Name.TrimEnd("&"c) = "REQUESTDATA")
+            For Each l_strArg As String In l_lstArgs
+                Dim l_iEq As Integer = l_strArg.IndexOf("="c)
+                If l_blnRequest AndAlso l_iEq > 0 AndAlso System.Text.RegularExpressions.Regex.IsMatch(l_strArg.Substring(0, l_iEq), "^[A-Za-z0-9_]+$") Then
+                    l_lstRequest.Add(New KeyValuePair(Of String, String)(l_strArg.Substring(0, l_iEq), l_strArg.Substring(l_iEq + 1)))
+                Else
+                    l_lstPlain.Add(l_strArg)
+                End If
+            Next
             Dim l_aValues(l_aParams.Length - 1) As Object
             Dim l_iPlain As Integer = 0
             For i As Integer = 0 To l_aParams.Length - 1

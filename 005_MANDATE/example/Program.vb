@@ -9,7 +9,7 @@ Imports System.Reflection
 '''   MandateHost [/Name=value ...] Accessor.Method [argument ...] [KEY=value ...]
 ''' Accessor is ICS, MDT, USR, THIRDPARTY or PARAMETERS. Plain arguments fill the method's
 ''' parameters in order (left-out optional ones keep their defaults); KEY=value arguments go into
-''' the REQUESTDATA handed as the method's request parameter. Prints what the method returns
+''' the REQUESTDATA handed as the method's request parameter, when the method takes one. Prints what the method returns
 ''' (bytes are written to the file named by /Out=), then its ByRef outputs.
 ''' </summary>
 Module Program
@@ -17,6 +17,7 @@ Module Program
     Function Main(ByVal p_aArgs() As String) As Integer
         Dim l_oContext As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Dim l_strCall As String = Nothing
+        Dim l_lstArgs As New List(Of String)
         Dim l_lstPlain As New List(Of String)
         Dim l_oRequest As Object = CreateObject("MANDATE.REQUESTDATA")
 
@@ -29,10 +30,8 @@ Module Program
                 l_oContext(l_strArg.Substring(1, l_iEq - 1)) = l_strArg.Substring(l_iEq + 1)
             ElseIf l_strCall Is Nothing Then
                 l_strCall = l_strArg
-            ElseIf l_iEq > 0 AndAlso System.Text.RegularExpressions.Regex.IsMatch(l_strArg.Substring(0, l_iEq), "^[A-Za-z0-9_/]+$") Then
-                l_oRequest(l_strArg.Substring(0, l_iEq)) = l_strArg.Substring(l_iEq + 1)
             Else
-                l_lstPlain.Add(l_strArg)
+                l_lstArgs.Add(l_strArg)
             End If
         Next
         ' A relative install path is taken from the program's folder.
@@ -57,6 +56,15 @@ Module Program
             If l_oMethod Is Nothing Then Throw New MissingMethodException(l_oTarget.GetType().Name, l_aCall(1))
 
             Dim l_aParams() As ParameterInfo = l_oMethod.GetParameters()
+            Dim l_blnRequest As Boolean = Array.Exists(l_aParams, Function(p) p.ParameterType.Name.TrimEnd("&"c) = "Object")
+            For Each l_strArg As String In l_lstArgs
+                Dim l_iEq As Integer = l_strArg.IndexOf("="c)
+                If l_blnRequest AndAlso l_iEq > 0 AndAlso System.Text.RegularExpressions.Regex.IsMatch(l_strArg.Substring(0, l_iEq), "^[A-Za-z0-9_/]+$") Then
+                    l_oRequest(l_strArg.Substring(0, l_iEq)) = l_strArg.Substring(l_iEq + 1)
+                Else
+                    l_lstPlain.Add(l_strArg)
+                End If
+            Next
             Dim l_aValues(l_aParams.Length - 1) As Object
             Dim l_iPlain As Integer = 0
             For i As Integer = 0 To l_aParams.Length - 1
