@@ -603,7 +603,6 @@ namespace Sage.Eb.SwiftPNP2
     {
         WriteAndClose,
         WriteAndStayOpen,
-        ReOpenAfterWrite,
     }
 
     [GeneratedCode("xsd", "4.0.30319.17929")]

@@ -87,9 +87,9 @@ namespace Sage.Eb.SwiftPNP2
 		{
 			try
 			{
-				// In ReOpenAfterWrite mode the file is opened and closed around every write, so
+				// In WriteAndClose mode the file is opened and closed around every write, so
 				// other processes can read or rotate it between writes.
-				if (_typeAccess == FileAccessWrite.ReOpenAfterWrite)
+				if (_typeAccess == FileAccessWrite.WriteAndClose)
 				{
 					_file = new FileStream(_fileName, FileMode.Append, FileAccess.Write, FileShare.ReadWrite);
 				}
@@ -101,7 +101,7 @@ namespace Sage.Eb.SwiftPNP2
 				_file.Write(info, 0, info.Length);
 				/// On force le vidage du tampon ...
 				_file.Flush();
-				if (_typeAccess == FileAccessWrite.ReOpenAfterWrite)
+				if (_typeAccess == FileAccessWrite.WriteAndClose)
 				{
 					_file.Close(); _file.Dispose(); _file = null;
 				}
@@ -118,7 +118,7 @@ namespace Sage.Eb.SwiftPNP2
 		{
 			try
 			{
-				if (_typeAccess == FileAccessWrite.ReOpenAfterWrite)
+				if (_typeAccess == FileAccessWrite.WriteAndClose)
 				{
 					_file = new FileStream(_fileName, FileMode.Append, FileAccess.Write, FileShare.ReadWrite);
 				}
@@ -137,7 +137,7 @@ namespace Sage.Eb.SwiftPNP2
 					_file.Flush();
 					Start += count;
 				}
-				if (_typeAccess == FileAccessWrite.ReOpenAfterWrite)
+				if (_typeAccess == FileAccessWrite.WriteAndClose)
 				{
 					_file.Close(); _file.Dispose(); _file = null;
 				}
