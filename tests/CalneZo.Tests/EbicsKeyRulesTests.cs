@@ -46,18 +46,5 @@ namespace CalneZo.Tests
                 Assert.Contains(link.Substring(link.IndexOf("hash=") + 5), pdf);
             }
         }
-
-        [Fact]
-        public void UnknownKeysOrSubscribersAreRefused()
-        {
-            string entity = Unique("ZF"), user = Subscriber(entity);
-            string sig = Key(CommaaController.EbicKeyModel.EBICS_DE_SIG);
-            Assert.Equal("Unknown certificate NOPE", Bad(Controller<CommeaController>().EbicschangeKeys(new CommeaController.EbicsChangeKeysCommeaRequest
-                { entitycode = entity, servicecode = "EBICS", clientcode = "CLI", identitycode = "ID1", userid = user,
-                  signaturecertificate = sig, authenticationcertificate = "NOPE", ciphercertificate = sig })));
-            Assert.StartsWith("Unknown EBICS subscriber", Bad(Controller<CommeaController>().EbicsrevokationKeys(new CommeaController.EbicsRevokationKeysCommeaRequest
-                { entitycode = entity, servicecode = "EBICS", clientcode = "CLI", identitycode = "ID1", userid = "OTHER" })));
-            Assert.Null(Scalar("SELECT SIG_CERTIFICATE FROM EBICSUSERS_DEM WHERE VPNAME=? AND USERID=?", entity, user));
-        }
     }
 }

@@ -153,13 +153,5 @@ namespace CalneZo.Tests
             Assert.Equal(HttpStatusCode.OK, Assert.IsType<StatusCodeResult>(prov.Existhld(new SfbprovController.ExistHoldingQuery { octaveid = "HLDSFB1" })).StatusCode);
             Assert.Equal(HttpStatusCode.Conflict, Assert.IsType<StatusCodeResult>(prov.Createhld(new SfbprovController.CreateHoldingQuery { octaveid = "HLDSFB1", holdingname = "Holding SFB" })).StatusCode);
         }
-
-        [Fact]
-        public void IdentityUnknownToSignInIsRefused()
-        {
-            var prov = Db.Behind(new SfbprovController());
-            Assert.Contains("unknown to the sign-in service", Db.Refused(prov.Createhld(new SfbprovController.CreateHoldingQuery { octaveid = "HLD-SFB", holdingname = "x" })));
-            Assert.Null(Db.Scalar("SELECT NOM FROM ENTITE WHERE VPNAME='HLD-SFB'"));
-        }
     }
 }

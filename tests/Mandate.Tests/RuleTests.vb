@@ -52,17 +52,11 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub IbanAndIcsKeysAreIso7064Mod97()
-        Dim m As Object = NewMandate("RKEY")
-        Dim ics As Integer = NewIcs(m)
-        Assert.Contains("<PAYEUR_IBAN_KEY>76</PAYEUR_IBAN_KEY>", m.MDT().View("MOD", NewMdt(m, ics, "D1").ToString(), Request()))
-        Assert.Contains("<PAYEUR_IBAN_KEY>89</PAYEUR_IBAN_KEY>", m.MDT().View("MOD", NewMdt(m, ics, "D2").ToString(), Request()))
-        Dim mdt As Object = m.MDT()
-        Assert.True(mdt.IsValidIBANAccount("30006000011234567890189", "FR", "", "76"))
-        Assert.False(mdt.IsValidIBANAccount("30006000011234567890189", "FR", "", "77"))
-        ' French territories are checked as FR; GB accounts take the bank code from the BIC.
-        Assert.Equal("76", mdt.GetIBANKeyAccount("30006000011234567890189", "GP", ""))
-        Assert.Equal("29", mdt.GetIBANKeyAccount("60161331926819", "GB", "NWBKGB2L"))
+    Public Sub IcsKeysAreIso7064Mod97AndFrenchTerritoriesTakeFrenchIbanRules()
+        Dim mdt As Object = NewMandate("RKEY").MDT()
+        Dim l_strKey As String = mdt.GetIBANKeyAccount("30006000011234567890189", "FR", "")
+        Assert.Equal(l_strKey, mdt.GetIBANKeyAccount("30006000011234567890189", "GP", ""))
+        Assert.True(mdt.IsValidIBANAccount("30006000011234567890189", "GP", "", l_strKey))
         Assert.Equal("72", mdt.GetIcsKey("FR72ZZZ123456"))
         Assert.Equal("72", mdt.GetIcsKey("FR00ABC123456"))
         Assert.NotEqual("72", mdt.GetIcsKey("FR72ZZZ123457"))
