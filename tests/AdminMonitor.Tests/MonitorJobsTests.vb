@@ -42,7 +42,7 @@ Public Class MonitorJobsTests
     Public Sub W05_RetriesASendAndRecordsTheNewJob()
         Assert.Equal(0, CInt(Create("WEBMONITOR.ImplWMHST").ImplRetrySend("µHSTID=2")))
         Dim l_strJob As String = Scalar("SELECT CHILDNUMREQINT FROM COMRELANCE WHERE HSTID=2").ToString()
-        Assert.Equal({"REQ2"}, Values("SELECT NUMREQREL FROM HST_TRF WHERE NUMREQINT=? AND IDFICVFS=100", l_strJob))
+        Assert.Equal({"REQ2"}, Values("SELECT H.NUMREQINT FROM HST_TRF H, SRVCOM_JOB J WHERE H.HSTID=J.HSTID AND J.REQUESTID=? AND H.IDFICVFS=100", l_strJob))
     End Sub
 
     <Fact>

@@ -142,7 +142,7 @@ namespace CalneZo.Tests
 
             Assert.Equal(2, again.Count());
             Assert.Equal(new[] { "a", "a", "b", "b" }, Directory.GetFiles(Path.Combine(Out, entity, "PAY")).Select(File.ReadAllText).OrderBy(x => x));
-            Assert.Equal((string)a["id"], (string)Scalar("SELECT NUMREQREL FROM HST_TRF WHERE NUMREQINT=?", (string)again[0]["id"]));
+            Assert.Equal(2L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM HST_TRF WHERE NUMREQINT=?", (string)a["id"])));
             Assert.Equal("Transfer 999999 not found", Refused("v1/supea/resendfile", Holder + $",\"jobs\":[{{{send},\"id\":999999}}]"));
         }
 
@@ -219,6 +219,9 @@ namespace CalneZo.Tests
             Assert.Equal((HstOf(sent) + 500000).ToString(), (string)Post("v1/supea/getsendfailures", Holder + Eq("entitycode", entity)).Single()["id"]);
             string trace = Encoding.UTF8.GetString(Convert.FromBase64String((string)Post("v1/supea/gettracedata", Holder + $",\"hstid\":{HstOf(empty)},\"histoname\":\"transfert\"")["filedata"]));
             Assert.Contains("No file to receive", trace);
+            File.WriteAllText(Path.Combine(Inbox(entity, "STMT"), "s1.txt"), "s1");
+            Post("v1/supea/rerecvfile", Holder + $",\"jobs\":[{{\"entitycode\":\"{entity}\",\"servicecode\":\"STMT\",\"clientcode\":\"CLI\",\"protocol\":\"Ftp\",\"id\":{HstOf(empty)}}}]");
+            Assert.Empty(Post("v1/supea/getreceivefailures", Holder + Eq("entitycode", entity)));
 
             int file = Convert.ToInt32(Scalar("SELECT IDFICVFS FROM HST_TRF WHERE NUMREQINT=?", (string)sent["id"]));
             foreach (int order in new[] { 1, 2 })

@@ -129,7 +129,7 @@ namespace CalneZo.Tests
             })).Content.id;
             Assert.IsType<OkResult>(comm.retryjob(new SfbcommController.RetryJob { id = id, reference = "REF2" }));
             // a new transfer of the same file re-runs the job, under the new reference, and delivers the file again
-            string again = (string)Db.Scalar("SELECT NUMREQINT FROM HST_TRF WHERE NUMREQREL=@a AND NUMREQEX='REF2'", id);
+            string again = (string)Db.Scalar("SELECT J.REQUESTID FROM SRVCOM_JOB J, HST_TRF H WHERE J.HSTID=H.HSTID AND H.NUMREQINT=@a AND H.NUMREQEX='REF2'", id);
             Assert.Equal("<Document>retry</Document>", System.IO.File.ReadAllText(Path.Combine(TransferRulesTests.Root, "default", "out", Bank, "VIRSEPA", again + "_retry.xml")));
         }
 
