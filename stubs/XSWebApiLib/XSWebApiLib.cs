@@ -373,8 +373,10 @@ namespace XSWebApiLib
                 var xml = new StringBuilder("<root>");
                 string sql = "SELECT S_TFI.*,E.NOM AS NOMVPS,C.NOM AS NOMCLIENT,S.LIBELLE,D.DEVISE,U.NOM_UTIL,U.PRENOM_UTIL FROM S_TFI " +
                              "LEFT OUTER JOIN ENTITE E ON S_TFI.VPS_TFI=E.VPNAME LEFT OUTER JOIN ENTITE C ON S_TFI.VC_TFI=C.VPNAME " +
-                             "LEFT OUTER JOIN SRVC S ON S_TFI.VFS_TFI=S.VXNAME LEFT OUTER JOIN DEVISE_REF_WEB D ON D.VPNAME=S_TFI.VC_TFI " +
-                             "LEFT OUTER JOIN UTILS U ON U.VUNAME=S_TFI.S1A_TFI WHERE S_TFI.VPS_TFI=? AND " + where + " ORDER BY S_TFI.REF_TFI";
+                             "LEFT OUTER JOIN SRVC S ON S_TFI.VFS_TFI=S.VXNAME " +
+                             "LEFT OUTER JOIN (SELECT VPNAME,MIN(DEVISE) AS DEVISE FROM DEVISE_REF_WEB GROUP BY VPNAME) D ON D.VPNAME=S_TFI.VC_TFI " +
+                             "LEFT OUTER JOIN (SELECT VUNAME,MIN(NOM_UTIL) AS NOM_UTIL,MIN(PRENOM_UTIL) AS PRENOM_UTIL FROM UTILS GROUP BY VUNAME) U ON U.VUNAME=S_TFI.S1A_TFI " +
+                             "WHERE S_TFI.VPS_TFI=? AND " + where + " ORDER BY S_TFI.REF_TFI";
                 int first = Math.Max(1, int.Parse(from, CultureInfo.InvariantCulture)), max = int.Parse(limit, CultureInfo.InvariantCulture);
                 int n = 0, written = 0;
                 using (var cmd = Command(conn, sql, Entity))

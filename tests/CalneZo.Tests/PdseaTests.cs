@@ -139,6 +139,8 @@ namespace CalneZo.Tests
         [Fact]
         public void OrdersAreListedByState()
         {
+            // The client has a second currency: each order is still listed once.
+            TestDb.Exec("INSERT INTO DEVISE_REF_WEB (VPNAME,DEVISE) VALUES ('PDSCLI1','JPY')");
             Order(96001, rejected: 1);
             Order(96002, refused: 1);
             Order(96003, antifraud: 1);
