@@ -490,11 +490,11 @@ namespace COMMONPAY
       Match l_objMatch;
       try
       {
-        Regex l_objRegexp = new Regex("password=[^;]+;", RegexOptions.IgnoreCase);
+        Regex l_objRegexp = new Regex("password=[^;]+;?", RegexOptions.IgnoreCase);
         l_objMatch = l_objRegexp.Match(p_strValue);
         if (l_objMatch.Success)
         {
-          l_strRetour = p_strValue.Replace(l_objMatch.Value, "Password=****;");
+          l_strRetour = p_strValue.Replace(l_objMatch.Value, l_objMatch.Value.EndsWith(";") ? "Password=****;" : "Password=****");
         }
         l_objMatch = null;
       }
