@@ -154,13 +154,14 @@ namespace Sage.Eb.HostPS
                     {
                         case 0:
                             {
-                                if (_DebugOn)
+                                // Output is always drained; it is printed only when debugging
+                                // is on.
+                                while (m_pipeline.Output.Count > 0)
                                 {
-                                    // Output is drained only when debugging is on; otherwise it is
-                                    // left unread in the pipeline.
-                                    while (m_pipeline.Output.Count > 0)
+                                    object output = m_pipeline.Output.Read();
+                                    if (_DebugOn)
                                     {
-                                        Console.WriteLine(m_pipeline.Output.Read().ToString());
+                                        Console.WriteLine(output.ToString());
                                     }
                                 }
                             }
@@ -220,8 +221,8 @@ namespace Sage.Eb.HostPS
             }
             finally
             {
-                // Cleanup order: timer first so its callback cannot signal a disposed event, then
-                // the pipeline, then the runspace it belongs to.
+                // Cleanup order: timer first, then the event, then the pipeline, then the
+                // runspace it belongs to.
                 if (m_Timer != null) m_Timer.Dispose();
                 if (m_autoEvent != null) m_autoEvent.Dispose();
                 if (m_pipeline != null) m_pipeline.Dispose();
@@ -264,8 +265,15 @@ namespace Sage.Eb.HostPS
             // The timer callback runs on a pool thread and may fire after the event was created
             // but before StartScript finishes; the null check covers calls when no timed run set
             // the event.
-            if (m_autoEvent != null)
-                m_autoEvent.Set();
+            AutoResetEvent ev = m_autoEvent;
+            try
+            {
+                if (ev != null)
+                    ev.Set();
+            }
+            catch (ObjectDisposedException)
+            {
+            }
         }
 
         private bool shouldExit;
