@@ -406,7 +406,7 @@ namespace MailContentHelper
             var ImgSrcList = new List<string>();
             // Group 1 captures the src value up to a space or quote; a value at the end of the tag
             // with no trailing space or quote, such as src=a.png>, is not matched.
-            searchImgSrc(htmlBody, "<img[^>]*?src\\s*=\\s*[\"]?([^\" >]+?)[ \"][^>]*?>", ref ImgSrcList);
+            searchImgSrc(htmlBody, "<img[^>]*?src\\s*=\\s*[\"']?([^\"' >]+?)[ \"'][^>]*?>", ref ImgSrcList);
 
             List<LinkedResource> imgList = new List<LinkedResource>();
             foreach (var imgSrc in ImgSrcList)
