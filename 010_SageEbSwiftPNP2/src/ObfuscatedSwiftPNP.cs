@@ -1271,6 +1271,10 @@ namespace Sage.Eb.SwiftPNP2
             // written as "001024". Six digits hold the sum only while the payload is at most
             // 999975 bytes.
             long num = _dataPDULength + 24L;
+            if (num > 999999L)
+            {
+                throw new ArgumentOutOfRangeException("_dataPDULength");
+            }
             System.Text.Encoding.ASCII.GetBytes(num.ToString("000000")).CopyTo(this.preDataPDU, 1);
             // Only a full 32-byte HMAC-SHA256 is written. Any other length, including the 24-byte
             // placeholder from Compute, leaves bytes 7 to 30 zero, and isSignatureEmpty then
