@@ -28,7 +28,7 @@ namespace Sage.Eb.SwiftPNP2
 			{
 				// Lecture du contenu de xmlFilename
 				XmlSerializer mySerializer = new XmlSerializer(typeof(DataPDU));
-				using (FileStream myFileStream = new FileStream(xmlFilename, FileMode.Open))
+				using (FileStream myFileStream = new FileStream(xmlFilename, FileMode.Open, FileAccess.Read, FileShare.Read))
 				{
 					TextReader myReader = new StreamReader(myFileStream);
 					_xmlV2 = (DataPDU)mySerializer.Deserialize(myReader);
@@ -61,8 +61,8 @@ namespace Sage.Eb.SwiftPNP2
 					_isTransmissionReport = true;
                     TransmissionReport myTransmissionReport = _xmlV2.Header.Item as TransmissionReport;
 					_fileFormat = myTransmissionReport.Message.MessageIdentifier;
-					_receiverBIC = myTransmissionReport.Message.Receiver.FullName.X1;
-					_senderBIC = myTransmissionReport.Message.Sender.FullName.X1;
+					_receiverBIC = myTransmissionReport.Message.Receiver.FullName != null ? myTransmissionReport.Message.Receiver.FullName.X1 : null;
+					_senderBIC = myTransmissionReport.Message.Sender.FullName != null ? myTransmissionReport.Message.Sender.FullName.X1 : null;
 					this.SenderReference = myTransmissionReport.SenderReference;
 					_status = myTransmissionReport.NetworkDeliveryStatus.ToString();
 				}
@@ -71,7 +71,7 @@ namespace Sage.Eb.SwiftPNP2
 					_nature = "DN";
                     DeliveryNotification myDeliveryNotification = _xmlV2.Header.Item as DeliveryNotification;
 					_fileFormat = myDeliveryNotification.MessageIdentifier;
-					_receiverBIC = myDeliveryNotification.Receiver.FullName.X1;
+					_receiverBIC = myDeliveryNotification.Receiver.FullName != null ? myDeliveryNotification.Receiver.FullName.X1 : null;
 					// A delivery notification carries no sender full name here, so the sender is
 					// set to empty rather than left null.
 					_senderBIC = "";
@@ -83,8 +83,8 @@ namespace Sage.Eb.SwiftPNP2
 					_nature = "DR";
                     DeliveryReport myDeliveryReport = _xmlV2.Header.Item as DeliveryReport;
 					_fileFormat = myDeliveryReport.Message.MessageIdentifier;
-					_senderBIC = myDeliveryReport.Message.Sender.FullName.X1;
-					_receiverBIC = myDeliveryReport.Message.Receiver.FullName.X1;
+					_senderBIC = myDeliveryReport.Message.Sender.FullName != null ? myDeliveryReport.Message.Sender.FullName.X1 : null;
+					_receiverBIC = myDeliveryReport.Message.Receiver.FullName != null ? myDeliveryReport.Message.Receiver.FullName.X1 : null;
 					_status = myDeliveryReport.ReceiverDeliveryStatus.ToString();
 					this.SenderReference = myDeliveryReport.SenderReference;
 					this.UserReference = myDeliveryReport.Message.InterfaceInfo.UserReference;
@@ -94,8 +94,8 @@ namespace Sage.Eb.SwiftPNP2
 					_nature = "ME";
                     Message myMessage = _xmlV2.Header.Item as Message;
 					_fileFormat = myMessage.MessageIdentifier;
-					_senderBIC = myMessage.Sender.FullName.X1;
-					_receiverBIC = myMessage.Receiver.FullName.X1;
+					_senderBIC = myMessage.Sender.FullName != null ? myMessage.Sender.FullName.X1 : null;
+					_receiverBIC = myMessage.Receiver.FullName != null ? myMessage.Receiver.FullName.X1 : null;
 					// Message has no status field, so Status keeps whatever value it had before.
 					this.SenderReference = myMessage.SenderReference;
 					this.UserReference = myMessage.InterfaceInfo.UserReference;
