@@ -228,7 +228,7 @@ namespace Sage.Eb.SwiftPNP2
 			string base64Digest = null;
 			using (var sha256 = new SHA256Managed())
 			{
-				using (FileStream srcFileStream = new FileStream(srcFile, FileMode.Open))
+				using (FileStream srcFileStream = new FileStream(srcFile, FileMode.Open, FileAccess.Read, FileShare.Read))
 				{
 					base64Digest = Convert.ToBase64String(sha256.ComputeHash(srcFileStream));
 				}
