@@ -67,7 +67,7 @@ namespace CalneZo
                     { "SageUser", getHeaderValue(headers, "SageUser") },
                     { "SageWkGrp", getHeaderValue(headers, "SageWkGrp") }
                 }};
-            client.PostAsJsonAsync("Traces/auditwrite", auditMessage);
+            client.PostAsJsonAsync(uri.AbsoluteUri, auditMessage).ContinueWith(t => client.Dispose());
 
         }
 
