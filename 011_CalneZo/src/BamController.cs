@@ -687,10 +687,10 @@ namespace CalneZo
                     throw new Exception("oQuery.id invalid");
                 }
 
-                // Reading Task.Result waits until the process task has finished. When Completed is
-                // false the response keeps terminatedstate false with no data, and the cache entry
-                // stays so the caller can ask again.
-                if (result.BamProcess.Result.Completed)
+                // Task.Result is read only once the process task has finished. While it runs, or
+                // when Completed is false, the response keeps terminatedstate false with no data,
+                // and the cache entry stays so the caller can ask again.
+                if (result.BamProcess.IsCompleted && result.BamProcess.Result.Completed)
                 {
                     if (result.BamProcess.Result.ExitCode == 0)
                     {
