@@ -379,9 +379,17 @@ string tempfilename = Path.GetTempFileName();
 
 eb.TempFileName = tempfilename ;
 			try {
+				byte[] tmp;
+				try {
 				eb.GenInitLetter();
 				
-byte[] tmp = File.ReadAllBytes(tempfilename);
+tmp = File.ReadAllBytes(tempfilename);
+				} finally {
+					try
+					{
+					  File.Delete(tempfilename) ;
+					}catch{}
+				}
 
 	
 			if(oQuery.filedatacompression != 0)
