@@ -216,6 +216,8 @@ namespace CalneZo
             }
             var conn = new OleDbConnection(ActionContext.ActionArguments["ConnectionString"] as string);
             conn.MyOpen();
+            try
+            {
 
             OleDbCommand cmd = new OleDbCommand();
             cmd.Connection = conn;
@@ -284,7 +286,11 @@ namespace CalneZo
                 throw new Exception("Credential not found");
             }
 
-            conn.Close();
+            }
+            finally
+            {
+                conn.Close();
+            }
             #endregion
 
             return Output;
