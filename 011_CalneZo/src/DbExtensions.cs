@@ -72,7 +72,7 @@ namespace CalneZo
         {
             if (size == 0)
             {
-                if (otype == OleDbType.LongVarBinary && (long)(value as byte[]).Length == 0)
+                if (otype == OleDbType.LongVarBinary && (value == null || (long)(value as byte[]).Length == 0))
                 {
                     cmd.Parameters.Add("?", otype).Value = DBNull.Value;
                     if (sValues.Length > 0)
