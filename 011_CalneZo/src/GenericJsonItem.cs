@@ -132,7 +132,7 @@ namespace CalneZo
             if (!string.IsNullOrEmpty(this.value))
                 command.Parameters.Add("?", type, length).Value = this.dbTransformSimpleWhereClauseRValueSTRING();
             else
-                command.Parameters.Add("?", OleDbType.Empty).Value = null;
+                command.Parameters.Add("?", OleDbType.Empty).Value = DBNull.Value;
         }
 
         /// <summary>
@@ -269,7 +269,7 @@ namespace CalneZo
             if (this.value != null)
                 command.Parameters.Add("?", type, length).Value = this.dbTransformSimpleWhereClauseRValueUINT();
             else
-                command.Parameters.Add("?", OleDbType.Empty).Value = null;
+                command.Parameters.Add("?", OleDbType.Empty).Value = DBNull.Value;
         }
 
         public string dbTransformSimpleWhereClause(string whereclause)
@@ -338,7 +338,7 @@ namespace CalneZo
             if (this.value != null)
                 command.Parameters.Add("?", type, length).Value = this.dbTransformSimpleWhereClauseRValueDateTime();
             else
-                command.Parameters.Add("?", OleDbType.Empty).Value = null;
+                command.Parameters.Add("?", OleDbType.Empty).Value = DBNull.Value;
         }
 
         public virtual string dbTransformSimpleWhereClause(string whereclause)
