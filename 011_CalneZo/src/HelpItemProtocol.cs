@@ -435,7 +435,7 @@ namespace CalneZo
             {
                 // A null placeholder keeps the positional parameter count fixed when no protocol
                 // is chosen. The SQL text for this slot is then expected to accept a null.
-                command.Parameters.Add("?", System.Data.OleDb.OleDbType.Empty).Value = null;
+                command.Parameters.Add("?", System.Data.OleDb.OleDbType.Empty).Value = DBNull.Value;
             }
         }
 
