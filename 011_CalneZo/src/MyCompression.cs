@@ -37,9 +37,9 @@ namespace CalneZo
                     // Reads in 65535-byte blocks until Read returns 0, which marks the end of the
                     // compressed stream.
                     int rb=0;
-                    // OpenOrCreate does not truncate. If the existing file is longer, its old tail
-                    // bytes remain after the new data.
-                    using (var extractStream = new FileStream(outputfile, System.IO.FileMode.OpenOrCreate))
+                    // Create truncates an existing file, so none of its old tail bytes remain
+                    // after the new data.
+                    using (var extractStream = new FileStream(outputfile, System.IO.FileMode.Create))
                     {
                         do
                         {
@@ -61,7 +61,7 @@ namespace CalneZo
                     // Copy gunzip data into an extract stream
                     byte[] buffercompressed = new byte[65535];
                     int rb=0;
-                    using (var extractStream = new FileStream(outputfile, System.IO.FileMode.OpenOrCreate))
+                    using (var extractStream = new FileStream(outputfile, System.IO.FileMode.Create))
                     {
                         do
                         {
@@ -82,8 +82,8 @@ namespace CalneZo
         {
             if (type == CompressionType.Deflate)
             {
-                // OpenOrCreate without truncation: a longer prior file keeps trailing bytes.
-                using (var fileToCompressStream = new FileStream(outputfile, System.IO.FileMode.OpenOrCreate))
+                // Create truncates: a longer prior file keeps no trailing bytes.
+                using (var fileToCompressStream = new FileStream(outputfile, System.IO.FileMode.Create))
                 {
                     using (DeflateStream compressionStream = new DeflateStream(fileToCompressStream, CompressionMode.Compress, false))
                     {
@@ -93,7 +93,7 @@ namespace CalneZo
             }
             else
             {
-                using (var fileToCompressStream = new FileStream(outputfile, System.IO.FileMode.OpenOrCreate))
+                using (var fileToCompressStream = new FileStream(outputfile, System.IO.FileMode.Create))
                 {
                     using (GZipStream compressionStream = new GZipStream(fileToCompressStream, CompressionMode.Compress, false))
                     {
