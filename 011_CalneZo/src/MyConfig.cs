@@ -119,7 +119,7 @@ namespace CalneZo
             switch (key)
             {
                 case "Dsn":
-                    value = (Registry.GetValue(hkey, "Pilot 5 ODBC Connection string for decisional database", "").ToString()).DecryptFromb64(StringExtensions.Scrambling.EncryptedScrambling);
+                    value = ((Registry.GetValue(hkey, "Pilot 5 ODBC Connection string for decisional database", "") ?? "").ToString()).DecryptFromb64(StringExtensions.Scrambling.EncryptedScrambling);
                     if (!string.IsNullOrEmpty(value))
                     {
                         // The registry string stores an empty Integrated Security value. This
@@ -128,10 +128,10 @@ namespace CalneZo
                     }
                     break;
                 case "DsnType":
-                    value = Registry.GetValue(hkey, "Dbms decisional type", 1).ToString();
+                    value = (Registry.GetValue(hkey, "Dbms decisional type", 1) ?? 1).ToString();
                     break;
                 case "DsnHost":
-                    value = (Registry.GetValue(hkey, "Pilot 5 ODBC Connection string for host database", "").ToString()).DecryptFromb64(StringExtensions.Scrambling.EncryptedScrambling);
+                    value = ((Registry.GetValue(hkey, "Pilot 5 ODBC Connection string for host database", "") ?? "").ToString()).DecryptFromb64(StringExtensions.Scrambling.EncryptedScrambling);
                     if (!string.IsNullOrEmpty(value))
                     {
                         value = value.Replace(";Integrated Security=\"\";", ";Integrated Security=SSPI;");
@@ -216,147 +216,147 @@ namespace CalneZo
                     hkey = hkey + @"\RAPI\Spec";
                     // Only the exact string "YES" gives true. "yes" or any other value gives
                     // false.
-                    value = Registry.GetValue(hkey, "UseSecureChannel", "YES").ToString()=="YES" ? "true" : "false" ;
+                    value = (Registry.GetValue(hkey, "UseSecureChannel", "YES") ?? "YES").ToString()=="YES" ? "true" : "false" ;
                     break;
                 case "SecureChannelCertificateName":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "SecureChannelCertificateName", "").ToString();
+                    value = (Registry.GetValue(hkey, "SecureChannelCertificateName", "") ?? "").ToString();
                     break;
                 case "DefaultAuthScheme":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "DefaultAuthScheme", "Ntlm").ToString();
+                    value = (Registry.GetValue(hkey, "DefaultAuthScheme", "Ntlm") ?? "Ntlm").ToString();
                     if (string.IsNullOrEmpty(value))
                         value = "Ntlm";
                     break;
                 case "AdditionnalPath":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "AdditionnalPath", "srp").ToString();
+                    value = (Registry.GetValue(hkey, "AdditionnalPath", "srp") ?? "srp").ToString();
                     if (string.IsNullOrEmpty(value))
                         value = "srp";
                     break;
 
                 case "Port":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "Port", "").ToString();
+                    value = (Registry.GetValue(hkey, "Port", "") ?? "").ToString();
                     break;
 
                 case "ActiveDocumentation":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "ActiveDocumentation", "YES").ToString() == "YES" ? "true" : "false";
+                    value = (Registry.GetValue(hkey, "ActiveDocumentation", "YES") ?? "YES").ToString() == "YES" ? "true" : "false";
                     break;
                 case "LogFile":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "LogFile", "").ToString();
+                    value = (Registry.GetValue(hkey, "LogFile", "") ?? "").ToString();
                     break;
                 case "Cache Session Expiration":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "Cache Session Expiration", "10").ToString();
+                    value = (Registry.GetValue(hkey, "Cache Session Expiration", "10") ?? "10").ToString();
                     break;
                 case "Local SCAS":
                     hkey = hkey + @"\";
-                    value = Registry.GetValue(hkey, "Local SCAS", "http://localhost:80").ToString();
+                    value = (Registry.GetValue(hkey, "Local SCAS", "http://localhost:80") ?? "http://localhost:80").ToString();
                     if (string.IsNullOrEmpty(value))
                         value = "http://localhost:80";
                     break;
                 case "OAuthDecryption":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "OAuthDecryption", "Auto").ToString();
+                    value = (Registry.GetValue(hkey, "OAuthDecryption", "Auto") ?? "Auto").ToString();
                     break;
                 case "OAuthValidationAlgorithm":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "OAuthValidationAlgorithm", "HMACSHA256").ToString();
+                    value = (Registry.GetValue(hkey, "OAuthValidationAlgorithm", "HMACSHA256") ?? "HMACSHA256").ToString();
                     break;
                 case "OAuthValidationKey":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "OAuthValidationKey", "AutoGenerate,IsolateApps").ToString();
+                    value = (Registry.GetValue(hkey, "OAuthValidationKey", "AutoGenerate,IsolateApps") ?? "AutoGenerate,IsolateApps").ToString();
                     break;
                 case "OAuthDecryptionKey":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "OAuthDecryptionKey", "AutoGenerate,IsolateApps").ToString();
+                    value = (Registry.GetValue(hkey, "OAuthDecryptionKey", "AutoGenerate,IsolateApps") ?? "AutoGenerate,IsolateApps").ToString();
                     break;
                 case "OAuthAccessTokenExpire":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "OAuthAccessTokenExpire", "30").ToString();
+                    value = (Registry.GetValue(hkey, "OAuthAccessTokenExpire", "30") ?? "30").ToString();
                     break;
                 case "OAuthModeSupport":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "OAuthModeSupport", "TokenEndpointServer").ToString();
+                    value = (Registry.GetValue(hkey, "OAuthModeSupport", "TokenEndpointServer") ?? "TokenEndpointServer").ToString();
                     break;
                 case "JWTRealm":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "JWTRealm", "").ToString();
+                    value = (Registry.GetValue(hkey, "JWTRealm", "") ?? "").ToString();
                     break;
                 case "JWTIssuer":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "JWTIssuer", "").ToString();
+                    value = (Registry.GetValue(hkey, "JWTIssuer", "") ?? "").ToString();
                     break;
                 case "JWTAudience":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "JWTAudience", "").ToString();
+                    value = (Registry.GetValue(hkey, "JWTAudience", "") ?? "").ToString();
                     break;
                 case "JWTSecret":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "JWTSecret", "").ToString();
+                    value = (Registry.GetValue(hkey, "JWTSecret", "") ?? "").ToString();
                     break;
                 case "JWTCertificateFindValue":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "JWTCertificateFindValue", "").ToString();
+                    value = (Registry.GetValue(hkey, "JWTCertificateFindValue", "") ?? "").ToString();
                     break;
                 case "JWTCertificateFindType":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "JWTCertificateFindType", "").ToString();
+                    value = (Registry.GetValue(hkey, "JWTCertificateFindType", "") ?? "").ToString();
                     break;
                 case "SAMLAudience":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "SAMLAudience", "").ToString();
+                    value = (Registry.GetValue(hkey, "SAMLAudience", "") ?? "").ToString();
                     break;
                 case "SAMLIssuerThumbPrint":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "SAMLIssuerThumbPrint", "").ToString();
+                    value = (Registry.GetValue(hkey, "SAMLIssuerThumbPrint", "") ?? "").ToString();
                     break;
                 case "SAMLIssuerName":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "SAMLIssuerName", "").ToString();
+                    value = (Registry.GetValue(hkey, "SAMLIssuerName", "") ?? "").ToString();
                     break;
                 case "UmapiWorkGroup":
                     hkey = hkey + @"\WEB";
-                    value = Registry.GetValue(hkey, "Umapi WorkGroup", "").ToString();
+                    value = (Registry.GetValue(hkey, "Umapi WorkGroup", "") ?? "").ToString();
                     break;
                 case "UmapiLogin":
                     hkey = hkey + @"\";
-                    value = Registry.GetValue(hkey, "Umapi Admin Login", "").ToString();
+                    value = (Registry.GetValue(hkey, "Umapi Admin Login", "") ?? "").ToString();
                     break;
                 case "UmapiPassword":
                     hkey = hkey + @"\";
-                    value = (Registry.GetValue(hkey, "Umapi Admin Password", "").ToString()).DecryptFromb64(StringExtensions.Scrambling.EncryptedScrambling);
+                    value = ((Registry.GetValue(hkey, "Umapi Admin Password", "") ?? "").ToString()).DecryptFromb64(StringExtensions.Scrambling.EncryptedScrambling);
                     break;
                 case "UmapiCryptedPassword":
                     hkey = hkey + @"\";
-                    value = (Registry.GetValue(hkey, "Umapi Admin Password", "").ToString());
+                    value = ((Registry.GetValue(hkey, "Umapi Admin Password", "") ?? "").ToString());
                     break;
                 case "OlbUrl":
                     hkey = hkey + @"\WEB";
-                    value = Registry.GetValue(hkey, "TTS Domain Url", "").ToString();
+                    value = (Registry.GetValue(hkey, "TTS Domain Url", "") ?? "").ToString();
                     break;
                 case "ComComputerName":
                     hkey = hkey + @"\WEB";
-                    value = Registry.GetValue(hkey, "FTS machine name", "").ToString();
+                    value = (Registry.GetValue(hkey, "FTS machine name", "") ?? "").ToString();
                     break;
                 case "AuthenticationProcessVersion":
                     hkey = hkey + @"\WEB\Http\Spec";
-                    value = Registry.GetValue(hkey, "Authentication Process Version", "").ToString();
+                    value = (Registry.GetValue(hkey, "Authentication Process Version", "") ?? "").ToString();
                     break;
                 case "CSRFMode":
                     hkey = hkey + @"\WEB\Http\Spec";
-                    value = Registry.GetValue(hkey, "CSRF mode injection", "0").ToString();
+                    value = (Registry.GetValue(hkey, "CSRF mode injection", "0") ?? "0").ToString();
                     break;
                 case "NotificationEntity":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "NotificationEntity", "").ToString();
+                    value = (Registry.GetValue(hkey, "NotificationEntity", "") ?? "").ToString();
                     break;
                 case "NotificationAlias":
                     hkey = hkey + @"\RAPI\Spec";
-                    value = Registry.GetValue(hkey, "NotificationAlias", "").ToString();
+                    value = (Registry.GetValue(hkey, "NotificationAlias", "") ?? "").ToString();
                     break;
                 case "EnablePartitionningContrats":
                     // With the SFB licence the registry is never read: "Y-" with 1000
@@ -377,11 +377,11 @@ namespace CalneZo
                     break;
                 case "PDSWorkSpace":
                     hkey = hkey + @"\PDS";
-                    value = Registry.GetValue(hkey, "Workspace", "").ToString();
+                    value = (Registry.GetValue(hkey, "Workspace", "") ?? "").ToString();
                     break;
                 case "PwdRenewTimeout":
                     hkey = hkey + @"\PDS";
-                    value = Registry.GetValue(hkey, "Pwd renew timeout", "5").ToString();
+                    value = (Registry.GetValue(hkey, "Pwd renew timeout", "5") ?? "5").ToString();
                     break;
                 default:
                     value = ConfigurationManager.AppSettings[Key];
