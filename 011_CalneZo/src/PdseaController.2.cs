@@ -222,9 +222,9 @@ namespace CalneZo
             // l'option FN_STATUS est renseignée
             if (SealList.IndexOf("<PDSREF>") != -1)
             {
-                string[] seallines = SealList.Split(';');
+                string[] seallines = SealList.Substring(SealList.IndexOf("<PDSREF>")).Split(';');
                 XmlDocument sldoc = new XmlDocument();
-                sldoc.LoadXml("<root>" + seallines[0].Substring(SealList.IndexOf("<PDSREF>")) + "</root>");
+                sldoc.LoadXml("<root>" + seallines[0] + "</root>");
                 PDSSEAL_INFOResultat = JsonConvert.SerializeObject(sldoc);
                 PDSSEAL_INFOResultat = PDSSEAL_INFOResultat.Replace("#text", "id");
                 PDSSEAL_INFOResultat = PDSSEAL_INFOResultat.Replace("\"PDSREF\":{", "\"PDSREF\":[{");
