@@ -764,7 +764,7 @@ AND FILTERPAY.UTILISATION=1)))";
                                 if (ids.patternType == "legacy")
                                 {
                                     command.Parameters.Clear();
-                                    command.CommandText = "INSERT INTO PATTERNEXP (LABEL,TYPETRANS,TYPEDATA,VUNAME,VPNAME,RANDOM,DATE_TIME_CREAT) VALUES(?,?,1000,?,?,?,?)";
+                                    command.CommandText = "INSERT INTO PATTERNEXP (LABEL,TYPETRANS,TYPEDATA,VUNAME,VPNAME,RANDOM,DATE_TIME_CREAT) VALUES(?,?,1001,?,?,?,?)";
                                     command.Parameters.Add("?", OleDbType.VarChar, 35).Value = label;
                                     command.Parameters.Add("?", OleDbType.Integer).Value = type + 100;
                                     command.Parameters.Add("?", OleDbType.Char, 8).Value = oQuery.holdercode;
