@@ -2102,7 +2102,7 @@ namespace CalneZo
 
             string internalvisurights = "";
             // The visualisation and archive lists have no [Required], so a missing list reaches
-            // formatselection as null and fails.
+            // formatselection as null and gives type 0.
             int internalvisutype = formatselection(oQuery.internalvisurights, out internalvisurights);
 
             string realvisurights = "";
@@ -2114,7 +2114,7 @@ namespace CalneZo
             //Rank
             string internalrank1rights = "";
             // The rank lists are optional in the query, so an omitted list reaches
-            // formatselectionrank as null and fails there.
+            // formatselectionrank as null and gives type 0.
             int internalrank1type = formatselectionrank(oQuery.internalrank1rights, out internalrank1rights);
             string internalrank2rights = "";
             int internalrank2type = formatselectionrank(oQuery.internalrank2rights, out internalrank2rights);
@@ -2137,13 +2137,17 @@ namespace CalneZo
         /// Maps a list of account selections to a visibility type and a colon-terminated string. A
         /// single "*" gives type 3 (all), a non-empty list gives type 1 with each entry followed by
         /// ":", and an empty list gives type 2 (mask). For example, ["A1","B2"] gives type 1 and
-        /// "A1:B2:". A null list throws NullReferenceException on Count, and the endpoint returns
-        /// that as a 400.
+        /// "A1:B2:". A null list gives type 0 and an empty string.
         /// </summary>
         private int formatselection(List<string> selectionlist, out string accountlist)
         {
             int visutype = 0;
             accountlist = "";
+
+            if (selectionlist == null)
+            {
+                return visutype;
+            }
 
             //Cas admin
             if ((selectionlist.Count == 1) && (selectionlist[0] == "*"))
@@ -2175,12 +2179,17 @@ namespace CalneZo
         /// <summary>
         /// Serialises rank rights as usercode;amount;detail entries, each ended by ":". The type is
         /// 1 when at least one entry exists and 0 when the list is empty. For example, {usercode
-        /// "U1", amount 500, detail true} gives "U1;500;1:". A null list throws on foreach.
+        /// "U1", amount 500, detail true} gives "U1;500;1:". A null list is treated as empty.
         /// </summary>
         private int formatselectionrank(List<rankright> selectionlist, out string accountlist)
         {
             int visutype = 0;
             accountlist = "";
+
+            if (selectionlist == null)
+            {
+                return visutype;
+            }
 
             foreach (rankright user in selectionlist)
             {

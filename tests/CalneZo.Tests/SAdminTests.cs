@@ -212,9 +212,9 @@ namespace CalneZo.Tests
                 realrank1rights = new List<SAdminController.rankright>(), realrank2rights = new List<SAdminController.rankright>()
             };
             Assert.Equal("contract not exist", Db.Refused(Admin().SignatureRules(rules)));
-            // Lists the query leaves out are refused before the server is asked.
+            // A list the query leaves out is taken as empty, so the server is still asked.
             rules.realrank2rights = null;
-            Assert.IsType<BadRequestErrorMessageResult>(Admin().SignatureRules(rules));
+            Assert.Equal("contract not exist", Db.Refused(Admin().SignatureRules(rules)));
         }
 
         [Fact]
