@@ -26,7 +26,7 @@ namespace CalneZo
                             // check.
                             foreach (string entity in condition.values)
                             {
-                                bret = ValueValidation.IsValidRegex(condition, "\\$AA\\$|^[a-zA-Z0-9_]{1,8}$") && OpValidation.IsValidStringOp(condition.op);
+                                bret = ValueValidation.IsValidRegex(condition, "^(\\$AA\\$|[a-zA-Z0-9_]{1,8})$") && OpValidation.IsValidStringOp(condition.op);
                                 bError = !bret;
                             }
                             break;

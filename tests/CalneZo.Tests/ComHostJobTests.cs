@@ -84,6 +84,8 @@ namespace CalneZo.Tests
             Assert.Contains("b.xml", Pdf(Post("v1/pdssa/getticket", $"\"job\":{{\"id\":\"{b["id"]}\"}},\"detailed\":true")));
             Assert.Equal(2L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM S_TFI WHERE VPS_TFI=?", entity)));
             Assert.Equal(2, Post("v1/supea/getstatusorderslist", Holder + Eq("entitycode", entity)).Count());
+            // An entity code in a filter is $AA$ or a code, not text that holds $AA$.
+            Assert.Equal("The request is invalid.", Refused("v1/supea/getstatusorderslist", Holder + Eq("entitycode", entity + "$AA$")));
             Assert.StartsWith("Duplicate file", Refused("v1/pdssa/addfile", $"\"entitycode\":\"{entity}\",\"servicecode\":\"PAY\",\"clientcode\":\"CLI\",\"protocol\":\"Ftp\",\"filename\":\"a.xml\",\"filedata\":\"{Data("pay a")}\""));
         }
 
