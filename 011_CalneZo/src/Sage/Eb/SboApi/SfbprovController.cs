@@ -28,7 +28,7 @@ namespace Sage.Eb.SboApi
         public class CreateHoldingQuery
         {
             [Required]
-            [RegularExpression(@"^[a-zA-Z0-9]*${1,8}")]
+            [RegularExpression(@"^[a-zA-Z0-9]{1,8}$")]
             public String octaveid { get; set; }
 
             [Required]
@@ -124,7 +124,7 @@ namespace Sage.Eb.SboApi
         public class ExistHoldingQuery
         {
             [Required]
-            [RegularExpression(@"^[a-zA-Z0-9]*${1,8}")]
+            [RegularExpression(@"^[a-zA-Z0-9]{1,8}$")]
             public String octaveid { get; set; }
 
 
