@@ -513,11 +513,17 @@ UNION ALL
 
         /// <summary>
         /// Builds the tool arguments, launches the keyvault update and caches its task under a new
-        /// id. Unlike the other handlers, this one calls no user check.
+        /// id. Like the other handlers, it runs the user check first.
         /// </summary>
         private UpdateKeyvaultAsyncResponse updatekeyvaultasync2(PdsHolderQuery oQuery)
         {
             var oResult = new UpdateKeyvaultAsyncResponse();
+
+            // Contrôle utilisateur (existe, actif, pas readonly ni verrouillé)
+            // Lève exception si erreur de parsing JSON ou de contrôle
+            var oUserEntity = new UserEntity();
+            oUserEntity.Check(ActionContext, oQuery.entitycode, oQuery.holdercode, oQuery.fncode);
+
             try
             {
                 var hold_name = ActionContext.ActionArguments["Tenant"] as string;
