@@ -136,7 +136,7 @@ AND WMFILE.SENS = 0";
 
                     dTmp = reader["AMOUNT"].ToString().Trim();
                     if (dTmp == "") trf.vtotamount = "-1";
-                    else trf.vtotamount = (dTmp).ToString(CultureInfo.InvariantCulture);
+                    else trf.vtotamount = Convert.ToString(reader["AMOUNT"], CultureInfo.InvariantCulture).Trim();
 
                     trf.currency = reader["DEVREF"].ToString().Trim();
 
@@ -156,7 +156,7 @@ AND WMFILE.SENS = 0";
 
                     dTmp = reader["TOT_TFI"].ToString().Trim();
                     if (dTmp == "") trf.dbvtotamount = "-1";
-                    else trf.dbvtotamount = (dTmp).ToString(CultureInfo.InvariantCulture);
+                    else trf.dbvtotamount = Convert.ToString(reader["TOT_TFI"], CultureInfo.InvariantCulture).Trim();
 
                     trf.amountdev = reader["AMOUNTDEV_TFI"].ToString().Trim();
 
@@ -237,9 +237,9 @@ AND WMFILE.SENS = 0";
                     cmd.Parameters.Add("?", OleDbType.Integer).Value = nId;
                 }
                 cmd.CommandText = string.Format("DELETE FROM FIDEBICS WHERE TRF_ID_FIC IN({0})", sIds);
-                cmd.ExecuteReader().Close();
+                int nDeleted = cmd.ExecuteNonQuery();
                 cmd.CommandText = string.Format("DELETE FROM FIDSWIFT WHERE TRF_ID_FIC IN({0})", sIds);
-                if (cmd.ExecuteNonQuery() == 0)
+                if (nDeleted + cmd.ExecuteNonQuery() == 0)
                     throw new Exception("nodata");
                 cmd.Dispose();
                 oConnection.Close();
