@@ -82,8 +82,8 @@ namespace CalneZo
                               "FROM ENTITE E\r\n" +
                               "INNER JOIN EBICSMD M ON E.VPNAME=M.VPNAME AND M.VCNAME='$AA$'\r\n" +
                               "INNER JOIN EBICSUSERS_DEM D ON M.VPNAME=D.VPNAME AND M.ALIAS=D.ALIAS\r\n" +
-                              "INNER JOIN LIEN_NTW ON M.NET_NAME=LIEN_NTW.NETNAME\r\n" +
-                              "INNER JOIN TCPIP T ON M.VPNAME=T.VPNAME\r\n" +
+                              "INNER JOIN LIEN_NTW ON M.NET_NAME=LIEN_NTW.NETNAME AND M.VPNAME=LIEN_NTW.VPNAME\r\n" +
+                              "INNER JOIN TCPIP T ON M.VPNAME=T.VPNAME AND M.NET_NAME=T.NETNAME\r\n" +
                               "INNER JOIN GRP_ENT G ON E.NUM_FOLDER=G.NUM_FOLDER\r\n" +
                               "INNER JOIN SIGN_ENT S ON S.VPNAME=E.VPNAME\r\n" +
                               "WHERE G.FOLDER='BANQUES' AND TYPE_PARTENAIRE=1";
