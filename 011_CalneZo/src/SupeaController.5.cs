@@ -661,6 +661,15 @@ AND IUT.ID_UTIL=(SELECT ID_UTIL FROM IUT WHERE VUNAME=?)))";
             try
             {
                 // pour chaque order concerné relancer l'exit
+                if (oQuery.exits != null)
+                {
+                    using (OleDbConnection oCheckConnection = new OleDbConnection((String)ActionContext.ActionArguments["ConnectionString"]))
+                    {
+                        oCheckConnection.MyOpen();
+                        var checkEntity = new UserEntity();
+                        checkEntity.Check(this.ActionContext, oCheckConnection, oQuery.entitycode, oQuery.holdercode, oQuery.fncode);
+                    }
+                }
                 if (oQuery.exits == null)
                 {
                     using (OleDbConnection oConnection = new OleDbConnection((String)ActionContext.ActionArguments["ConnectionString"]))
@@ -669,8 +678,8 @@ AND IUT.ID_UTIL=(SELECT ID_UTIL FROM IUT WHERE VUNAME=?)))";
                         oConnection.MyOpen();
 
                         var userEntity = new UserEntity();
-                        // Rights are only checked on this path. When the caller supplies the exit
-                        // list, no UserEntity check is done here.
+                        // Rights are checked here on this path. When the caller supplies the exit
+                        // list, the UserEntity check is done above instead.
                         userEntity.Check(this.ActionContext, oConnection, oQuery.entitycode, oQuery.holdercode, oQuery.fncode);
 
                         OleDbCommand oCommand = new OleDbCommand();
