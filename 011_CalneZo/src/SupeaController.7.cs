@@ -451,13 +451,12 @@ namespace CalneZo
 					line.type = (ExitType)reader.GetInteger("TYPEEXIT");
 					line.order = reader.GetInteger("ORDEREXIT");
 					line.name = reader["EXITNAME"].ToString().Trim();
-					// GetDateTime on a NULL column throws, even though the response fields are
-					// nullable.
-					line.date = reader.GetDateTime(reader.GetOrdinal("DATE_REC"));
+					// A NULL date column is returned as a null date in the nullable response fields.
+					line.date = reader.IsDBNull(reader.GetOrdinal("DATE_REC")) ? (DateTime?)null : reader.GetDateTime(reader.GetOrdinal("DATE_REC"));
 					line.retry = reader.GetInteger("NBRETRY");
 					line.user = reader["NOMUTILISATEUR"].ToString().Trim();
-					line.start = reader.GetDateTime(reader.GetOrdinal("DATETIMEDEB"));
-					line.end = reader.GetDateTime(reader.GetOrdinal("DATETIMEFIN"));
+					line.start = reader.IsDBNull(reader.GetOrdinal("DATETIMEDEB")) ? (DateTime?)null : reader.GetDateTime(reader.GetOrdinal("DATETIMEDEB"));
+					line.end = reader.IsDBNull(reader.GetOrdinal("DATETIMEFIN")) ? (DateTime?)null : reader.GetDateTime(reader.GetOrdinal("DATETIMEFIN"));
 					line.rc = reader.GetInteger("RCEXIT");
 					line.detail = reader["LIBRCEXIT"].ToString().Trim();
 					data.Add(line);
@@ -525,8 +524,13 @@ namespace CalneZo
 				var command = new OleDbCommand();
 				command.Connection = connection;				
 				string sRequest = @"SELECT IDHSTNTF,DATANTF FROM DATANTF WHERE IDHSTNTF=?";
+				bool noRight = oQuery.entitycode.Equals("$AA$", StringComparison.InvariantCultureIgnoreCase);
+				if (!noRight)
+					sRequest += " AND IDHSTNTF IN (SELECT IDHSTNTF FROM HST_NTF WHERE VPNAME IN (SELECT RTRIM(VPNAME) FROM UTILS,IUT WHERE UTILS.VUNAME=IUT.VUNAME AND IUT.ID_UTIL=(SELECT ID_UTIL FROM IUT WHERE IUT.VUNAME=?)))";
 				command.CommandText = sRequest;
 				command.Parameters.Add("?", OleDbType.Integer).Value = oQuery.id;				
+				if (!noRight)
+					command.Parameters.Add("?", OleDbType.VarChar, 8).Value = oQuery.holdercode;
 				var reader = command.ExecuteReader();
 				// Only the first row for this id is read. When no row matches, the response comes
 				// back with id, body and attachments all null.
@@ -661,10 +665,9 @@ namespace CalneZo
 					line.alias = reader["ALIASNTF"].ToString().Trim();
 					line.objet = reader["OBJECT"].ToString().Trim();
 					line.tracefile = reader["NOMFICTRACE"].ToString().Trim();
-					// PTCEXTRAINFO is cast straight to a byte array, so a NULL column value makes
-					// this cast throw.
-					byte[] bufferlog = (byte[])reader["PTCEXTRAINFO"];
-					line.traceinfo = System.Text.Encoding.UTF8.GetString(bufferlog);
+					// A NULL PTCEXTRAINFO column leaves traceinfo null.
+					byte[] bufferlog = reader["PTCEXTRAINFO"] as byte[];
+					line.traceinfo = bufferlog == null ? null : System.Text.Encoding.UTF8.GetString(bufferlog);
 					line.domain = reader["NOMDOM"].ToString().Trim();
 					line.protocolname = (NtfProtocol)reader.GetInteger("TYPENTF");
 					line.internalref = reader["NUMREQINT"].ToString().Trim();
