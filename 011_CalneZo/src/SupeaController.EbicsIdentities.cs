@@ -98,7 +98,7 @@ namespace CalneZo
             public string clientcode { get; set; }
 
             [Required]
-            [RegularExpression(@"^[ a-zA-Z0-9_-]*${1,35}")]
+            [RegularExpression(@"^[ a-zA-Z0-9_-]{1,35}$")]
             public string identitycode { get; set; }
         }
 

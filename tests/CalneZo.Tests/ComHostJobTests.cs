@@ -291,6 +291,8 @@ namespace CalneZo.Tests
             Post("v1/commea/ebicsrevokationkeys", keys);
             Assert.Equal(4, Convert.ToInt32(Scalar("SELECT STATE FROM EBICSUSERS_DEM WHERE USERID=?", user)));
             Assert.StartsWith("Unknown EBICS subscriber", Refused("v1/supea/renewebicstid", Holder + "," + ids + ",\"userid\":\"NOBODY\""));
+            // An identity code has 1 to 35 characters.
+            Assert.Equal("The request is invalid.", Refused("v1/supea/renewebicstid", Holder + "," + ids.Replace("ID1", new string('I', 36)) + $",\"userid\":\"{user}\""));
         }
 
         [Fact]
