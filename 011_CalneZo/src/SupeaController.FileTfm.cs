@@ -62,12 +62,12 @@ namespace CalneZo
         }
 
         /// <summary>
-        /// jobs is a public field with no validation attribute, so an empty or missing job list is
+        /// jobs is a public property with no validation attribute, so an empty or missing job list is
         /// not rejected at this level.
         /// </summary>
         public class ReRecvCommsaStandardQuery : PdsHolderQuery
         {
-            public List<ReRecvJobCommsaStandardQuery> jobs;
+            public List<ReRecvJobCommsaStandardQuery> jobs { get; set; }
         }
 
         /// <summary>
