@@ -249,6 +249,8 @@ ORDER BY STATUS_DATE DESC";
             using (OleDbConnection oConnection = new OleDbConnection(ActionContext.ActionArguments["ConnectionString"] as string))
             {
                 oConnection.MyOpen();
+                UserEntity user = new UserEntity();
+                user.Check(ActionContext, oConnection, oQuery.entitycode, oQuery.holdercode, oQuery.fncode);
 
                 OleDbCommand oCommand = new OleDbCommand();
                 oCommand.Connection = oConnection;
@@ -519,6 +521,7 @@ ORDER BY WE.VPNAME ASC,WE.VXNAME ASC,WE.VCNAME ASC,WE.PROTOCOLE ASC";
 
                     OleDbCommand oCommand = new OleDbCommand();
                     oCommand.Connection = oConnection;
+                    oCommand.Transaction = oConnection.BeginTransaction();
 
                     oCommand.CommandText = @"DELETE FROM WMRIGHTUSER WHERE RTRIM(VUNAME)=? AND WMREID IN 
 (SELECT WMREID FROM WMRIGHTENTITY WHERE RTRIM(WMVPNAME)=?)";
@@ -556,12 +559,14 @@ SELECT ?,WMREID FROM WMRIGHTENTITY WHERE WMREID IN ({0}) AND RTRIM(WMVPNAME)=?",
                         oResponse.issue = "SuccessSave";                       
                     }
 
+                    oCommand.Transaction.Commit();
                     oCommand.Dispose();
                     oConnection.Close();
                 }
                 catch (Exception ex)
                 {
                     oResponse.issue = ex.Message;
+                    throw;
                 }
             return oResponse;
         }

@@ -240,8 +240,11 @@ namespace CalneZo.Tests
             Assert.Equal(HttpStatusCode.Unauthorized, Call("geteventcount", Holder + ",\"id\":1", password: "wrong").StatusCode);
             // SimpleApi only: the supervision API asks for ExtendedApi.
             Assert.Equal(HttpStatusCode.Forbidden, Call("geteventcount", Holder + ",\"id\":1", "simple", "simple").StatusCode);
-            // No rights on the entity.
-            Assert.Equal(HttpStatusCode.Forbidden, Call("geteventdata", "\"entitycode\":\"OTHER\",\"holdercode\":\"ADMIN\",\"fncode\":\"SUPE@\",\"id\":1").StatusCode);
+            // No rights on the entity, to read its events or to save supervisor rights on it.
+            string other = "\"entitycode\":\"OTHER\",\"holdercode\":\"ADMIN\",\"fncode\":\"SUPE@\"";
+            Assert.Equal(HttpStatusCode.Forbidden, Call("geteventdata", other + ",\"id\":1").StatusCode);
+            Assert.Equal(HttpStatusCode.Forbidden, Call("geteventcount", other + ",\"id\":1").StatusCode);
+            Assert.Equal(HttpStatusCode.Forbidden, Call("savecontractsups", other + ",\"sup_entitycode\":\"SUPENT3\",\"sup_usercode\":\"SUPV1\",\"selids\":[]").StatusCode);
             // The function code is required.
             Assert.Equal(HttpStatusCode.BadRequest, Call("geteventcount", "\"entitycode\":\"$AA$\",\"holdercode\":\"ADMIN\",\"id\":1").StatusCode);
             // An unknown filter field.
