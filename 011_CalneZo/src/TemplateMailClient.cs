@@ -55,7 +55,7 @@ namespace CalneZo
             else
             {
                 var folder = Path.GetDirectoryName(logFileName);
-                if(!Directory.Exists(folder))
+                if(!string.IsNullOrEmpty(folder) && !Directory.Exists(folder))
                 {
                     Directory.CreateDirectory(folder);
                 }
@@ -86,14 +86,14 @@ namespace CalneZo
 
             if (enableSsl)
             {
-                // StartTlsWhenAvailable falls back to plain text when the server does not offer
-                // STARTTLS. A port of 0 lets MailKit choose the default port.
-                m_smtpClient.Connect(host, port, SecureSocketOptions.StartTlsWhenAvailable);
+                // StartTls fails the connection when the server does not offer STARTTLS.
+                // A port of 0 lets MailKit choose the default port.
+                m_smtpClient.Connect(host, port, SecureSocketOptions.StartTls);
             }
             else
             {
-                // This path ignores the port argument and uses the default port.
-                m_smtpClient.Connect(host);
+                // A port of 0 lets MailKit choose the default port.
+                m_smtpClient.Connect(host, port);
             }
             
             TraceServerCapabilities();
@@ -405,7 +405,7 @@ namespace CalneZo
                 while (enumerator.MoveNext())
                 {
                     X509Certificate2 currentCertificate = enumerator.Current.Certificate;
-                    var certificates = store.Certificates.Find(X509FindType.FindBySubjectName, currentCertificate.Subject.ToString(), false);
+                    var certificates = store.Certificates.Find(X509FindType.FindBySubjectDistinguishedName, currentCertificate.Subject.ToString(), false);
                     if (certificates != null && certificates.Count > 0)
                     {
                         ApiEventSource.Log.Information(currentCertificate.Subject.ToString() + " installed on local machine");
