@@ -125,13 +125,12 @@ namespace CalneZo
 
                 foreach (string s in arrvalue)
                 {
-                    if (!Regex.IsMatch(s, @"^[0-9A-Fa-f]+$"))
+                    if (!Regex.IsMatch(s, @"^[0-9A-Fa-f]{64}$"))
                     {
                         bValid = false;
                         break;
                     }
-                    // Only the last item decides the length check, and an earlier item of the
-                    // wrong length is not caught. An empty array fails.
+                    // Every item must be exactly 64 hex digits. An empty array fails.
                     bValid = s.Length == 64;
                 }
             }
