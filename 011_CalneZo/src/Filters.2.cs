@@ -117,7 +117,7 @@ namespace CalneZo
                             result = OpValidation.IsValidEqNeqOp(filter.op) && Array.TrueForAll(filter.values, v => Enum.TryParse(v, true, out NtfProtocol _));
                             break;
                         case "tabentitycode":
-                            result = ValueValidation.IsValidRegex(filter, "\\$AA\\$|^[a-zA-Z0-9_]{1,8}$") && OpValidation.IsValidStringOp(filter.op);
+                            result = ValueValidation.IsValidRegex(filter, "^(\\$AA\\$|[a-zA-Z0-9_]{1,8})$") && OpValidation.IsValidStringOp(filter.op);
                             break;
                         case "alias":
                             result = ValueValidation.IsValidStringLength(filter, 8) && OpValidation.IsValidStringOp(filter.op);

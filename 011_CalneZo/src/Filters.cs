@@ -39,7 +39,7 @@ namespace CalneZo
                             hasError = !result;
                             break;
                         case "tabentitycode":
-                            result = ValueValidation.IsValidRegex(filter, "\\$AA\\$|^[a-zA-Z0-9_]{1,8}$") &&
+                            result = ValueValidation.IsValidRegex(filter, "^(\\$AA\\$|[a-zA-Z0-9_]{1,8})$") &&
                                      OpValidation.IsValidStringOp(filter.op);
                             hasError = !result;
                             break;
@@ -298,7 +298,7 @@ namespace CalneZo
                             }
                             break;
                         case "entitycode":
-                            result = ValueValidation.IsValidRegex(filter, "\\$AA\\$|^[a-zA-Z0-9_]{1,8}$") &&
+                            result = ValueValidation.IsValidRegex(filter, "^(\\$AA\\$|[a-zA-Z0-9_]{1,8})$") &&
                                      OpValidation.IsValidStringOp(filter.op);
                             hasError = !result;
                             break;
@@ -670,7 +670,7 @@ namespace CalneZo
                             var entityCodes = filter.values;
                             for (int i = 0; i < entityCodes.Length; i++)
                             {
-                                result = ValueValidation.IsValidRegex(filter, "\\$AA\\$|^[a-zA-Z0-9_]{1,8}$") &&
+                                result = ValueValidation.IsValidRegex(filter, "^(\\$AA\\$|[a-zA-Z0-9_]{1,8})$") &&
                                          OpValidation.IsValidStringOp(filter.op);
                                 hasError = !result;
                             }

@@ -46,7 +46,7 @@ namespace CalneZo
                             break;
 
                         case "entitycode":
-                            bRes = ValueValidation.IsValidRegex(item, @"\$AA\$|^[a-zA-Z0-9_]{1,8}$") && OpValidation.IsValidStringOp(item.op);
+                            bRes = ValueValidation.IsValidRegex(item, @"^(\$AA\$|[a-zA-Z0-9_]{1,8})$") && OpValidation.IsValidStringOp(item.op);
                             bError = !bRes;
                             break;
 
