@@ -29,7 +29,7 @@ namespace CalneZo
             public string servicecode {get;set;}
             [Required][RegularExpression(@"^.{1,8}$")]
             public string clientcode {get;set;}
-            [Required][RegularExpression(@"^[ a-zA-Z0-9]*${1,35}")]
+            [Required][RegularExpression(@"^[ a-zA-Z0-9]{1,35}$")]
             public string identitycode {get;set;}
             [Required][RegularExpression(@"^[a-zA-Z0-9,=]{1,35}$")]
             public string userid {get;set;}
@@ -119,7 +119,7 @@ namespace CalneZo
             public string servicecode {get;set;}
             [Required][RegularExpression(@"^.{1,8}$")]
             public string clientcode {get;set;}
-            [Required][RegularExpression(@"^[ a-zA-Z0-9]*${1,35}")]
+            [Required][RegularExpression(@"^[ a-zA-Z0-9]{1,35}$")]
             public string identitycode {get;set;}
             [Required][RegularExpression(@"^[a-zA-Z0-9,=]{1,35}$")]
             public string userid {get;set;}

@@ -56,7 +56,7 @@ namespace CalneZo
             [RegularExpression(@"^.{1,8}$")]
             public string clientcode { get; set; }
 
-            [Required, RegularExpression(@"^[ a-zA-Z0-9_-]*${1,35}")]
+            [Required, RegularExpression(@"^[ a-zA-Z0-9_-]{1,35}$")]
             public string identitycode { get; set; }
 
             /// <summary>
@@ -116,7 +116,7 @@ namespace CalneZo
             [RegularExpression(@"^.{1,8}$")]
             public string clientcode { get; set; }
 
-            [Required, RegularExpression(@"^[ a-zA-Z0-9_-]*${1,35}")]
+            [Required, RegularExpression(@"^[ a-zA-Z0-9_-]{1,35}$")]
             public string identitycode { get; set; }
 
             [Required, RegularExpression(@"^.{1,35}$")]
@@ -173,7 +173,7 @@ namespace CalneZo
             [RegularExpression(@"^.{1,8}$")]
             public string clientcode { get; set; }
 
-            [Required, RegularExpression(@"^[ a-zA-Z0-9_-]*${1,35}")]
+            [Required, RegularExpression(@"^[ a-zA-Z0-9_-]{1,35}$")]
             public string identitycode { get; set; }
 
             [Required, RegularExpression(@"^.{1,35}$")]
@@ -216,7 +216,7 @@ namespace CalneZo
             [RegularExpression(@"^.{1,8}$")]
             public string clientcode { get; set; }
 
-            [Required, RegularExpression(@"^[ a-zA-Z0-9_-]*${1,35}")]
+            [Required, RegularExpression(@"^[ a-zA-Z0-9_-]{1,35}$")]
             public string identitycode { get; set; }
 
             [Required, RegularExpression(@"^.{1,35}$")]
@@ -262,7 +262,7 @@ namespace CalneZo
             [RegularExpression(@"^.{1,8}$")]
             public string clientcode { get; set; }
 
-            [Required, RegularExpression(@"^[ a-zA-Z0-9_-]*${1,35}")]
+            [Required, RegularExpression(@"^[ a-zA-Z0-9_-]{1,35}$")]
             public string identitycode { get; set; }
 
             [Required, RegularExpression(@"^.{1,35}$")]
@@ -317,7 +317,7 @@ namespace CalneZo
             [RegularExpression(@"^.{1,8}$")]
             public string clientcode { get; set; }
 
-            [Required, RegularExpression(@"^[ a-zA-Z0-9_-]*${1,35}")]
+            [Required, RegularExpression(@"^[ a-zA-Z0-9_-]{1,35}$")]
             public string identitycode { get; set; }
 
             [Required, RegularExpression(@"^[a-zA-Z0-9,=]{1,35}$")]
@@ -458,7 +458,7 @@ namespace CalneZo
 
             public int page { get; set; }
 
-            [RegularExpression(@"^[a-zA-Z0-9]*${1,8}")]
+            [RegularExpression(@"^[a-zA-Z0-9]{1,8}$")]
             public string ordercol { get; set; }
 
             /// <summary>

@@ -665,7 +665,7 @@ namespace CalneZo
             /// Contract holding bank bank code
             /// </summary>
             [Required]
-            [RegularExpression(@"^[a-zA-Z0-9]*${1,8}")]
+            [RegularExpression(@"^[a-zA-Z0-9]{1,8}$")]
             public string bankcode { get; set; }
 
             /// <summary>
@@ -765,7 +765,7 @@ namespace CalneZo
             /// Contract holding bank bank code
             /// </summary>
             [Required]
-            [RegularExpression(@"^[a-zA-Z0-9]*${1,8}")]
+            [RegularExpression(@"^[a-zA-Z0-9]{1,8}$")]
             public string bankcode { get; set; }
 
             /// <summary>
@@ -860,7 +860,7 @@ namespace CalneZo
             /// Contract holding bank bank code
             /// </summary>
             [Required]
-            [RegularExpression(@"^[a-zA-Z0-9]*${1,8}")]
+            [RegularExpression(@"^[a-zA-Z0-9]{1,8}$")]
             public string bankcode { get; set; }
 
             /// <summary>
@@ -947,7 +947,7 @@ namespace CalneZo
             /// Contract holding bank bank code
             /// </summary>
             [Required]
-            [RegularExpression(@"^[a-zA-Z0-9]*${1,8}")]
+            [RegularExpression(@"^[a-zA-Z0-9]{1,8}$")]
             public string bankcode { get; set; }
 
             /// <summary>

@@ -29,7 +29,7 @@ namespace Sage.Eb.SboApi
         {
             // A Bank-identifier
             [Required]
-            [RegularExpression("^[a-zA-Z0-9]*${1,8}")]
+            [RegularExpression("^[a-zA-Z0-9]{1,8}$")]
             public string octaveid { get; set; }
 
             // Société FileBank
@@ -37,12 +37,12 @@ namespace Sage.Eb.SboApi
             public string socid { get; set; }
             // Service
             [Required]
-            [RegularExpression("^[a-zA-Z0-9]*${1,8}")]
+            [RegularExpression("^[a-zA-Z0-9]{1,8}$")]
             public string service { get; set; }
 
             // BIC (start 4 alpha, end 2)
             [Required]
-            [RegularExpression("^[a-zA-Z0-9]*${1,11}")]
+            [RegularExpression("^[a-zA-Z0-9]{1,11}$")]
             public string bic { get; set; }
             // Protocole
             [JsonConverter(typeof(StringEnumConverter))]

@@ -27,7 +27,7 @@ namespace Sage.Eb.SboApi
         /// </summary>
         public class BankDefinitionListQuery
         {
-            [RegularExpression(@"^[a-zA-Z0-9]*${1,8}")]
+            [RegularExpression(@"^[a-zA-Z0-9]{1,8}$")]
             public string octaveid { get; set; }
             
             public string socid { get; set; }
@@ -55,12 +55,12 @@ namespace Sage.Eb.SboApi
         public class BankCategServiceListQuery
         {
             [Required]
-            [RegularExpression(@"^[a-zA-Z0-9]*${1,8}")]
+            [RegularExpression(@"^[a-zA-Z0-9]{1,8}$")]
             public string octaveid { get; set; }
             [Required]
             public string socid { get; set; }
             [Required]
-            [RegularExpression(@"^[a-zA-Z0-9]*${1,11}")]
+            [RegularExpression(@"^[a-zA-Z0-9]{1,11}$")]
             public string bic { get; set; }
             [Required]
             public vfsCategoryType category { get; set; }
@@ -78,12 +78,12 @@ namespace Sage.Eb.SboApi
         public class ListStoreQuery
         {
             [Required]
-            [RegularExpression(@"^[a-zA-Z0-9]*${1,8}")]
+            [RegularExpression(@"^[a-zA-Z0-9]{1,8}$")]
             public string octaveid { get; set; }
             [Required]
             public string socid { get; set; }
             [Required]
-            [RegularExpression(@"^[a-zA-Z0-9]*${1,8}")]
+            [RegularExpression(@"^[a-zA-Z0-9]{1,8}$")]
             public string service { get; set; }
             /// <summary>
             /// Optional; when given it must be 0 to 11 letters or digits.
@@ -157,18 +157,18 @@ namespace Sage.Eb.SboApi
         public class GetStoreQuery
         {
             [Required]
-            [RegularExpression(@"^[a-zA-Z0-9]*${1,8}")]
+            [RegularExpression(@"^[a-zA-Z0-9]{1,8}$")]
             public string octaveid { get; set; }
 
             [Required]
             public string socid { get; set; }
 
             [Required]
-            [RegularExpression(@"^[a-zA-Z0-9]*${1,8}")]
+            [RegularExpression(@"^[a-zA-Z0-9]{1,8}$")]
             public string service { get; set; }
 
             [Required]
-            [RegularExpression(@"^[a-zA-Z0-9]*${1,8}")]
+            [RegularExpression(@"^[a-zA-Z0-9]{1,8}$")]
             public string fileid { get; set; }
 
             public void validate() 
