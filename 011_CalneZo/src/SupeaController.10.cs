@@ -619,9 +619,9 @@ UNION ALL
                     throw new Exception("id");
                 }
 
-                // Reading Result blocks the request until the external process ends, so a poll on
-                // a running update waits instead of returning done=false.
-                if (task.Result.Completed)
+                // Result is read only once the external process has ended, so a poll on a
+                // running update returns done=false at once.
+                if (task.IsCompleted && task.Result.Completed)
                 {
                     string res = task.Result.Output;
 
