@@ -1353,7 +1353,7 @@ namespace Sage.Eb.SwiftPNP2
         /// </summary>
         public static void Compute(string LAULeft, string LAURight, string sourceFile, string destFile)
         {
-            using (System.IO.FileStream stream = new System.IO.FileStream(sourceFile, System.IO.FileMode.Open))
+            using (System.IO.FileStream stream = new System.IO.FileStream(sourceFile, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read))
             {
                 using (System.IO.FileStream stream2 = new System.IO.FileStream(destFile, System.IO.FileMode.Create))
                 {
@@ -1423,7 +1423,7 @@ namespace Sage.Eb.SwiftPNP2
             {
                 using (System.Security.Cryptography.HMACSHA256 hmac = new System.Security.Cryptography.HMACSHA256(keyBytes))
                 {
-                    using (System.IO.FileStream stream = new System.IO.FileStream(sourceFile, System.IO.FileMode.Open))
+                    using (System.IO.FileStream stream = new System.IO.FileStream(sourceFile, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read))
                     {
                         byte[] hash = hmac.ComputeHash(stream);
                         if (!HashMatches(hash, storedHash))
@@ -1448,7 +1448,7 @@ namespace Sage.Eb.SwiftPNP2
                 byte[] storedHash = Convert.FromBase64String(b64Hash);
                 using (System.Security.Cryptography.HMACSHA256 hmac = new System.Security.Cryptography.HMACSHA256(keyBytes))
                 {
-                    using (System.IO.FileStream stream = new System.IO.FileStream(sourceFile, System.IO.FileMode.Open))
+                    using (System.IO.FileStream stream = new System.IO.FileStream(sourceFile, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read))
                     {
                         byte[] hash = hmac.ComputeHash(stream);
                         if (!HashMatches(hash, storedHash))
@@ -1467,7 +1467,7 @@ namespace Sage.Eb.SwiftPNP2
         /// </summary>
         public static bool VerifyXmlV2Lau(string LAUKey, string sourceFile)
         {
-            using (System.IO.FileStream stream = new System.IO.FileStream(sourceFile, System.IO.FileMode.Open))
+            using (System.IO.FileStream stream = new System.IO.FileStream(sourceFile, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read))
             {
                 using (System.IO.BinaryReader reader = new System.IO.BinaryReader(stream))
                 {

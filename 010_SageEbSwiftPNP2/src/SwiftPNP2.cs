@@ -263,7 +263,7 @@ namespace Sage.Eb.SwiftPNP2
         private void ParseCpnFile(string filenameCpn, string xmlFilename)
         {
             byte[] numArray = new byte[31];
-            using (FileStream input = new FileStream(filenameCpn, FileMode.Open))
+            using (FileStream input = new FileStream(filenameCpn, FileMode.Open, FileAccess.Read, FileShare.Read))
             {
                 using (BinaryReader binaryReader = new BinaryReader((Stream)input))
                 {
@@ -350,7 +350,7 @@ namespace Sage.Eb.SwiftPNP2
             string destFilename = Path.GetFileNameWithoutExtension(xmlFilename) + ".dat";
             string folder = Path.GetDirectoryName(xmlFilename);
             
-            using (FileStream fsSrc = new FileStream(xmlFilename, FileMode.Open)) //original file
+            using (FileStream fsSrc = new FileStream(xmlFilename, FileMode.Open, FileAccess.Read, FileShare.Read)) //original file
             using (FileStream fsDst = new FileStream(Path.Combine(folder, destFilename), FileMode.Create))
             {
                 if (fsSrc != null)
@@ -530,7 +530,7 @@ namespace Sage.Eb.SwiftPNP2
             int retVal = 0;
             int buffer_size = 49152;
 
-            using (FileStream fsSrc = new FileStream(srcFile, FileMode.Open))
+            using (FileStream fsSrc = new FileStream(srcFile, FileMode.Open, FileAccess.Read, FileShare.Read))
             using (FileStream fsDst = new FileStream(destFile, FileMode.Open))
             {
                 if (fsDst != null)
