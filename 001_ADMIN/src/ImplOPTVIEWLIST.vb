@@ -101,7 +101,7 @@ Public Class ImplOPTVIEWLIST
             l_strSQL.Append(Replace(Entity_Name, "'", "''"))
             l_strSQL.Append("'")
             l_CmdDB.CommandText = l_strSQL.ToString
-            l_CmdDB.Execute(, , ADODB.CommandExecuteOptionEnum.adExecuteNoRecords)
+            l_CmdDB.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             l_strSQL.Remove(0, l_strSQL.Length)
 
             Dim i As Integer
@@ -114,7 +114,7 @@ Public Class ImplOPTVIEWLIST
                                         If(p_oValues.Item("PAYEFR_" & i.ToString & "_OSEARCH") Is Nothing, 0, 1), _
                                         Replace(Entity_Name, "'", "''"))
                 l_CmdDB.CommandText = l_strSQL.ToString
-                l_CmdDB.Execute(, , ADODB.CommandExecuteOptionEnum.adExecuteNoRecords)
+                l_CmdDB.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 l_strSQL.Remove(0, l_strSQL.Length)
             Next
 
@@ -126,7 +126,7 @@ Public Class ImplOPTVIEWLIST
                                         If(p_oValues.Item("MANDATFR_" & i.ToString & "_OSEARCH") Is Nothing, 0, 1), _
                                         Replace(Entity_Name, "'", "''"))
                 l_CmdDB.CommandText = l_strSQL.ToString
-                l_CmdDB.Execute(, , ADODB.CommandExecuteOptionEnum.adExecuteNoRecords)
+                l_CmdDB.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                 l_strSQL.Remove(0, l_strSQL.Length)
             Next
 

@@ -5,9 +5,6 @@ namespace ADODB
 
     public enum ExecuteOptionEnum { adOptionUnspecified = -1, adAsyncExecute = 16, adExecuteNoRecords = 128 }
 
-    /// <summary>The name some callers use for <see cref="ExecuteOptionEnum"/>; same values.</summary>
-    public enum CommandExecuteOptionEnum { adOptionUnspecified = -1, adAsyncExecute = 16, adExecuteNoRecords = 128 }
-
     public enum CommandTypeEnum { adCmdUnspecified = -1, adCmdText = 1 }
 
     public enum IsolationLevelEnum
