@@ -148,7 +148,7 @@ Public Class ImplDASHBOARD
             l_strSQLQuery.Append("' AND IDPRF =")
             l_strSQLQuery.Append(CLng(p_strIdPrf))
             l_CmdUser.CommandText = l_strSQLQuery.ToString
-            l_CmdUser.Execute(, , 128)
+            l_CmdUser.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
             l_strSQLQuery.Remove(0, l_strSQLQuery.Length)
 
             If p_strNbRef Is Nothing Then p_strNbRef = ""
@@ -178,7 +178,7 @@ Public Class ImplDASHBOARD
                     l_strSQLQuery.Append(If(String.Compare(p_strIdDefault, l_strKey) <> 0, 0, 1))
                     l_strSQLQuery.Append(")")
                     l_CmdUser.CommandText = l_strSQLQuery.ToString
-                    l_CmdUser.Execute(, , 128)
+                    l_CmdUser.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
                     l_strSQLQuery.Remove(0, l_strSQLQuery.Length)
                 Next
             End If

@@ -267,10 +267,10 @@ Partial Public Class ImplMDTE
             sb.Append(")")
             If p_blnToDo Then
                 oCmd.CommandText = sb.ToString
-                oCmd.Execute(, , 128)
+                oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
             Else
                 p_oCmd.CommandText = sb.ToString
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
             End If
             sb.Remove(0, sb.Length)
             If blnCalCulRum Then
@@ -301,10 +301,10 @@ Partial Public Class ImplMDTE
                 sb.Append("'")
                 If p_blnToDo Then
                     oCmd.CommandText = sb.ToString
-                    oCmd.Execute(, , 128)
+                    oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                 Else
                     p_oCmd.CommandText = sb.ToString
-                    p_oCmd.Execute(, , 128)
+                    p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                 End If
                 sb.Remove(0, sb.Length)
 
@@ -379,12 +379,12 @@ Partial Public Class ImplMDTE
                         'MANDAT AVEC DOCUMENT PDF RECOPIE
                         oCmd.CommandText = sb.ToString
                         oCmd.Parameters.Append(oCmd.CreateParameter("PDF", DataTypeEnum.adBinary, ParameterDirectionEnum.adParamInput, iLen, oFile.ReadBytes(iLen)))
-                        oCmd.Execute(, , 128)
+                        oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                         oCmd.Parameters.Delete("PDF")
                     Else
                         p_oCmd.CommandText = sb.ToString
                         p_oCmd.Parameters.Append(p_oCmd.CreateParameter("PDF", DataTypeEnum.adBinary, ParameterDirectionEnum.adParamInput, iLen, oFile.ReadBytes(iLen)))
-                        p_oCmd.Execute(, , 128)
+                        p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                         p_oCmd.Parameters.Delete("PDF")
                     End If
                     sb.Remove(0, sb.Length)

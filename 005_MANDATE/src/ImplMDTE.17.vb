@@ -354,7 +354,7 @@ Partial Public Class ImplMDTE
                                                                 ParameterDirectionEnum.adParamInput, _
                                                                 m_iFileLength, _
                                                                 m_oFileContent.ReadBytes(m_iFileLength)))
-                p_oCmd.Execute(, , 128)
+                p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                 m_strCommandText.Remove(0, m_strCommandText.Length)
                 p_oCmd.Parameters.Delete("PDF")
 
@@ -374,7 +374,7 @@ Partial Public Class ImplMDTE
 
                     p_oCmd.CommandText = m_strCommandText.ToString
 
-                    p_oCmd.Execute(, , 128)
+                    p_oCmd.Execute(, , ExecuteOptionEnum.adExecuteNoRecords)
                     m_strCommandText.Remove(0, m_strCommandText.Length)
                 End If
 
