@@ -90,8 +90,8 @@ Partial Public Class ImplMDTE
                                         ' present and DBDEDUCBIC and DBCONVIBAN hold 0 or 1 from
                                         ' the query's CASE, which the conversions accept.
                                         .SetDeductBic = CShort(m_GetOptImpElement("DBDEDUCBIC", p_oHashOptImp.Item("0").ToString()))
-                                        .SetUpdateBenefFromMdtheque = CShort(nUpdateBenefFromMdtheque)
-                                        .SetCreateBenefFromMdtheque = CShort(nCreateBenefFromMdtheque)
+                                        .SetUpdateBenefFromMdtheque = nUpdateBenefFromMdtheque
+                                        .SetCreateBenefFromMdtheque = nCreateBenefFromMdtheque
                                         Dim blnConvIBAN As Integer = CInt(m_GetOptImpElement("DBCONVIBAN", p_oHashOptImp.Item("0").ToString))
                                         If String.Compare(m_GetOptImpElement("DBACTIVDEB", p_oHashOptImp.Item("0").ToString()), "1") = 0 Then
                                             ' Only ever switched on here; oImp is new for each
@@ -135,8 +135,8 @@ Partial Public Class ImplMDTE
                                     .FullUser_Name = FullUser_Name
                                     .SetDeductBic = CShort(m_GetOptImpElement("DBDEDUCBIC", p_oHashOptImp.Item("0").ToString()))
                                     Dim blnConvIBAN As Integer = CInt(m_GetOptImpElement("DBCONVIBAN", p_oHashOptImp.Item("0").ToString))
-                                    .SetUpdateBenefFromMdtheque = CShort(nUpdateBenefFromMdtheque)
-                                    .SetCreateBenefFromMdtheque = CShort(nCreateBenefFromMdtheque)
+                                    .SetUpdateBenefFromMdtheque = nUpdateBenefFromMdtheque
+                                    .SetCreateBenefFromMdtheque = nCreateBenefFromMdtheque
                                     If String.Compare(m_GetOptImpElement("DBACTIVDEB", p_oHashOptImp.Item("0").ToString()), "1") = 0 Then
                                         .SetCreateBenefValidFromMdtheque = CShort(1)
                                     End If
@@ -180,8 +180,8 @@ Partial Public Class ImplMDTE
                                 .FullUser_Name = FullUser_Name
                                 .SetDeductBic = CShort(m_GetOptImpElement("DBDEDUCBIC", p_oHashOptImp.Item(strIcsKey).ToString()))
                                 Dim blnConvIBAN As Integer = CInt(m_GetOptImpElement("DBCONVIBAN", p_oHashOptImp.Item(strIcsKey).ToString))
-                                .SetUpdateBenefFromMdtheque = CShort(nUpdateBenefFromMdtheque)
-                                .SetCreateBenefFromMdtheque = CShort(nCreateBenefFromMdtheque)
+                                .SetUpdateBenefFromMdtheque = nUpdateBenefFromMdtheque
+                                .SetCreateBenefFromMdtheque = nCreateBenefFromMdtheque
                                 If String.Compare(m_GetOptImpElement("DBACTIVDEB", p_oHashOptImp.Item(strIcsKey).ToString()), "1") = 0 Then
                                     .SetCreateBenefValidFromMdtheque = CShort(1)
                                 End If
@@ -286,7 +286,7 @@ Partial Public Class ImplMDTE
             strQuery.Remove(0, strQuery.Length)
             oRs = p_oCmd.Execute()
             If Not oRs.EOF Then
-                p_oHashMandatValue.Item("IDICS") = CType(oRs.Fields("IDICS").Value, Object).ToString
+                p_oHashMandatValue.Item("IDICS") = oRs.Fields("IDICS").Value.ToString
             Else
                 p_oHashMandatValue.Item("IDICS") = ""
             End If

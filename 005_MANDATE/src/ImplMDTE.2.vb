@@ -477,7 +477,7 @@ Partial Public Class ImplMDTE
                 Case 8
                     ' The invariant culture keeps the produced digits independent of the thread
                     ' culture.
-                    sReturn &= p_objDateTime.ToString(m_GetFormaDate(CStr(strArg("FIELD8FDATE").ToString)), DateTimeFormatInfo.InvariantInfo)
+                    sReturn &= p_objDateTime.ToString(m_GetFormaDate(strArg("FIELD8FDATE").ToString), DateTimeFormatInfo.InvariantInfo)
 
                     'case9        
                 Case 9
@@ -517,7 +517,7 @@ Partial Public Class ImplMDTE
                             strDate.Append(strDateSign(0))
                         End If
 
-                        sReturn &= CDate(strDate.ToString).ToString(m_GetFormaDate(CStr(strArg("FIELD9FDATE").ToString)), DateTimeFormatInfo.InvariantInfo)
+                        sReturn &= CDate(strDate.ToString).ToString(m_GetFormaDate(strArg("FIELD9FDATE").ToString), DateTimeFormatInfo.InvariantInfo)
                     End If
 
                     'case10        ,    //       champ 10 :  chiffres de la case 10 du creanC
