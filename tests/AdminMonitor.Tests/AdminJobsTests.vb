@@ -1,5 +1,5 @@
 ''' <summary>
-''' 001_ADMIN's jobs A01-A08, one each, on the example's sample rows (entity ENT1).
+''' 001_ADMIN's jobs, one test each, on the example's sample rows (entity ENT1).
 ''' </summary>
 Public Class AdminJobsTests
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' 008_WEBMONITOR's jobs W01-W22, one each, on the example's sample rows: USER1 of ENT1 supervises
+''' 008_WEBMONITOR's jobs, one test each, on the example's sample rows: USER1 of ENT1 supervises
 ''' contracts 1 (SVCIN), 2 (SVCOUT) and 3 (EBICS-T); transfer 1 received, 2 sent file 100 (archive 900).
 ''' </summary>
 Public Class MonitorJobsTests
