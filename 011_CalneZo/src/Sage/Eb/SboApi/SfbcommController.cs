@@ -695,7 +695,7 @@ namespace Sage.Eb.SboApi
         // On décompose la référence P5 pour retrouver les aliases entités et titulaires
         private void GetAliasFromRef(string reftfi, ref string entitycode, ref string holdercode, ref string guid)
         {
-            bool oke = false;
+            bool found = false;
             string lcDbPath = (this.ActionContext.ActionArguments["ConnectionString"] as string);
             string userId = (this.ActionContext.ActionArguments["CodeID"] as string);
             using (OleDbConnection oleCnn = new OleDbConnection(lcDbPath))
@@ -709,8 +709,8 @@ namespace Sage.Eb.SboApi
                 cmd.Parameters.Add("?", OleDbType.VarChar, 32).Value = reftfi;
                 cmd.Parameters.Add("?", OleDbType.VarWChar, 128).Value = userId;
                 var rdr = cmd.ExecuteReader();
-                oke = rdr.Read();
-                if (oke)
+                found = rdr.Read();
+                if (found)
                 {
                     holdercode = rdr["VUNAME"].ToString().Trim();
                     entitycode = rdr["VPNAME"].ToString().Trim();
@@ -719,7 +719,7 @@ namespace Sage.Eb.SboApi
                 rdr.Close();
                 cmd.Dispose();
             }
-            if (!oke)
+            if (!found)
                 throw new ForbiddenException("User information from reference mismatch");
         }
         //***************************************************************************************************
@@ -820,7 +820,7 @@ namespace Sage.Eb.SboApi
         // recupere informations PDS à partir de la reference TFI
         private void GetContractFromRef(string reftfi, ref string entitycode, ref string servicode, ref string clientcode, ref string fileid, ref string hstid)
         {
-            bool oke = false;
+            bool found = false;
 
             using (OleDbConnection oleCnn = new OleDbConnection((this.ActionContext.ActionArguments["ConnectionString"] as string)))
             {
@@ -833,20 +833,20 @@ namespace Sage.Eb.SboApi
                 cmd.Parameters.Add("?", OleDbType.VarChar, 32).Value = reftfi;
 
                 var rdr = cmd.ExecuteReader();
-                oke = rdr.Read();
-                if (oke)
+                found = rdr.Read();
+                if (found)
                 {
                     fileid = rdr["IDFIC"].ToString().Trim();
                     hstid = rdr["HSTID"].ToString().Trim();
                     entitycode = rdr["VPNAME"].ToString().Trim();
                     servicode = rdr["VXNAME"].ToString().Trim();
                     clientcode = rdr["VCNAME"].ToString().Trim();
-                    oke = !string.IsNullOrEmpty(fileid);
+                    found = !string.IsNullOrEmpty(fileid);
                 }
                 rdr.Close();
                 cmd.Dispose();
             }
-            if (!oke)
+            if (!found)
                 throw new ForbiddenException("Contract information from reference mismatch");
         }
 
