@@ -471,17 +471,17 @@ namespace CalneZo
                             }
                         }
                     }
-                    object xxValue = Registry.GetValue(hkey, "CorsAllowOrigins", null);
-                    if (xxValue == null)
+                    object corsValue = Registry.GetValue(hkey, "CorsAllowOrigins", null);
+                    if (corsValue == null)
                     {
                         ret = new string[0];
                     }
                     else
                     {
-                        if (xxValue.GetType() == typeof(string))
-                            ret = (xxValue as string).Split(new string[] { "|" }, StringSplitOptions.RemoveEmptyEntries);
+                        if (corsValue.GetType() == typeof(string))
+                            ret = (corsValue as string).Split(new string[] { "|" }, StringSplitOptions.RemoveEmptyEntries);
                         else
-                            ret = (string[])xxValue;
+                            ret = (string[])corsValue;
                     }
                     break;
             }
