@@ -218,13 +218,13 @@ namespace CalneZo
                 {
                     // Other fields become a quoted list with single quotes doubled. For example,
                     // O'K and X become ('O''K','X').
-                    String[] pagaille = new String[condition.values.Length];
+                    String[] scrubbedValues = new String[condition.values.Length];
                     int idx = 0;
                     foreach (string curval in condition.values)
                     {
-                        pagaille[idx++] = curval.Replace("'", "''");
+                        scrubbedValues[idx++] = curval.Replace("'", "''");
                     }
-                    _getValues = String.Format("('{0}')", String.Join("','", pagaille));
+                    _getValues = String.Format("('{0}')", String.Join("','", scrubbedValues));
                 }
             }
             else
