@@ -394,20 +394,20 @@ tmp = File.ReadAllBytes(tempfilename);
 	
 			if(oQuery.filedatacompression != 0)
 			{
-				string tmp2 = null;
+				string tempfilepath = null;
 			
             try
             {
-				tmp2 = Path.GetTempFileName();
+				tempfilepath = Path.GetTempFileName();
 
-                MyCompression.Compress(oQuery.filedatacompression, tmp, tmp2);
-				tmp = File.ReadAllBytes(tmp2);
+                MyCompression.Compress(oQuery.filedatacompression, tmp, tempfilepath);
+				tmp = File.ReadAllBytes(tempfilepath);
             }
 			finally
 			{ 
 				try
 				{
-				  File.Delete(tmp2) ;
+				  File.Delete(tempfilepath) ;
 				}catch{}
 				
 			}
