@@ -44,7 +44,7 @@ namespace CalneZo
             {
                 // With size 0, an empty byte array is stored as NULL. value must be a byte[] here,
                 // or the cast throws.
-                if (otype == OleDbType.LongVarBinary && (long)(value as byte[]).Length == 0)
+                if (otype == OleDbType.LongVarBinary && (value as byte[]).Length == 0)
                 {
                     cmd.Parameters.Add("?", otype).Value = DBNull.Value;
                     if (sValues.Length > 0)
@@ -53,10 +53,10 @@ namespace CalneZo
                         return column + "=?";
                 }
                 else
-                    cmd.Parameters.Add("?", otype).Value = value == null ? (object)DBNull.Value : value;
+                    cmd.Parameters.Add("?", otype).Value = value == null ? DBNull.Value : value;
             }
             else
-                cmd.Parameters.Add("?", otype, size).Value = value == null ? (object)DBNull.Value : value;
+                cmd.Parameters.Add("?", otype, size).Value = value == null ? DBNull.Value : value;
 
             if (sValues.Length > 0)
                 return sValues + "," + column + "=?";
@@ -72,7 +72,7 @@ namespace CalneZo
         {
             if (size == 0)
             {
-                if (otype == OleDbType.LongVarBinary && (value == null || (long)(value as byte[]).Length == 0))
+                if (otype == OleDbType.LongVarBinary && (value == null || (value as byte[]).Length == 0))
                 {
                     cmd.Parameters.Add("?", otype).Value = DBNull.Value;
                     if (sValues.Length > 0)
@@ -81,10 +81,10 @@ namespace CalneZo
                         return "?";
                 }
                 else
-                    cmd.Parameters.Add("?", otype).Value = value == null ? (object)DBNull.Value : value;
+                    cmd.Parameters.Add("?", otype).Value = value == null ? DBNull.Value : value;
             }
             else
-                cmd.Parameters.Add("?", otype, size).Value = value == null ? (object)DBNull.Value : value;
+                cmd.Parameters.Add("?", otype, size).Value = value == null ? DBNull.Value : value;
 
             if (sValues.Length > 0)
                 return sValues + ",?";
