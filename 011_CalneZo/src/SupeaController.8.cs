@@ -58,7 +58,7 @@ namespace CalneZo
                 while (dr.Read())
                 {
                     var transItem = new TransHstSupeaResponse();
-                    transItem.id = (Int32)dr.GetInteger("HSTTRSID");
+                    transItem.id = dr.GetInteger("HSTTRSID");
                     transItem.type = (HstType)dr.GetInteger("TYPE");
                     transItem.date = dr.GetDateTime(dr.GetOrdinal("DATETIME"));
                     transItem.tabentitycode = dr["VPNAME"].ToString().Trim();
@@ -211,7 +211,7 @@ namespace CalneZo
                 {
                     var ComItem = new ComHstSupeaResponse();
                     ComItem.id = dr["HSTID"].ToString().Trim();
-                    ComItem.fileid = (Int32)dr.GetInteger("IDFICVFS");
+                    ComItem.fileid = dr.GetInteger("IDFICVFS");
                     ComItem.type = (HstType)dr.GetInteger("TYPE");
                     ComItem.externalreference = dr["NUMREQEX"].ToString().Trim();
                     ComItem.date = dr.GetDateTime(dr.GetOrdinal("DATETIME"));
@@ -318,7 +318,7 @@ namespace CalneZo
                 while (dr.Read())
                 {
                     var auditSupeaItem = new AuditLogSupeaResponse();
-                    auditSupeaItem.id = (Int32)dr.GetInteger("AUDITID");
+                    auditSupeaItem.id = dr.GetInteger("AUDITID");
                     auditSupeaItem.date = dr.GetDateTime(dr.GetOrdinal("DATETIME_EVT"));
                     auditSupeaItem.type = (HstType)dr.GetInteger("TYPE_EVT");
                     auditSupeaItem.domain = dr["NOMDOM"].ToString().Trim();
