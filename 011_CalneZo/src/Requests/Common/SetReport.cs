@@ -22,8 +22,8 @@ namespace CalneZo.Requests.Common
                 // fncode is expected as "function@suffix"; without an "@" the split has one
                 // element and reading index 1 throws.
                 string[] fncodesplit = oQuery.fncode.Split(new String[] { "@" }, StringSplitOptions.None);
-                long nbTrn = (long) oQuery.nbtrn;
-                double amount = (double) oQuery.amount;
+                long nbTrn = oQuery.nbtrn;
+                double amount = oQuery.amount;
 
                 // An empty suffix after "@" is passed as an empty string.
                 ApiEventSource.Log.HttpTransaction((int) oQuery.level, oQuery.idsession, oQuery.entitycode, oQuery.holdercode,
