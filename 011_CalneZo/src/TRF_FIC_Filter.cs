@@ -174,11 +174,11 @@ namespace CalneZo
                             if (first)
                             {
                                 first = false;
-                                _getValues += String.Format("{0}", (UInt32)((int)mode));
+                                _getValues += String.Format("{0}", (UInt32)mode);
                             }
                             else
                             {
-                                _getValues += String.Format(",{0}", (UInt32)((int)mode));
+                                _getValues += String.Format(",{0}", (UInt32)mode);
                             }
                         }
                         else
@@ -200,11 +200,11 @@ namespace CalneZo
                             if (first)
                             {
                                 first = false;
-                                _getValues += String.Format("{0}", (UInt32)((int)dir));
+                                _getValues += String.Format("{0}", (UInt32)dir);
                             }
                             else
                             {
-                                _getValues += String.Format(",{0}", (UInt32)((int)dir));
+                                _getValues += String.Format(",{0}", (UInt32)dir);
                             }
                         }
                         else
@@ -244,7 +244,7 @@ namespace CalneZo
                     HstDirection dir;
                     if (Enum.TryParse(condition.values[0], true, out dir))
                     {
-                        _getValues = String.Format("{0}", (UInt32)((int)dir));
+                        _getValues = String.Format("{0}", (UInt32)dir);
                     }
                 }
                 else if (condition.field == "mode")
@@ -252,7 +252,7 @@ namespace CalneZo
                     HstMode mode;
                     if (Enum.TryParse(condition.values[0], true, out mode))
                     {
-                        _getValues = String.Format("{0}", (UInt32)((int)mode));
+                        _getValues = String.Format("{0}", (UInt32)mode);
                     }
                 }
                 else if (condition.field == "credate" || condition.field == "lastaccess")
