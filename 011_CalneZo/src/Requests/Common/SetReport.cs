@@ -22,12 +22,10 @@ namespace CalneZo.Requests.Common
                 // fncode is expected as "function@suffix"; without an "@" the split has one
                 // element and reading index 1 throws.
                 string[] fncodesplit = oQuery.fncode.Split(new String[] { "@" }, StringSplitOptions.None);
-                long nbTrn = oQuery.nbtrn;
-                double amount = oQuery.amount;
 
                 // An empty suffix after "@" is passed as an empty string.
                 ApiEventSource.Log.HttpTransaction((int) oQuery.level, oQuery.idsession, oQuery.entitycode, oQuery.holdercode,
-                           fncodesplit[0], (string.IsNullOrEmpty(fncodesplit[1]) ? "" : fncodesplit[1]), nbTrn, amount, oQuery.description, oQuery.idsignature);
+                           fncodesplit[0], (string.IsNullOrEmpty(fncodesplit[1]) ? "" : fncodesplit[1]), oQuery.nbtrn, oQuery.amount, oQuery.description, oQuery.idsignature);
 
             }
             catch (Exception)
