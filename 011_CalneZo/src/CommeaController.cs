@@ -392,7 +392,7 @@ tmp = File.ReadAllBytes(tempfilename);
 				}
 
 	
-			if(oQuery.filedatacompression != 0)
+			if(oQuery.filedatacompression != MyCompression.CompressionType.None)
 			{
 				string tempfilepath = null;
 			

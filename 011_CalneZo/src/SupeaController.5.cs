@@ -474,7 +474,7 @@ AND IUT.ID_UTIL=(SELECT ID_UTIL FROM IUT WHERE VUNAME=?)))";
                 Byte[] filedata = System.IO.File.ReadAllBytes(filename);
 
                 //compression limitee à 2Gb
-                if (oQuery.filedatacompression != 0)
+                if (oQuery.filedatacompression != MyCompression.CompressionType.None)
                 {
                     // The temp path starts out null so that the finally block can still run its
                     // Delete if GetTempFileName throws; that Delete then fails and its error is
