@@ -428,7 +428,7 @@ namespace CalneZo
                     // In the other views the mode decides the WHERE clause and the caller's rights
                     // do not narrow these lists. Mode 0 drops contracts whose client is the "all"
                     // code, and every other mode is treated as 1.
-                    if ((int)oQuery.hstmode == 0)
+                    if (oQuery.hstmode == HstMode.Client)
                     {
                         // This string has no leading space, unlike the Sign WHERE. It relies on
                         // the "\r\n" that comes before {sWhere} in the query text.
