@@ -1270,12 +1270,12 @@ namespace Sage.Eb.SwiftPNP2
             // The stored length is the payload length plus 24. For example, a 1000-byte payload is
             // written as "001024". Six digits hold the sum only while the payload is at most
             // 999975 bytes.
-            long num = _dataPDULength + 24L;
-            if (num > 999999L)
+            long storedLength = _dataPDULength + 24L;
+            if (storedLength > 999999L)
             {
                 throw new ArgumentOutOfRangeException("_dataPDULength");
             }
-            System.Text.Encoding.ASCII.GetBytes(num.ToString("000000")).CopyTo(this.preDataPDU, 1);
+            System.Text.Encoding.ASCII.GetBytes(storedLength.ToString("000000")).CopyTo(this.preDataPDU, 1);
             // Only a full 32-byte HMAC-SHA256 is written. Any other length, including the 24-byte
             // placeholder from Compute, leaves bytes 7 to 30 zero, and isSignatureEmpty then
             // reports true.
@@ -1355,39 +1355,39 @@ namespace Sage.Eb.SwiftPNP2
         {
             using (System.IO.FileStream stream = new System.IO.FileStream(sourceFile, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read))
             {
-                using (System.IO.FileStream stream2 = new System.IO.FileStream(destFile, System.IO.FileMode.Create))
+                using (System.IO.FileStream destStream = new System.IO.FileStream(destFile, System.IO.FileMode.Create))
                 {
-                    byte[] buffer2;
+                    byte[] hash;
                     if (!string.IsNullOrEmpty(LAULeft) && !string.IsNullOrEmpty(LAURight))
                     {
                         byte[] keyBytes = GetKeyBytes(LAULeft, LAURight);
-                        using (System.Security.Cryptography.HMACSHA256 hmacshaxy = new System.Security.Cryptography.HMACSHA256(keyBytes))
+                        using (System.Security.Cryptography.HMACSHA256 hmac = new System.Security.Cryptography.HMACSHA256(keyBytes))
                         {
                             // ComputeHash reads the source stream to its end, so the hash covers
                             // only the payload and never the header.
-                            buffer2 = hmacshaxy.ComputeHash(stream);
-                            hmacshaxy.Clear();
+                            hash = hmac.ComputeHash(stream);
+                            hmac.Clear();
                         }
                     }
                     else if (!string.IsNullOrEmpty(LAULeft))
                     {
                         byte[] bytes = System.Text.Encoding.ASCII.GetBytes(LAULeft);
-                        using (System.Security.Cryptography.HMACSHA256 hmacshaxy2 = new System.Security.Cryptography.HMACSHA256(bytes))
+                        using (System.Security.Cryptography.HMACSHA256 hmac = new System.Security.Cryptography.HMACSHA256(bytes))
                         {
-                            buffer2 = hmacshaxy2.ComputeHash(stream);
-                            hmacshaxy2.Clear();
+                            hash = hmac.ComputeHash(stream);
+                            hmac.Clear();
                         }
                     }
                     else
                     {
                         // A placeholder whose length is not 32, so PreDataPDU writes no signature.
-                        buffer2 = new byte[0x18];
+                        hash = new byte[0x18];
                     }
                     // Rewinds the stream after hashing. Without this the copy loop below would
                     // read nothing and the output would hold only the header.
                     stream.Position = 0L;
-                    PreDataPDU pdu = new PreDataPDU(stream.Length, buffer2);
-                    stream2.Write(pdu.GetBytes(), 0, pdu.Length);
+                    PreDataPDU pdu = new PreDataPDU(stream.Length, hash);
+                    destStream.Write(pdu.GetBytes(), 0, pdu.Length);
                     int count = 0;
                     byte[] buffer = new byte[0x4000];
                     // Copies in 16 KB blocks until Read returns 0. The last Write is called with a
@@ -1395,10 +1395,10 @@ namespace Sage.Eb.SwiftPNP2
                     do
                     {
                         count = stream.Read(buffer, 0, buffer.Length);
-                        stream2.Write(buffer, 0, count);
+                        destStream.Write(buffer, 0, count);
                     }
                     while (count > 0);
-                    stream2.Close();
+                    destStream.Close();
                     stream.Close();
                 }
             }
