@@ -109,60 +109,60 @@ namespace Sage.Eb.SwiftPNP2
                 }
                 else
                     pnp2name = this.GetRootName(this.ServiceType, swiftPnP2Params.GetValue("SenderBIC"));
-                string str1 = Path.Combine(Path.GetDirectoryName(Path.GetFullPath(OriginalFilename)), pnp2name);
-                string path1 = str1 + ".xml";
+                string basePath = Path.Combine(Path.GetDirectoryName(Path.GetFullPath(OriginalFilename)), pnp2name);
+                string xmlPath = basePath + ".xml";
                 string str2;
                 string destFile;
                 if (this.NoZipOption)
                 {
                     this.NoZipExtension = this.ServiceType == SwiftNetServiceType.Fin ? "fin" : "fa";
                     if (this.ProfilType == SwiftNetProfilType.Sal2)
-                        destFile = (str2 = str1 + "." + this.NoZipExtension);
+                        destFile = (str2 = basePath + "." + this.NoZipExtension);
                     else
-                        destFile = (str2 = str1 + ".dat." + this.NoZipExtension);
+                        destFile = (str2 = basePath + ".dat." + this.NoZipExtension);
                     this.CpnFilename = str2;
                 }
                 else
-                    destFile = str2 = str1 + ".cpn";
-                bool flag = false;
+                    destFile = str2 = basePath + ".cpn";
+                bool mtExtracted = false;
                 if (this.ServiceType == SwiftNetServiceType.Fin)
                 {
-                    string s1 = swiftPnP2Params.GetValue("Format");
-                    if (string.IsNullOrEmpty(s1))
+                    string format = swiftPnP2Params.GetValue("Format");
+                    if (string.IsNullOrEmpty(format))
                     {
-                        s1 = "MT";
-                        swiftPnP2Params.SetValue("Format", s1);
+                        format = "MT";
+                        swiftPnP2Params.SetValue("Format", format);
                     }
-                    if (s1.ToUpper() == "MT")
+                    if (format.ToUpper() == "MT")
                     {
-                        string path = str1 + ".mt";
+                        string path = basePath + ".mt";
 
-                        flag = ExtractMessageFromFIN(OriginalFilename, path, swiftPnP2Params);
+                        mtExtracted = ExtractMessageFromFIN(OriginalFilename, path, swiftPnP2Params);
 
                     }
                 }
-                SwiftPNP2ContentWriter contentWriter1 = (SwiftPNP2ContentWriter)null;
+                SwiftPNP2ContentWriter contentWriter = (SwiftPNP2ContentWriter)null;
                 if (this.ProfilType == SwiftNetProfilType.Sal2)
-                    contentWriter1 = new SwiftPNP2ContentWriter(this.ServiceType, this.ProfilType, swiftPnP2Params, OriginalFilename, pnp2name);
+                    contentWriter = new SwiftPNP2ContentWriter(this.ServiceType, this.ProfilType, swiftPnP2Params, OriginalFilename, pnp2name);
                 else
-                    contentWriter1 = new SwiftPNP2ContentWriter(this.ServiceType, this.ProfilType, swiftPnP2Params, OriginalFilename, pnp2name + ".dat");
-                string xml = contentWriter1.GetXml();
-                File.WriteAllText(path1, xml);
+                    contentWriter = new SwiftPNP2ContentWriter(this.ServiceType, this.ProfilType, swiftPnP2Params, OriginalFilename, pnp2name + ".dat");
+                string xml = contentWriter.GetXml();
+                File.WriteAllText(xmlPath, xml);
                 if (this.ServiceType == SwiftNetServiceType.Fin)
                 {
-                    if (flag)
+                    if (mtExtracted)
                     {
-                        string xmlFilename = str1 + ".mt";
+                        string xmlFilename = basePath + ".mt";
 
-                        this.AppendBase64DataToCpn(xmlFilename, path1);
+                        this.AppendBase64DataToCpn(xmlFilename, xmlPath);
 
                         File.Delete(xmlFilename);
                     }
                     else
-                        this.AppendBase64DataToCpn(OriginalFilename, path1);
+                        this.AppendBase64DataToCpn(OriginalFilename, xmlPath);
                 }
-                Signature.Compute(this.LAULeft, this.LAURight, path1, destFile);
-                File.Delete(path1);
+                Signature.Compute(this.LAULeft, this.LAURight, xmlPath, destFile);
+                File.Delete(xmlPath);
                 if (this.NoZipOption)
                 {
                     if (this.ProfilType == SwiftNetProfilType.Sal2)
@@ -172,7 +172,7 @@ namespace Sage.Eb.SwiftPNP2
                 }
                 else
                 {
-                    this.ZipFilename = str1 + ".zip";
+                    this.ZipFilename = basePath + ".zip";
                     using (ZipStorer zip = ZipStorer.Create(this.ZipFilename, ""))
                     {
                         if (this.ServiceType == SwiftNetServiceType.FileAct)
@@ -262,15 +262,15 @@ namespace Sage.Eb.SwiftPNP2
 
         private void ParseCpnFile(string filenameCpn, string xmlFilename)
         {
-            byte[] numArray = new byte[31];
+            byte[] header = new byte[31];
             using (FileStream input = new FileStream(filenameCpn, FileMode.Open, FileAccess.Read, FileShare.Read))
             {
                 using (BinaryReader binaryReader = new BinaryReader((Stream)input))
                 {
-                    int length = binaryReader.Read(numArray, 0, 31);
+                    int length = binaryReader.Read(header, 0, 31);
                     if (length != 31)
                         throw new Exception("invalid file: header length too small");
-                    new PreDataPDU(numArray);
+                    new PreDataPDU(header);
                     byte[] buffer = new byte[16384];
                     using (FileStream output = new FileStream(xmlFilename, FileMode.Create))
                     {
@@ -284,42 +284,42 @@ namespace Sage.Eb.SwiftPNP2
         private void GetPropertiesFromName(string filename)
         {
             this.PNP2Name = Path.GetFileNameWithoutExtension(filename);
-            string[] strArray = this.PNP2Name.Split('_');
-            if (strArray.Length != 4)
+            string[] nameParts = this.PNP2Name.Split('_');
+            if (nameParts.Length != 4)
                 throw new Exception("Règle de nommage de fichier PNP2 non respecté");
-            this.ServiceType = !(strArray[0] == "FIN") ? SwiftNetServiceType.FileAct : SwiftNetServiceType.Fin;
+            this.ServiceType = !(nameParts[0] == "FIN") ? SwiftNetServiceType.FileAct : SwiftNetServiceType.Fin;
         }
 
         private string Decompress()
         {
-            string path1 = (string)null;
+            string xmlPath = (string)null;
             using (ZipStorer zip = ZipStorer.Open(this.ZipFilename, FileAccess.Read))
             {
                 List<ZipStorer.ZipFileEntry> zipFileEntryList = zip.ReadCentralDir();
-                string path2 = Path.GetTempPath();
-                bool flag = true;
+                string folder = Path.GetTempPath();
+                bool isFirst = true;
                 foreach (ZipStorer.ZipFileEntry entry in zipFileEntryList)
                 {
                     if (entry.FilenameInZip.Contains(".cpn") || entry.FilenameInZip.Contains(".dat"))
                     {
-                        if (flag)
+                        if (isFirst)
                         {
                             this.GetPropertiesFromName(entry.FilenameInZip);
-                            path2 = Path.Combine(path2, this.PNP2Name);
-                            flag = false;
+                            folder = Path.Combine(folder, this.PNP2Name);
+                            isFirst = false;
                         }
-                        string destFile = Path.Combine(path2, entry.FilenameInZip);
+                        string destFile = Path.Combine(folder, entry.FilenameInZip);
                         zip.ExtractFile(entry, destFile);
                         if (Path.GetExtension(entry.FilenameInZip) == ".cpn")
                         {
-                            path1 = Path.Combine(path2, this.PNP2Name + ".xml");
-                            this.ParseCpnFile(destFile, path1);
+                            xmlPath = Path.Combine(folder, this.PNP2Name + ".xml");
+                            this.ParseCpnFile(destFile, xmlPath);
                         }
                     }
                 }
                 zip.Close();
             }
-            return path1;
+            return xmlPath;
         }
 
         private string GetUTCDate()
@@ -396,16 +396,16 @@ namespace Sage.Eb.SwiftPNP2
                         {
                             // searches the '<' character beginning the end tag
                             int indexOfEndTag = Array.IndexOf(buffer, (byte)'<');
-                            byte[] buffer2;
+                            byte[] decoded;
                             if (indexOfEndTag >= 0)
                             {
                                 posEnd = indexOfEndTag;
-                                byte[] buffer1 = new byte[buffer_size];
+                                byte[] trailerBuffer = new byte[buffer_size];
                                 gutsContent = Encoding.UTF8.GetString(buffer, indexOfEndTag, nRead - indexOfEndTag);
 
-                                while ((nRead = fsSrc.Read(buffer1, 0, buffer_size)) > 0)
+                                while ((nRead = fsSrc.Read(trailerBuffer, 0, buffer_size)) > 0)
                                 {
-                                    gutsContent += Encoding.UTF8.GetString(buffer1, 0, nRead);
+                                    gutsContent += Encoding.UTF8.GetString(trailerBuffer, 0, nRead);
                                 }
                             }
                             else
@@ -414,9 +414,9 @@ namespace Sage.Eb.SwiftPNP2
                             }
 
                             // decodes and saves to new binary file
-                            buffer2 = Convert.FromBase64String(Encoding.ASCII.GetString(buffer, 0, posEnd));
+                            decoded = Convert.FromBase64String(Encoding.ASCII.GetString(buffer, 0, posEnd));
 
-                            fsDst.Write(buffer2, 0, buffer2.Length);
+                            fsDst.Write(decoded, 0, decoded.Length);
                             fsDst.Flush();
                         }
 
