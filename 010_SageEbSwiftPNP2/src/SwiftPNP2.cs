@@ -74,9 +74,9 @@ namespace Sage.Eb.SwiftPNP2
         /// <returns></returns>
         public string GetXmlValue(string item)
         {
-            if (!this._xml.ContainsKey((object)item))
-                return (string)null;
-            return this._xml[(object)item] == null ? "" : this._xml[(object)item].ToString();
+            if (!this._xml.ContainsKey(item))
+                return null;
+            return this._xml[item] == null ? "" : this._xml[item].ToString();
         }
 
         /// <summary>
@@ -141,7 +141,7 @@ namespace Sage.Eb.SwiftPNP2
 
                     }
                 }
-                SwiftPNP2ContentWriter contentWriter = (SwiftPNP2ContentWriter)null;
+                SwiftPNP2ContentWriter contentWriter = null;
                 if (this.ProfilType == SwiftNetProfilType.Sal2)
                     contentWriter = new SwiftPNP2ContentWriter(this.ServiceType, this.ProfilType, swiftPnP2Params, OriginalFilename, pnp2name);
                 else
@@ -208,12 +208,12 @@ namespace Sage.Eb.SwiftPNP2
 
                 contentReader.LoadXml(path);
                 nature = contentReader.Nature;
-                this._xml.Add((object)"Status", (object)contentReader.Status);
-                this._xml.Add((object)"SenderReference", (object)contentReader.SenderReference);
-                this._xml.Add((object)"FileFormat", (object)contentReader.FileFormat);
-                this._xml.Add((object)"SenderBIC", (object)contentReader.SenderBIC);
-                this._xml.Add((object)"ReceiverBIC", (object)contentReader.ReceiverBIC);
-                this._xml.Add((object)"UserReference", (object)contentReader.UserReference);
+                this._xml.Add("Status", contentReader.Status);
+                this._xml.Add("SenderReference", contentReader.SenderReference);
+                this._xml.Add("FileFormat", contentReader.FileFormat);
+                this._xml.Add("SenderBIC", contentReader.SenderBIC);
+                this._xml.Add("ReceiverBIC", contentReader.ReceiverBIC);
+                this._xml.Add("UserReference", contentReader.UserReference);
             }
             catch (Exception ex)
             {
@@ -265,7 +265,7 @@ namespace Sage.Eb.SwiftPNP2
             byte[] header = new byte[31];
             using (FileStream input = new FileStream(filenameCpn, FileMode.Open, FileAccess.Read, FileShare.Read))
             {
-                using (BinaryReader binaryReader = new BinaryReader((Stream)input))
+                using (BinaryReader binaryReader = new BinaryReader(input))
                 {
                     int length = binaryReader.Read(header, 0, 31);
                     if (length != 31)
@@ -292,7 +292,7 @@ namespace Sage.Eb.SwiftPNP2
 
         private string Decompress()
         {
-            string xmlPath = (string)null;
+            string xmlPath = null;
             using (ZipStorer zip = ZipStorer.Open(this.ZipFilename, FileAccess.Read))
             {
                 List<ZipStorer.ZipFileEntry> zipFileEntryList = zip.ReadCentralDir();
@@ -326,14 +326,14 @@ namespace Sage.Eb.SwiftPNP2
         {
             DateTime utcNow = DateTime.UtcNow;
             StringBuilder stringBuilder = new StringBuilder();
-            stringBuilder.AppendFormat("{0}{1}{2}", (object)utcNow.ToString("yy"), (object)utcNow.DayOfYear.ToString("D3"), (object)utcNow.ToString("hhmmss"));
+            stringBuilder.AppendFormat("{0}{1}{2}", utcNow.ToString("yy"), utcNow.DayOfYear.ToString("D3"), utcNow.ToString("hhmmss"));
             return stringBuilder.ToString();
         }
 
         private string GetRootName(SwiftNetServiceType messageType, string senderBic)
         {
             StringBuilder stringBuilder = new StringBuilder();
-            stringBuilder.AppendFormat("{0}_{1}_{2}_{3}{4}", (messageType == SwiftNetServiceType.Fin ? (object)"FIN" : (object)"FAT"), (object)senderBic, (object)"", (object)this.GetUTCDate(), (object)new Random().Next(10000, 99999));
+            stringBuilder.AppendFormat("{0}_{1}_{2}_{3}{4}", (messageType == SwiftNetServiceType.Fin ? "FIN" : "FAT"), senderBic, "", this.GetUTCDate(), new Random().Next(10000, 99999));
             return stringBuilder.ToString().ToUpper();
         }
 
