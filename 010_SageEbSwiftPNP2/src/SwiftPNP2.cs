@@ -111,19 +111,18 @@ namespace Sage.Eb.SwiftPNP2
                     pnp2name = this.GetRootName(this.ServiceType, swiftPnP2Params.GetValue("SenderBIC"));
                 string basePath = Path.Combine(Path.GetDirectoryName(Path.GetFullPath(OriginalFilename)), pnp2name);
                 string xmlPath = basePath + ".xml";
-                string str2;
                 string destFile;
                 if (this.NoZipOption)
                 {
                     this.NoZipExtension = this.ServiceType == SwiftNetServiceType.Fin ? "fin" : "fa";
                     if (this.ProfilType == SwiftNetProfilType.Sal2)
-                        destFile = (str2 = basePath + "." + this.NoZipExtension);
+                        destFile = basePath + "." + this.NoZipExtension;
                     else
-                        destFile = (str2 = basePath + ".dat." + this.NoZipExtension);
-                    this.CpnFilename = str2;
+                        destFile = basePath + ".dat." + this.NoZipExtension;
+                    this.CpnFilename = destFile;
                 }
                 else
-                    destFile = str2 = basePath + ".cpn";
+                    destFile = basePath + ".cpn";
                 bool mtExtracted = false;
                 if (this.ServiceType == SwiftNetServiceType.Fin)
                 {
