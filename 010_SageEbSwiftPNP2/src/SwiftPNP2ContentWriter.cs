@@ -190,7 +190,7 @@ namespace Sage.Eb.SwiftPNP2
 			string prefix = (isSender) ? "Sender" : "Receiver";
 			// FIN addresses use the BIC12 setting. Every other service type uses the DN setting,
 			// for example "SenderDN" or "ReceiverDN".
-			if ((int)messageType == (int)SwiftNetServiceType.Fin)
+			if (messageType == SwiftNetServiceType.Fin)
 			{
 				addressInfo.ItemElementName = ItemChoiceType.BIC12;
 				addressInfo.Item = paramList.GetValue(prefix + "BIC12");
