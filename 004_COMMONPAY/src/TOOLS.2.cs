@@ -73,9 +73,9 @@ namespace COMMONPAY
                 p_oCmd.CommandText = l_oStr.ToString();
                 // The builder is emptied so the second query can reuse it.
                 l_oStr.Remove(0, l_oStr.Length);
+                object recordsAffected = Type.Missing;
                 object parameters = Type.Missing;
-                object options = Type.Missing;
-                l_oReqWrk = p_oCmd.Execute(out parameters, ref options, (int)CommandTypeEnum.adCmdUnspecified);
+                l_oReqWrk = p_oCmd.Execute(out recordsAffected, ref parameters, (int)CommandTypeEnum.adCmdUnspecified);
                 // No row for the country means no BIC. The connection still goes through the
                 // normal close below.
                 if (!l_oReqWrk.EOF)
@@ -131,9 +131,9 @@ namespace COMMONPAY
                     l_oStr.Append("'");
                     p_oCmd.CommandText = l_oStr.ToString();
 
-                    object parameters2 = Type.Missing;
-                    object options2 = Type.Missing;
-                    l_oReqWrk = p_oCmd.Execute(out parameters2, ref options2, (int)CommandTypeEnum.adCmdUnspecified);
+                    object bicRecordsAffected = Type.Missing;
+                    object bicParameters = Type.Missing;
+                    l_oReqWrk = p_oCmd.Execute(out bicRecordsAffected, ref bicParameters, (int)CommandTypeEnum.adCmdUnspecified);
                     // No BIC row leaves l_strBic empty. Only the first row is read if several
                     // match.
                     if (!l_oReqWrk.EOF)
