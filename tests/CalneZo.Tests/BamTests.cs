@@ -10,7 +10,7 @@ using Xunit;
 
 namespace CalneZo.Tests
 {
-    /// <summary>J30: business activity monitoring through v1/bam on the reporting server stand-in,
+    /// <summary>Business activity monitoring through v1/bam on the reporting server stand-in,
     /// the async routes through the p5bam.exe stand-in program, over HTTP as an administrator.</summary>
     [Collection("host")]
     public class BamTests

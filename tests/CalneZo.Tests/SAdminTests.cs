@@ -89,7 +89,7 @@ namespace CalneZo.Tests
         }
     }
 
-    /// <summary>J23-J26: provisioning through v1/admin on the provisioning server stand-in, over HTTP
+    /// <summary>Provisioning through v1/admin on the provisioning server stand-in, over HTTP
     /// as an administrator; the rules behind the pipeline (tenant and connection set as it sets them).</summary>
     [Collection("host")]
     public class SAdminTests

@@ -8,7 +8,7 @@ using Xunit;
 
 namespace CalneZo.Tests
 {
-    /// <summary>J27-J29: the SFB controllers, [LicenceMode(SfbOnly)], started behind the licence check
+    /// <summary>The SFB controllers, [LicenceMode(SfbOnly)], started behind the licence check
     /// (the licence stand-in refuses, so over HTTP they answer the refusal).</summary>
     [Collection("host")]
     public class SfbTests

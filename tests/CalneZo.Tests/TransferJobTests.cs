@@ -7,7 +7,7 @@ using static CalneZo.Tests.TransferRulesTests;
 
 namespace CalneZo.Tests
 {
-    /// <summary>The jobs of v1/commsa (J03 send, J06 stage, J07 follow, J08 files held) through the
+    /// <summary>The jobs of v1/commsa (send, stage, follow, files held) through the
     /// controller's own code on the SERVERCOMLib stand-in, with rows in MariaDB.</summary>
     public class TransferJobTests
     {
