@@ -161,7 +161,7 @@ namespace Sage.Eb.Sync.Data
 			int l_intLoop=0;
 			string l_strInsForm="";
 			bool l_bolFirst=true;
-			string l_intRandom="";
+			string l_strRandom="";
 			while (!p_oRs.EOF)
 			{
 				// A new NAME means the previous table's column list is complete, so its INSERT is
@@ -271,7 +271,7 @@ namespace Sage.Eb.Sync.Data
 						// The random suffix gives the inner cursor a name different from the outer
 						// cursor curTi<tab>.
 						Random rnd = new Random();
-						l_intRandom=rnd.Next(rnd.GetHashCode() & int.MaxValue).ToString();
+						l_strRandom=rnd.Next(rnd.GetHashCode() & int.MaxValue).ToString();
 				
 	
 
@@ -289,9 +289,9 @@ namespace Sage.Eb.Sync.Data
 							}
 						}
 						//on crée la liste FROM 
-						p_oStreamWriter.WriteLine("DECLARE curTi"+ l_intRandom +" CURSOR LOCAL FOR "+ p_oRs.get_Collect("FORMULITE").ToString().Substring(p_oRs.get_Collect("FORMULITE").ToString().IndexOf(";")+1));
-						p_oStreamWriter.WriteLine("OPEN curTi"+ l_intRandom);
-						p_oStreamWriter.WriteLine("FETCH curTi"+ l_intRandom +" INTO "+ l_strInsForm);
+						p_oStreamWriter.WriteLine("DECLARE curTi"+ l_strRandom +" CURSOR LOCAL FOR "+ p_oRs.get_Collect("FORMULITE").ToString().Substring(p_oRs.get_Collect("FORMULITE").ToString().IndexOf(";")+1));
+						p_oStreamWriter.WriteLine("OPEN curTi"+ l_strRandom);
+						p_oStreamWriter.WriteLine("FETCH curTi"+ l_strRandom +" INTO "+ l_strInsForm);
 						p_oStreamWriter.WriteLine("while (@@FETCH_STATUS = 0)");
 						p_oStreamWriter.WriteLine("BEGIN");
 					}
@@ -359,10 +359,10 @@ namespace Sage.Eb.Sync.Data
 						p_oStreamWriter.WriteLine("INSERT INTO "+ p_strSchema + "." + l_strTableName + "("+ l_strInsertField +") VALUES ("+ l_strInsertValue +")");
 						l_strInsertField="";
 						l_strInsertValue="";
-						p_oStreamWriter.WriteLine("FETCH curTi"+ l_intRandom +" INTO "+ l_strInsForm);
+						p_oStreamWriter.WriteLine("FETCH curTi"+ l_strRandom +" INTO "+ l_strInsForm);
 						p_oStreamWriter.WriteLine("END");
-						p_oStreamWriter.WriteLine("CLOSE curTi"+ l_intRandom);
-						p_oStreamWriter.WriteLine("DEALLOCATE curTi"+ l_intRandom);
+						p_oStreamWriter.WriteLine("CLOSE curTi"+ l_strRandom);
+						p_oStreamWriter.WriteLine("DEALLOCATE curTi"+ l_strRandom);
 						l_bolFirst = true;
 						l_strInsForm="";
 					}
@@ -1019,7 +1019,7 @@ namespace Sage.Eb.Sync.Data
 			int l_intLoop=0;
 			string l_strInsForm="";
 			bool l_bolFirst=true;
-			string l_intRandom="";
+			string l_strRandom="";
 			while (!p_oRs.EOF)
 			{
 				if (!string.IsNullOrEmpty(l_strTableName) && string.Compare(l_strTableName,p_oRs.get_Collect("NAME").ToString()) != 0)
@@ -1127,7 +1127,7 @@ namespace Sage.Eb.Sync.Data
 						l_bolFirst=false;
 						String[] arrFormTableVar = p_oRs.get_Collect("FORMULITE").ToString().Substring(0,p_oRs.get_Collect("FORMULITE").ToString().IndexOf(";")).Split(',');
 						Random rnd = new Random();
-						l_intRandom=rnd.Next(rnd.GetHashCode() & int.MaxValue).ToString();
+						l_strRandom=rnd.Next(rnd.GetHashCode() & int.MaxValue).ToString();
 
 						for (int x=0;x<arrFormTableVar.Length;x++)
 						{
@@ -1143,9 +1143,9 @@ namespace Sage.Eb.Sync.Data
 							}
 						}
 						//on crée la liste FROM 
-						p_oStreamWriter.WriteLine("DECLARE curTi"+ l_intRandom +" CURSOR LOCAL FOR "+ p_oRs.get_Collect("FORMULITE").ToString().Substring(p_oRs.get_Collect("FORMULITE").ToString().IndexOf(";")+1));
-						p_oStreamWriter.WriteLine("OPEN curTi"+ l_intRandom);
-						p_oStreamWriter.WriteLine("FETCH curTi"+ l_intRandom +" INTO "+ l_strInsForm);
+						p_oStreamWriter.WriteLine("DECLARE curTi"+ l_strRandom +" CURSOR LOCAL FOR "+ p_oRs.get_Collect("FORMULITE").ToString().Substring(p_oRs.get_Collect("FORMULITE").ToString().IndexOf(";")+1));
+						p_oStreamWriter.WriteLine("OPEN curTi"+ l_strRandom);
+						p_oStreamWriter.WriteLine("FETCH curTi"+ l_strRandom +" INTO "+ l_strInsForm);
 						p_oStreamWriter.WriteLine("while (@@FETCH_STATUS = 0)");
 						p_oStreamWriter.WriteLine("BEGIN");
 					}
@@ -1217,10 +1217,10 @@ namespace Sage.Eb.Sync.Data
 						p_oStreamWriter.WriteLine("END CATCH");
 						l_strInsertField="";
 						l_strInsertValue="";
-						p_oStreamWriter.WriteLine("FETCH curTi"+ l_intRandom +" INTO "+ l_strInsForm);
+						p_oStreamWriter.WriteLine("FETCH curTi"+ l_strRandom +" INTO "+ l_strInsForm);
 						p_oStreamWriter.WriteLine("END");
-						p_oStreamWriter.WriteLine("CLOSE curTi"+ l_intRandom);
-						p_oStreamWriter.WriteLine("DEALLOCATE curTi"+ l_intRandom);
+						p_oStreamWriter.WriteLine("CLOSE curTi"+ l_strRandom);
+						p_oStreamWriter.WriteLine("DEALLOCATE curTi"+ l_strRandom);
 						l_bolFirst = true;
 						l_strInsForm="";
 					}
@@ -1348,7 +1348,7 @@ namespace Sage.Eb.Sync.Data
 			int l_intLoop=0;
 			string l_strInsForm="";
 			bool l_bolFirst=true;
-			string l_intRandom="";
+			string l_strRandom="";
 			while (!p_oRs.EOF)
 			{
 				if (!string.IsNullOrEmpty(l_strTableName) && string.Compare(l_strTableName,p_oRs.get_Collect("NAME").ToString()) != 0)
@@ -1454,7 +1454,7 @@ namespace Sage.Eb.Sync.Data
 						l_bolFirst=false;
 						String[] arrFormTableVar = p_oRs.get_Collect("FORMULITE").ToString().Substring(0,p_oRs.get_Collect("FORMULITE").ToString().IndexOf(";")).Split(',');
 						Random rnd = new Random();
-						l_intRandom=rnd.Next(rnd.GetHashCode() & int.MaxValue).ToString();
+						l_strRandom=rnd.Next(rnd.GetHashCode() & int.MaxValue).ToString();
 
 						for (int x=0;x<arrFormTableVar.Length;x++)
 						{
@@ -1470,9 +1470,9 @@ namespace Sage.Eb.Sync.Data
 							}
 						}
 						//on crée la liste FROM 
-						p_oStreamWriter.WriteLine("DECLARE curTi"+ l_intRandom +" CURSOR LOCAL FOR "+ p_oRs.get_Collect("FORMULITE").ToString().Substring(p_oRs.get_Collect("FORMULITE").ToString().IndexOf(";")+1));
-						p_oStreamWriter.WriteLine("OPEN curTi"+ l_intRandom);
-						p_oStreamWriter.WriteLine("FETCH curTi"+ l_intRandom +" INTO "+ l_strInsForm);
+						p_oStreamWriter.WriteLine("DECLARE curTi"+ l_strRandom +" CURSOR LOCAL FOR "+ p_oRs.get_Collect("FORMULITE").ToString().Substring(p_oRs.get_Collect("FORMULITE").ToString().IndexOf(";")+1));
+						p_oStreamWriter.WriteLine("OPEN curTi"+ l_strRandom);
+						p_oStreamWriter.WriteLine("FETCH curTi"+ l_strRandom +" INTO "+ l_strInsForm);
 						p_oStreamWriter.WriteLine("while (@@FETCH_STATUS = 0)");
 						p_oStreamWriter.WriteLine("BEGIN");
 					}
@@ -1544,10 +1544,10 @@ namespace Sage.Eb.Sync.Data
 						p_oStreamWriter.WriteLine("END CATCH");
 						l_strInsertField="";
 						l_strInsertValue="";
-						p_oStreamWriter.WriteLine("FETCH curTi"+ l_intRandom +" INTO "+ l_strInsForm);
+						p_oStreamWriter.WriteLine("FETCH curTi"+ l_strRandom +" INTO "+ l_strInsForm);
 						p_oStreamWriter.WriteLine("END");
-						p_oStreamWriter.WriteLine("CLOSE curTi"+ l_intRandom);
-						p_oStreamWriter.WriteLine("DEALLOCATE curTi"+ l_intRandom);
+						p_oStreamWriter.WriteLine("CLOSE curTi"+ l_strRandom);
+						p_oStreamWriter.WriteLine("DEALLOCATE curTi"+ l_strRandom);
 						l_bolFirst = true;
 						l_strInsForm="";
 					}
