@@ -57,16 +57,16 @@ namespace Sage.Eb.SwiftPNP2
 		{
 			string resultat=null;
 
-			foreach(swiftpnp2Parameter String_Variable in parameters.parameter)
+			foreach(swiftpnp2Parameter parameter in parameters.parameter)
 			{
-				if(String_Variable.name==name)
+				if(parameter.name==name)
 				{
-					if(String.IsNullOrEmpty(String_Variable.Value))
+					if(String.IsNullOrEmpty(parameter.Value))
 					{
-						resultat=String_Variable.@default;
+						resultat=parameter.@default;
 						break;
 					}
-					resultat=String_Variable.Value;
+					resultat=parameter.Value;
 					break;
 				}
 			}
@@ -77,11 +77,11 @@ namespace Sage.Eb.SwiftPNP2
 		/// </summary>
 		public void SetValue(string name, string value)
 		{
-			foreach(swiftpnp2Parameter String_Variable in parameters.parameter)
+			foreach(swiftpnp2Parameter parameter in parameters.parameter)
 			{
-				if(String_Variable.name==name)
+				if(parameter.name==name)
 				{
-					String_Variable.Value=value;
+					parameter.Value=value;
 					break;
 				}
 			}
