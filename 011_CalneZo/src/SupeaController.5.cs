@@ -10,23 +10,8 @@ using System.Runtime.InteropServices;
 using System.Security.Claims;
 using System.Web.Http;
 using System.Web.Http.Description;
-using CS = System.Collections.Concurrent;
-using SR = System.Runtime.Serialization;
-using SIN = System.Net;
-using CG = System.Collections.Generic;
-using CC = System.Collections;
-using CE = System.Environment;
-using CF = System.Convert;
-using EO = System.EventArgs;
-using ING = System.Net.NetworkInformation;
-using NS = System.Net.Sockets;
-using WH = System.Web.Http;
-using PL = System.Reflection;
-using DB = System.Data;
 using System.Linq;
 using System.Collections.Generic;
-using SC =  System.Collections.Concurrent;
-using SW = System.Windows;
 
 namespace CalneZo
 {
