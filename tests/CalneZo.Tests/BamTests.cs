@@ -38,14 +38,6 @@ namespace CalneZo.Tests
             return Encoding.UTF8.GetString(bytes).TrimStart('\uFEFF');
         }
 
-        /// <summary>Asks again, as a client polls, while the background export still runs.</summary>
-        static T Polled<T>(Func<T> ask, Func<T, bool> running)
-        {
-            T r = ask();
-            for (int i = 0; running(r) && i < 100; i++) { System.Threading.Thread.Sleep(100); r = ask(); }
-            return r;
-        }
-
         [Fact]
         public void J30_ListsExportsAndBackgroundExports()
         {
@@ -60,7 +52,7 @@ namespace CalneZo.Tests
 
             // The background export runs p5bam.exe; its result is given once the program has ended, once.
             string id = (string)Http.Post(host, "v1/bam/startmodelasync", new { modelname = "Activite", format = "Text" })["id"];
-            var done = Polled(() => Http.Post(host, "v1/bam/getasyncresult", new { id }), r => !(bool)r["terminatedstate"]);
+            var done = Db.Polled(() => Http.Post(host, "v1/bam/getasyncresult", new { id }), r => !(bool)r["terminatedstate"]);
             Assert.True((bool)done["terminatedstate"]);
             Assert.Contains("VPNAME\tNOM", Text((string)done["filedata"]));
             Assert.Equal("oQuery.id invalid", (string)Http.Post(host, "v1/bam/getasyncresult", new { id }, HttpStatusCode.BadRequest)["Message"]);
@@ -70,7 +62,7 @@ namespace CalneZo.Tests
             Assert.Contains("<col name=\"rows\">1</col>", Text((string)plan["filedata"]));
             Assert.Null(Db.Scalar("SELECT NOM FROM ENTITE WHERE VPNAME='BAMP0001'"));
             string id2 = (string)Http.Post(host, "v1/bam/startplanasync", new { planname = "Nuit", format = "Csv" })["id"];
-            Assert.Contains("Purge;0", Text((string)Polled(() => Http.Post(host, "v1/bam/getasyncresult", new { id = id2 }), r => !(bool)r["terminatedstate"])["filedata"]));
+            Assert.Contains("Purge;0", Text((string)Db.Polled(() => Http.Post(host, "v1/bam/getasyncresult", new { id = id2 }), r => !(bool)r["terminatedstate"])["filedata"]));
         }
 
         [Fact]
@@ -78,7 +70,7 @@ namespace CalneZo.Tests
         {
             var id = Db.Ok<BamController.StartAnalyticAsyncBamResponse>(Bam().startanalyticasync(new BamController.StartAnalyticBamStandardQuery
             { analyticname = "Inconnue", format = BamController.AnalyticExportationFormat.Html })).id;
-            string error = Db.Refused(Polled(() => Bam().getasyncresult(new BamController.GetAsyncResultBamStandardQuery { id = id }),
+            string error = Db.Refused(Db.Polled(() => Bam().getasyncresult(new BamController.GetAsyncResultBamStandardQuery { id = id }),
                 r => r is OkNegotiatedContentResult<BamController.GetAsyncResultBamResponse>));
             Assert.Contains("nothing to export for Inconnue", error);
             Assert.Equal("oQuery.id invalid", Db.Refused(Bam().getasyncresult(new BamController.GetAsyncResultBamStandardQuery { id = id })));

@@ -100,12 +100,7 @@ namespace CalneZo.Tests
 
             Scalar("DELETE FROM KEYVAULT WHERE LINK LIKE ?", "PFX:" + made[0] + "%");
             string id = (string)Post("v1/supea/updatekeyvaultasync", Holder)["id"];
-            var result = Post("v1/supea/getkeyvaultupdateasyncresult", Holder + $",\"id\":\"{id}\"");
-            for (int i = 0; !(bool)result["done"] && i < 100; i++)
-            {
-                System.Threading.Thread.Sleep(100);
-                result = Post("v1/supea/getkeyvaultupdateasyncresult", Holder + $",\"id\":\"{id}\"");
-            }
+            var result = Db.Polled(() => Post("v1/supea/getkeyvaultupdateasyncresult", Holder + $",\"id\":\"{id}\""), r => !(bool)r["done"]);
             Assert.True((bool)result["done"]);
             Assert.Contains(made[0], (string)result["output"]);
             Assert.NotNull(Scalar("SELECT LINK FROM KEYVAULT WHERE LINK LIKE ?", "PFX:" + made[0] + ";hash=%"));

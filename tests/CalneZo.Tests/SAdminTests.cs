@@ -64,6 +64,14 @@ namespace CalneZo.Tests
         }
 
         public static string Refused(IHttpActionResult r) { return Assert.IsType<BadRequestErrorMessageResult>(r).Message; }
+
+        /// <summary>Asks again, as a client polls, while a background job still runs.</summary>
+        public static T Polled<T>(System.Func<T> ask, System.Func<T, bool> running)
+        {
+            T r = ask();
+            for (int i = 0; running(r) && i < 100; i++) { System.Threading.Thread.Sleep(100); r = ask(); }
+            return r;
+        }
     }
 
     /// <summary>Calls to the service the host fixture runs, signed in as a user of the UMAPI stand-in.</summary>
