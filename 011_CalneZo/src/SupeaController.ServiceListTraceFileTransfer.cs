@@ -648,12 +648,7 @@ AND IUT.ID_UTIL=(SELECT ID_UTIL FROM IUT WHERE VUNAME=?)))";
                 // pour chaque order concerné relancer l'exit
                 if (oQuery.exits != null)
                 {
-                    using (OleDbConnection oCheckConnection = new OleDbConnection((String)ActionContext.ActionArguments["ConnectionString"]))
-                    {
-                        oCheckConnection.MyOpen();
-                        var checkEntity = new UserEntity();
-                        checkEntity.Check(this.ActionContext, oCheckConnection, oQuery.entitycode, oQuery.holdercode, oQuery.fncode);
-                    }
+                    new UserEntity().Check(this.ActionContext, oQuery.entitycode, oQuery.holdercode, oQuery.fncode);
                 }
                 if (oQuery.exits == null)
                 {
