@@ -563,9 +563,8 @@ SELECT ?,WMREID FROM WMRIGHTENTITY WHERE WMREID IN ({0}) AND RTRIM(WMVPNAME)=?",
                     oCommand.Dispose();
                     oConnection.Close();
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
-                    oResponse.issue = ex.Message;
                     throw;
                 }
             return oResponse;
