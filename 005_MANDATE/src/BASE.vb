@@ -47,7 +47,10 @@ Public Class BASE
         TIMEOUT = m_iDbTo * 1000
 
         If g_Semaphore Is Nothing Then
-            g_Semaphore = New System.Threading.Semaphore(1, 1)
+            Dim l_oSemaphore As New System.Threading.Semaphore(1, 1)
+            If System.Threading.Interlocked.CompareExchange(Of System.Threading.Semaphore)(g_Semaphore, l_oSemaphore, Nothing) IsNot Nothing Then
+                l_oSemaphore.Dispose()
+            End If
         End If
     End Sub
 
