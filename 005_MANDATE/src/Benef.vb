@@ -74,6 +74,21 @@ Public Class ImplBENEF
         Return p_strValue.Replace("'", "''")
     End Function
 
+    ''' <summary>
+    ''' Returns the VUNAME part of a key made of a prefix of p_iPrefixLen characters, a VPNAME,
+    ''' an underscore and the VUNAME. The longest known VPNAME followed by an underscore is
+    ''' skipped; otherwise the first underscore after the prefix separates the two parts.
+    ''' </summary>
+    Private Shared Function m_GetVuName(ByVal p_strKey As String, ByVal p_iPrefixLen As Integer, ByVal p_lstVpNames As System.Collections.Generic.List(Of String)) As String
+        Dim l_strRest As String = p_strKey.Substring(p_iPrefixLen)
+        Dim l_iVpLen As Integer = -1
+        For Each l_strVp As String In p_lstVpNames
+            If l_strVp.Length > l_iVpLen AndAlso l_strRest.StartsWith(l_strVp & "_", StringComparison.Ordinal) Then l_iVpLen = l_strVp.Length
+        Next
+        If l_iVpLen >= 0 Then Return l_strRest.Substring(l_iVpLen + 1)
+        Return p_strKey.Substring(p_strKey.IndexOf("_"c, p_iPrefixLen + 1) + 1)
+    End Function
+
     Public Sub ImplSetUsrCreaModBenef(ByRef p_oValues As REQUESTDATA)
         Dim l_oConn As ADODB.Connection = New ADODB.Connection
         Dim l_oCmd As ADODB.Command = New ADODB.Command
@@ -82,6 +97,7 @@ Public Class ImplBENEF
         Dim l_iErr As Integer = 0
         Dim l_strVuName As String = Nothing
         Dim l_strKey As String = Nothing
+        Dim l_lstVpNames As New System.Collections.Generic.List(Of String)
         Try
             Call InitCommand(l_oCmd)
             l_oConn.CursorLocation = ADODB.CursorLocationEnum.adUseClient
@@ -97,6 +113,20 @@ Public Class ImplBENEF
                 Call RaiseComException("IDS_MDTEMASTER_ACCESS_ERROR")
             End If
 
+            If Entity_Name IsNot Nothing Then l_lstVpNames.Add(Entity_Name.Trim)
+            If Entity_Type = 2 Then
+                l_oCmd.CommandText = "SELECT VPNAME FROM ENTITE WHERE ATTACH_ENTITY = ?"
+                l_oCmd.Parameters.Append(l_oCmd.CreateParameter("", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 30, Entity_Name))
+                Dim l_oRsVp As ADODB.Recordset = l_oCmd.Execute
+                l_oCmd.Parameters.Delete(0)
+                While Not l_oRsVp.EOF
+                    l_lstVpNames.Add(l_oRsVp.Fields("VPNAME").Value.ToString.Trim)
+                    l_oRsVp.MoveNext()
+                End While
+                l_oRsVp.Close()
+                l_oRsVp = Nothing
+            End If
+
             l_enuValues = p_oValues.Keys.GetEnumerator
 
             While l_enuValues.MoveNext
@@ -108,31 +138,29 @@ Public Class ImplBENEF
                 If l_strKey.Length > 6 Then
                     If p_oValues.Item(l_enuValues.Current.ToString) IsNot Nothing Then
 
-                        ' Keys have the form CREA_<VPNAME>_<VUNAME>. The search for the next
-                        ' underscore starts past the prefix and the first entity character. For
-                        ' example, "CREA_VP1_USER" finds the underscore at 8 and yields "USER".
+                        ' Keys have the form CREA_<VPNAME>_<VUNAME>. The known VPNAME after the
+                        ' prefix is skipped. For example, "CREA_VP1_USER" yields "USER".
                         If String.Compare(l_strKey.Substring(0, 5), "CREA_") = 0 Then
                             'Récup du VuName à la fin de la clé CREA
-                            l_strVuName = l_strKey.Substring(l_strKey.IndexOf("_"c, 6) + 1)
+                            l_strVuName = m_GetVuName(l_strKey, 5, l_lstVpNames)
                             Call m_SetUsrCreaBenef(l_strVuName, l_oCmd, "1")
                         End If
 
-                        ' MOD_ is four characters, so the search starts at 5. For example,
-                        ' "MOD_VP1_USER" finds the underscore at 7 and yields "USER".
+                        ' MOD_ is four characters. For example, "MOD_VP1_USER" yields "USER".
                         If String.Compare(l_enuValues.Current.ToString.Substring(0, 4), "MOD_") = 0 Then
-                            l_strVuName = l_strKey.Substring(l_strKey.IndexOf("_"c, 5) + 1)
+                            l_strVuName = m_GetVuName(l_strKey, 4, l_lstVpNames)
                             Call m_SetUsrModBenef(l_strVuName, l_oCmd, "1")
                         End If
 
                         ' The U-prefixed keys revoke the right by writing 0. Each key matches at
                         ' most one of the four prefixes.
                         If String.Compare(l_strKey.Substring(0, 6), "UCREA_") = 0 Then
-                            l_strVuName = l_strKey.Substring(l_strKey.IndexOf("_"c, 7) + 1)
+                            l_strVuName = m_GetVuName(l_strKey, 6, l_lstVpNames)
                             Call m_SetUsrCreaBenef(l_strVuName, l_oCmd, "0")
                         End If
 
                         If String.Compare(l_strKey.Substring(0, 5), "UMOD_") = 0 Then
-                            l_strVuName = l_strKey.Substring(l_strKey.IndexOf("_"c, 6) + 1)
+                            l_strVuName = m_GetVuName(l_strKey, 5, l_lstVpNames)
                             Call m_SetUsrModBenef(l_strVuName, l_oCmd, "0")
                         End If
                     End If
