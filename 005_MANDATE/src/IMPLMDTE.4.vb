@@ -287,6 +287,7 @@ Partial Public Class ImplMDTE
                     oRs = p_oCmd.Execute
                     x = CLng(oRs.Fields(0).Value)
                 End If
+                oRs.Close()
 
                 sb.Remove(0, sb.Length)
                 sb.Append("UPDATE MDTMASTER SET REFERENCE = replace(REFERENCE,N'$000SEQ000$',N'")
@@ -324,6 +325,7 @@ Partial Public Class ImplMDTE
                     oRs = p_oCmd.Execute
                     x = CLng(oRs.Fields(0).Value)
                 End If
+                oRs.Close()
 
                 sb.Remove(0, sb.Length)
             End If
@@ -339,6 +341,7 @@ Partial Public Class ImplMDTE
             Else
                 Dim oClientWEB As New System.Net.WebClient
                 Try
+                    If Not m_IsHttpUrl(p_oValues("INFOURLDOC").ToString()) Then Throw New ArgumentException("INFOURLDOC")
                     strFilePdf = Get_TempFileName(System.IO.Path.GetTempPath(), "mdte" & x.ToString, "pdf")
 
 
@@ -403,7 +406,7 @@ Partial Public Class ImplMDTE
                 oCn = Nothing
             Else
                 p_oValues("IDMANDAT") = x.ToString
-                p_oValues("REF") = p_oValues("REF").ToString.Replace("$000SEQ000$", x.ToString)
+                If p_oValues("REF") IsNot Nothing Then p_oValues("REF") = p_oValues("REF").ToString.Replace("$000SEQ000$", x.ToString)
             End If
             Return
 
@@ -424,6 +427,8 @@ Partial Public Class ImplMDTE
             oRandon = Nothing
             sDateTimeCrea = Nothing
             sRandom = Nothing
+            If oFile IsNot Nothing Then oFile.Close()
+            If Not String.IsNullOrEmpty(strFilePdf) AndAlso File.Exists(strFilePdf) Then File.Delete(strFilePdf)
             strFilePdf = Nothing
             strFileNamej = Nothing
             oFile = Nothing
@@ -435,6 +440,11 @@ Partial Public Class ImplMDTE
 
     Private Shared Function m_SqlInteger(ByVal p_sValue As String) As String
         Return Long.Parse(p_sValue, NumberStyles.Integer, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture)
+    End Function
+
+    Private Shared Function m_IsHttpUrl(ByVal p_sUrl As String) As Boolean
+        Dim oUri As Uri = Nothing
+        Return Uri.TryCreate(p_sUrl, UriKind.Absolute, oUri) AndAlso (oUri.Scheme = Uri.UriSchemeHttp OrElse oUri.Scheme = Uri.UriSchemeHttps)
     End Function
 
 End Class
