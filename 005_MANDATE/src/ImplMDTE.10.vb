@@ -195,8 +195,10 @@ Partial Public Class ImplMDTE
 
                 l_strbSqlQuery.Append(" UPDATE MDTMASTER SET ")
                 l_strbSqlQuery.Append(l_strLastAction)
-                l_strbSqlQuery.Append(",")
-                l_strbSqlQuery.Append(l_objFields.ToString)
+                If l_objFields.Length > 0 Then
+                    l_strbSqlQuery.Append(",")
+                    l_strbSqlQuery.Append(l_objFields.ToString)
+                End If
                 l_strbSqlQuery.Append(" WHERE IDMANDAT = ? AND VPNAME = ?")
 
                 m_ExecuteWithParameters(p_oCmd, l_strbSqlQuery.ToString, _
@@ -290,7 +292,9 @@ Partial Public Class ImplMDTE
                     l_strbSqlQuery.Append(l_strRandom)
                     l_strbSqlQuery.Append(" ORDER BY IDMANDAT DESC")
                     p_oCmd.CommandText = l_strbSqlQuery.ToString
-                    l_lSeq = CType(p_oCmd.Execute().Fields(0).Value, Long)
+                    Dim l_rsSeq As ADODB.Recordset = p_oCmd.Execute()
+                    l_lSeq = CType(l_rsSeq.Fields(0).Value, Long)
+                    l_rsSeq.Close()
                     l_strbSqlQuery.Remove(0, l_strbSqlQuery.Length)
                     l_strbSqlQuery.Append("UPDATE MDTMASTER SET REFERENCE = replace(REFERENCE,N'$000SEQ000$',N'")
                     l_strbSqlQuery.Append(l_lSeq)
