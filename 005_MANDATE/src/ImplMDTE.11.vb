@@ -605,7 +605,7 @@ Partial Public Class ImplMDTE
             oCmd = Nothing
             oConn.Close()
             oConn = Nothing
-            ImplImport = False
+            ImplImport = True
 
         Catch ex As Exception
 
@@ -619,9 +619,11 @@ Partial Public Class ImplMDTE
             End If
         Finally
             If Not oRptRejectFile Is Nothing Then
+                oRptRejectFile.Dispose()
                 oRptRejectFile = Nothing
             End If
             If Not oRptSuccessFile Is Nothing Then
+                oRptSuccessFile.Dispose()
                 oRptSuccessFile = Nothing
             End If
             oHashMandatValue = Nothing
