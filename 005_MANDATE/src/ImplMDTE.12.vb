@@ -461,6 +461,8 @@ Partial Public Class ImplMDTE : Inherits BASE
                     p_strXml.Append("]]></ics>")
                     p_strXml.Append("</item>")
                 Next l_intLoop
+            Else
+                l_objRecordset.Close()
             End If
             p_strXml.Append("</mdf>")
             l_objRecordset = Nothing
