@@ -699,12 +699,14 @@ Partial Public Class ImplMDTE
             rcd = cmd.Execute
 
             If (Not rcd.EOF) Then
-                objectFile = CType(rcd("PDF").Value, Byte())
-                p_iSize = objectFile.Length
-                ' The archived file name follows the same pattern and cleaning as the current
-                ' mandate, so both copies of a mandate carry the same name.
-                p_strPdfName = ro_RegexFileName.Replace("MANDAT_" + If(rcd("REFERENCE").Value Is System.DBNull.Value, "", rcd("REFERENCE").Value.ToString) _
+                If ((Not (rcd("PDF").Value Is System.DBNull.Value))) Then
+                    objectFile = CType(rcd("PDF").Value, Byte())
+                    p_iSize = objectFile.Length
+                    ' The archived file name follows the same pattern and cleaning as the current
+                    ' mandate, so both copies of a mandate carry the same name.
+                    p_strPdfName = ro_RegexFileName.Replace("MANDAT_" + If(rcd("REFERENCE").Value Is System.DBNull.Value, "", rcd("REFERENCE").Value.ToString) _
                                    + "_" + If(rcd("CREAN_ICS").Value Is System.DBNull.Value, "", rcd("CREAN_ICS").Value.ToString) + ".PDF", " ")
+                End If
             End If
             ' The recordset is closed whether or not a row was found.
             rcd.Close()
