@@ -133,6 +133,7 @@ Partial Public Class ImplMDTE
             End If
         Finally
             m_sSQL = Nothing
+            If m_oPdfReader IsNot Nothing Then m_oPdfReader.Close()
             m_oPdfReader = Nothing
         End Try
     End Sub
@@ -227,6 +228,10 @@ Partial Public Class ImplMDTE
                         If File.Exists(m_sPdfFile) Then
                             File.Delete(m_sPdfFile)
                         End If
+                        m_sSQL.Remove(0, m_sSQL.Length)
+                        For m_iPrm As Integer = m_CmdBat.Parameters.Count - 1 To 0 Step -1
+                            If m_CmdBat.Parameters(m_iPrm).Name = "PDF" Then m_CmdBat.Parameters.Delete("PDF")
+                        Next
                         p_strWarning = "[Mandat:" & m_aRows.GetValue(0, m_iLoop).ToString & "] " & Ex.Message & "$;$" & p_strWarning
                     End Try
                 Next
@@ -303,6 +308,9 @@ Partial Public Class ImplMDTE
             m_CmdBat.CommandText = m_sSQL.ToString
             m_sSQL.Remove(0, m_sSQL.Length)
             m_CmdBat.Execute(, , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+            m_CmdBat = Nothing
+            m_CnxBat.Close()
+            m_CnxBat = Nothing
             Exit Sub
         Catch Ex As Exception
             Call FreeDbContext(Nothing, m_CmdBat, m_CnxBat)
