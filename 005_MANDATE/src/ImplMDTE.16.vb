@@ -357,8 +357,8 @@ Partial Public Class ImplMDTE
                 RaiseComException("[61038]" & ex.Message)
             End If
         Finally
-            If Not l_oXmlInFile Is Nothing Then l_oXmlInFile = Nothing
-            If Not l_oXmlSuccessFile Is Nothing Then l_oXmlSuccessFile = Nothing
+            If Not l_oXmlInFile Is Nothing Then l_oXmlInFile.Dispose() : l_oXmlInFile = Nothing
+            If Not l_oXmlSuccessFile Is Nothing Then l_oXmlSuccessFile.Dispose() : l_oXmlSuccessFile = Nothing
 
             l_HashMandatValue = Nothing
             l_HashMandatType = Nothing
