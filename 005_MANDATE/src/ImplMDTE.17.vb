@@ -125,6 +125,8 @@ Partial Public Class ImplMDTE
 
             If m_rsAccess.EOF Then
                 m_SignMandatRptRej(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, "IDS_IMP_MDTE_ERR35", "", p_iNbOfRej)
+                m_rsAccess.Close()
+                m_rsAccess = Nothing
                 Exit Function
             Else
                 p_oHashMandatValue("IDICS") = m_rsAccess.Fields("IDICS").Value.ToString
@@ -199,11 +201,15 @@ Partial Public Class ImplMDTE
 
             If m_rsAccess.EOF Then
                 m_SignMandatRptRej(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, "IDS_MTECSIGN_ERR3", "", p_iNbOfRej)
+                m_rsAccess.Close()
+                m_rsAccess = Nothing
                 Exit Function
             Else
                 p_oHashMandatValue("IDMANDAT") = m_rsAccess.Fields("IDMANDAT").Value.ToString
                 If CInt(m_rsAccess.Fields("STATUS").Value) <> 7 Then 'Mandate is only possible to sign with status Ready to Signed by Debtor 
                     m_SignMandatRptRej(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, "IDS_MTECSIGN_ERR4", "", p_iNbOfRej)
+                    m_rsAccess.Close()
+                    m_rsAccess = Nothing
                     Exit Function
                 End If
             End If
@@ -562,7 +568,7 @@ Partial Public Class ImplMDTE
                     m_strBenefName = p_oHashMandatValue("BENEF_NAME").ToString & "_" & CType(m_rsDebENTITY.Fields("CNT").Value, Integer).ToString
 
                     If m_strBenefName.Length > 140 Then
-                        m_strBenefName = p_oHashMandatValue("BENEF_NAME").ToString.Substring(0, 140 - (CType(m_rsDebENTITY.Fields("CNT").Value, Integer) + 1))
+                        m_strBenefName = p_oHashMandatValue("BENEF_NAME").ToString.Substring(0, 140 - (CType(m_rsDebENTITY.Fields("CNT").Value, Integer).ToString.Length + 1))
                         p_oHashMandatValue("BENEF_NAME") = m_strBenefName & "_" & CType(m_rsDebENTITY.Fields("CNT").Value, Integer).ToString
                     Else
                         p_oHashMandatValue("BENEF_NAME") = m_strBenefName
