@@ -285,6 +285,7 @@ Partial Public Class ImplMDTE
         Finally
             m_strKey = Nothing
             m_strValue = Nothing
+            If m_rptReport IsNot Nothing Then m_rptReport.Dispose()
             m_rptReport = Nothing
             m_dctDtaController = Nothing
             m_scrField = Nothing
