@@ -558,6 +558,7 @@ Partial Public Class ImplMDTE
             drModifMndat = Nothing
             sFileName = Nothing
             sFileNameLogo = Nothing
+            If oReader IsNot Nothing Then oReader.Close()
             oReader = Nothing
             sStatus = Nothing
         End Try
