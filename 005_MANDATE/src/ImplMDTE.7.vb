@@ -47,7 +47,7 @@ Partial Public Class ImplMDTE
                 ' this branch, so these keys are expected to be typed already.
                 p_oHashMandatValue("IDMANDAT") = ""
                 p_oHashMandatValue("IDICS") = ""
-                p_oHashMandatValue("VALIDTIER") = ""
+                p_oHashMandatValue("VALIDTIERS") = ""
                 p_oHashMandatValue("TYPE") = "DEBIT"
                 p_oHashMandatValue("BENEF_RIB_TYPE") = "IBAN"
 
