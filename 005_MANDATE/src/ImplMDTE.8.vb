@@ -82,6 +82,7 @@ Partial Public Class ImplMDTE
             'Check if exists ICS key
             If oRs.EOF Then
                 m_MandatRptRej(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, "IDS_IMP_MDTE_ERR35", "", p_iNbOfRej)
+                FreeDbContext(oRs, Nothing, Nothing, 0)
                 ' Exit Try leaves blnRet False and goes through Finally. The rejection has already
                 ' been written.
                 Exit Try
@@ -215,6 +216,7 @@ Partial Public Class ImplMDTE
                 ' A count of 0 means the named entity is not visible from the current entity.
                 If CInt(oRs.Fields("NUMELMNT").Value) = 0 Then
                     m_MandatRptRej(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, "IDS_IMP_MDTE_ERR2", "", p_iNbOfRej)
+                    FreeDbContext(oRs, Nothing, Nothing, 0)
                     Exit Try
                 End If
                 oRs.Close()
@@ -255,6 +257,7 @@ Partial Public Class ImplMDTE
 
                     If oRs.EOF Then
                         m_MandatRptRej(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, "IDS_IMP_MDTE_ERR4", "", p_iNbOfRej)
+                        FreeDbContext(oRs, Nothing, Nothing, 0)
                         Exit Try
                     Else
                         ' The label is kept for the status computation and the saved mandate.
@@ -532,6 +535,7 @@ Partial Public Class ImplMDTE
                 'Check mandatory fields-------------------------------------------
                 If CInt(oRs.Fields("STATUS").Value) <> 0 Then
                     m_MandatRptRej(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, "IDS_IMP_MANDAT_ERR14", "", p_iNbOfRej)
+                    FreeDbContext(oRs, Nothing, Nothing, 0)
                     Exit Try
                 Else
                     ' Both the stored debtor data and the imported debtor data are passed so the
