@@ -221,6 +221,10 @@ Partial Public Class ImplMDTE
                 Call RaiseComException("[61028]" & ex.Message)
             End If
         Finally
+            If m_oRs IsNot Nothing AndAlso m_oRs.State = ObjectStateEnum.adStateOpen Then
+                m_oRs.Close()
+            End If
+            m_oRs = Nothing
             m_strSqlQuery = Nothing
         End Try
         ' On the normal paths this is always "0", "1" or "6".
