@@ -154,7 +154,7 @@ Public Class ImplPARAM
             If p_oValues.Item("ICS") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("ICS").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("ICS").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -488,7 +488,7 @@ Public Class ImplPARAM
                 l_strSql.Append(" AND MDTECYCLEVIE.IDICS IS NULL")
             Else
                 l_strSql.Append(" AND MDTECYCLEVIE.IDICS = ")
-                l_strSql.Append(p_oValues.Item("ICS").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("ICS").ToString()))
             End If
 
 
@@ -765,13 +765,13 @@ Public Class ImplPARAM
             EnumKeys = p_oValues.Keys.GetEnumerator
             While (EnumKeys.MoveNext)
                 p_strXml.Append("<")
-                p_strXml.Append(EnumKeys.Current.ToString)
+                p_strXml.Append(System.Xml.XmlConvert.EncodeName(EnumKeys.Current.ToString))
                 p_strXml.Append("><![CDATA[")
                 If Not (p_oValues.Item(EnumKeys.Current.ToString)) Is Nothing Then
-                    p_strXml.Append(p_oValues.Item(EnumKeys.Current.ToString).ToString.Trim)
+                    p_strXml.Append(p_oValues.Item(EnumKeys.Current.ToString).ToString.Trim.Replace("]]>", "]]]]><![CDATA[>"))
                 End If
                 p_strXml.Append("]]></")
-                p_strXml.Append(EnumKeys.Current.ToString)
+                p_strXml.Append(System.Xml.XmlConvert.EncodeName(EnumKeys.Current.ToString))
                 p_strXml.Append(">")
             End While
 
@@ -1297,7 +1297,7 @@ Public Class ImplPARAM
 
             If Not String.Compare(p_oValues.Item("MODIMP").ToString, "1") = 0 Then
                 l_strSql.Append("DBMODIMP=")
-                l_strSql.Append(p_oValues.Item("MODIMP").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("MODIMP").ToString()))
                 l_strSql.Append(",DBMODCREAN=null,DBMODICS=null,DBMODRUM=null,DBMODBANKDEB=null,DBMODIBANDEB=null")
             Else
                 l_strSql.Append("DBMODIMP=1,")
@@ -2306,7 +2306,7 @@ Public Class ImplPARAM
                 l_strSql.Append("null,")
             Else
                 l_strSql.Append("N'")
-                l_strSql.Append(If((Entity_Type = 2), p_oValues.Item("CREANRUM").ToString(), Entity_Name))
+                l_strSql.Append(If((Entity_Type = 2), p_oValues.Item("CREANRUM").ToString().Replace("'", "''"), Entity_Name))
                 l_strSql.Append("',")
             End If
 
@@ -2386,7 +2386,7 @@ Public Class ImplPARAM
             End If
 
             l_strSql.Append(" WHERE MDTECOMPRUM.VPNAME = '")
-            l_strSql.Append(If((Entity_Type = 2), p_oValues.Item("CREANRUM").ToString(), Entity_Name))
+            l_strSql.Append(If((Entity_Type = 2), p_oValues.Item("CREANRUM").ToString().Replace("'", "''"), Entity_Name))
             l_strSql.Append("'")
 
             l_oCmd.CommandText = l_strSql.ToString()
@@ -2551,11 +2551,11 @@ Public Class ImplPARAM
             l_strSql.Remove(0, l_strSql.Length)
 
             l_strSql.Append("INSERT INTO MDTOPTPDF (FEMPTY, FENG, FSIMPLE, FSELECT, FVERIFPDF, VPNAME) VALUES (")
-            l_strSql.Append(p_oValues.Item("OPACH").ToString())
+            l_strSql.Append(CLng(p_oValues.Item("OPACH").ToString()))
             l_strSql.Append(",")
-            l_strSql.Append(p_oValues.Item("OPATR").ToString())
+            l_strSql.Append(CLng(p_oValues.Item("OPATR").ToString()))
             l_strSql.Append(",")
-            l_strSql.Append(p_oValues.Item("OPASP").ToString())
+            l_strSql.Append(CLng(p_oValues.Item("OPASP").ToString()))
             l_strSql.Append(",")
 
             If String.Compare(p_oValues.Item("OPASP").ToString(), "1") = 0 Then
@@ -2607,7 +2607,7 @@ Public Class ImplPARAM
                 l_strSql.Append("NULL,")
             End If
 
-            l_strSql.Append(p_oValues.Item("OPAVP").ToString())
+            l_strSql.Append(CLng(p_oValues.Item("OPAVP").ToString()))
             l_strSql.Append(",")
             l_strSql.Append("'")
             l_strSql.Append(Entity_Name)
@@ -2815,7 +2815,7 @@ Public Class ImplPARAM
             If p_oValues.Item("ICS") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("ICS").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("ICS").ToString()))
                 l_strSql.Append(",")
             End If
 
