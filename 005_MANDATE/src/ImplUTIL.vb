@@ -240,6 +240,8 @@ Public Class ImplUTIL
                             StrReturn.Append("</FormatToolTipVir>")
 
                         End If
+                        oRs.Close()
+                        oRs = Nothing
                     End If
                     '< utility for tootlip on virement
                     StrReturn.Append("<benef_label><![CDATA[")
@@ -824,9 +826,11 @@ Public Class ImplUTIL
             End If
         Finally
             If Not hwdRptRejectFile Is Nothing Then
+                hwdRptRejectFile.Dispose()
                 hwdRptRejectFile = Nothing
             End If
             If Not hwdRptSuccessFile Is Nothing Then
+                hwdRptSuccessFile.Dispose()
                 hwdRptSuccessFile = Nothing
             End If
             hshUtilVal = Nothing
@@ -1439,7 +1443,7 @@ Public Class ImplUTIL
                 p_oCmd.CommandText = hdlStrSQL.ToString()
                 hdlStrSQL.Remove(0, hdlStrSQL.Length)
                 '---OPEN THE BLOC TO TEST
-                p_oCmd.Execute(Options:=ExecuteOptionEnum.adAsyncExecute)
+                p_oCmd.Execute()
 
                 p_iNbOfMod = p_iNbOfMod + 1
 
@@ -1490,7 +1494,7 @@ Public Class ImplUTIL
                 p_oCmd.CommandText = hdlStrSQL.ToString()
                 hdlStrSQL.Remove(0, hdlStrSQL.Length)
                 '---OPEN THE BLOC TO TEST
-                p_oCmd.Execute(Options:=ExecuteOptionEnum.adAsyncExecute)
+                p_oCmd.Execute()
 
 
                 p_iNbOfCrea = p_iNbOfCrea + 1

@@ -3,7 +3,7 @@ namespace ADODB
 {
     public enum CursorLocationEnum { adUseNone = 1, adUseServer = 2, adUseClient = 3 }
 
-    public enum ExecuteOptionEnum { adOptionUnspecified = -1, adAsyncExecute = 16, adExecuteNoRecords = 128 }
+    public enum ExecuteOptionEnum { adOptionUnspecified = -1, adExecuteNoRecords = 128 }
 
     public enum CommandTypeEnum { adCmdUnspecified = -1, adCmdText = 1 }
 
