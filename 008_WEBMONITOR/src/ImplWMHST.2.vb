@@ -167,7 +167,11 @@ Partial Public Class ImplWMHST
 							End If
 						End If
 					ElseIf (String.Compare(l_adoRs_FI.Fields(l_intI).Name, "ASKDATE") = 0) Then
-						l_sbSession.Append("<relance/>")
+						If (l_adoRs_FI.Fields(l_intI).Value IsNot DBNull.Value) Then
+							l_sbSession.Append("<relance/>")
+						End If
+					ElseIf (String.Compare(l_adoRs_FI.Fields(l_intI).Name, "SQLROWNUM") = 0) Then
+
 					Else
 						l_sbSession.Append("<col i=""" & l_htFields.Item(l_adoRs_FI.Fields(l_intI).Name) & """><![CDATA[" & l_adoRs_FI.Fields(l_intI).Value.ToString & "]]></col>")
 					End If
