@@ -112,18 +112,20 @@ Partial Public Class ImplWMHST
 
             ' The date N*7 days back supplies both the year and the ISO week, e.g. 1 means last
             ' week.
-            p_strSQL.Append(" AND to_number(to_char(WMSTATUS_S_TFI.STATUS_DATE,'YYYY')) = to_number(to_char(SYSDATE - 7*")
+            p_strSQL.Append(" AND to_number(to_char(WMSTATUS_S_TFI.STATUS_DATE,'IYYY')) = to_number(to_char(SYSDATE - 7*")
             p_strSQL.Append(p_iNbWeek)
-            p_strSQL.Append(",'YYYY')) AND to_number(to_char(WMSTATUS_S_TFI.STATUS_DATE,'IW')) = to_number(to_char(SYSDATE - 7*")
+            p_strSQL.Append(",'IYYY')) AND to_number(to_char(WMSTATUS_S_TFI.STATUS_DATE,'IW')) = to_number(to_char(SYSDATE - 7*")
             p_strSQL.Append(p_iNbWeek)
             p_strSQL.Append(",'IW'))")
 
         Else
 
-            p_strSQL.Append(" AND year(WMSTATUS_S_TFI.STATUS_DATE) = year(dateadd(wk,-")
+            p_strSQL.Append(" AND year(dateadd(dd, 3 - (datepart(dw, WMSTATUS_S_TFI.STATUS_DATE) + @@DATEFIRST - 2) % 7, WMSTATUS_S_TFI.STATUS_DATE)) = year(dateadd(dd, 3 - (datepart(dw, dateadd(wk,-")
+            p_strSQL.Append(p_iNbWeek)
+            p_strSQL.Append(",getdate())) + @@DATEFIRST - 2) % 7, dateadd(wk,-")
             p_strSQL.Append(p_iNbWeek)
             ' This depends on a dbo.ISOweek function existing in the SQL Server database.
-            p_strSQL.Append(",getdate())) AND  dbo.ISOweek(WMSTATUS_S_TFI.STATUS_DATE) = dbo.ISOweek(dateadd(wk,-")
+            p_strSQL.Append(",getdate()))) AND  dbo.ISOweek(WMSTATUS_S_TFI.STATUS_DATE) = dbo.ISOweek(dateadd(wk,-")
             p_strSQL.Append(p_iNbWeek)
             p_strSQL.Append(",getdate())) ")
 

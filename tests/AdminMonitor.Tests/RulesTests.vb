@@ -66,10 +66,10 @@ Public Class RulesTests
         Assert.Contains("<reflist>2</reflist>", l_strPage)
     End Sub
 
-    ' The ISO 8601 week of a day: that of its week's Thursday
+    ' The ISO 8601 year and week of a day, as yyyyww: those of its week's Thursday
     Private Shared Function IsoWeek(ByVal p_d As Date) As Integer
         Dim l_dThursday As Date = p_d.Date.AddDays(3 - ((CInt(p_d.DayOfWeek) + 6) Mod 7))
-        Return (l_dThursday.DayOfYear - 1) \ 7 + 1
+        Return l_dThursday.Year * 100 + (l_dThursday.DayOfYear - 1) \ 7 + 1
     End Function
 
     <Fact>
@@ -91,7 +91,7 @@ Public Class RulesTests
         Next
         Dim o As Object = Create("WEBMONITOR.ImplWMHST", "USER3")
 
-        ' Expected: the day of a status (SQL Server drops the time through float), weeks by year and ISO week
+        ' Expected: the day of a status (SQL Server drops the time through float), weeks by ISO year and week
         Dim fnRefs = Function(p_fnKeep As Func(Of Date, Boolean)) As String()
                          Dim l_lst As New List(Of String)
                          For Each l_iDays As Integer In l_aOffsets
@@ -126,7 +126,7 @@ Public Class RulesTests
         Next
         For i As Integer = 1 To 3
             Dim l_dWeek As Date = l_dToday.AddDays(-7 * i)
-            l_lstCounts.Add((2 * fnRefs(Function(d) d.Year = l_dWeek.Year AndAlso IsoWeek(d) = IsoWeek(l_dWeek)).Length).ToString())
+            l_lstCounts.Add((2 * fnRefs(Function(d) IsoWeek(d) = IsoWeek(l_dWeek)).Length).ToString())
         Next
         Dim r As String = o.ImplHstSignByUsr("*")
         Assert.StartsWith("<hstsignusr dow=""" & l_iDow & """>", r)
@@ -138,7 +138,7 @@ Public Class RulesTests
 
         ' "d-n": entry n of "*": a day below d, then weeks 1 to 3
         Dim l_dWeek2 As Date = l_dToday.AddDays(-14)
-        Assert.Equal(fnRefs(Function(d) d.Year = l_dWeek2.Year AndAlso IsoWeek(d) = IsoWeek(l_dWeek2)),
+        Assert.Equal(fnRefs(Function(d) IsoWeek(d) = IsoWeek(l_dWeek2)),
                      fnListed(o.ImplHstSignByUsr(l_iDow & "-" & (l_iDow + 1))))
         Assert.Equal(fnRefs(Function(d) d = l_dToday.AddDays(-(l_iDow - 1))), fnListed(o.ImplHstSignByUsr(l_iDow & "-" & (l_iDow - 1))))
         Assert.Contains("Period unknown.", Fails(Sub() o.ImplHstSignByUsr("8-0")))
