@@ -90,10 +90,10 @@ Partial Public Class ImplWMHST
                     If (i >= 3001 AndAlso i <= 3009) Then
                         Dim str As String = objRs.Fields("CAUSE").Value.ToString()
                         Select Case True
-                            Case str.StartsWith("ACK SWIFT") : str.Replace("ACK SWIFT", "SWIFT")
-                            Case str.StartsWith("MT010") : str.Replace("MT010", "SWIFT")
-                            Case str.StartsWith("MT011") : str.Replace("MT011", "SWIFT")
-                            Case str.StartsWith("MT019") : str.Replace("MT019", "SWIFT")
+                            Case str.StartsWith("ACK SWIFT") : str = str.Replace("ACK SWIFT", "SWIFT")
+                            Case str.StartsWith("MT010") : str = str.Replace("MT010", "SWIFT")
+                            Case str.StartsWith("MT011") : str = str.Replace("MT011", "SWIFT")
+                            Case str.StartsWith("MT019") : str = str.Replace("MT019", "SWIFT")
                         End Select
                         objXmlOut.Append("<sc><![CDATA[")
                         objXmlOut.Append(MyBase.TranslateCause(str))
