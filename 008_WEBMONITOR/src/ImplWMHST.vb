@@ -119,6 +119,9 @@ Partial Public Class ImplWMHST
 
             End If
 
+            rs.Close()
+            rs = Nothing
+
         Catch ex As Exception
 
             FreeDbContext(rs, Nothing, Nothing, 0)
@@ -364,6 +367,8 @@ Partial Public Class ImplWMHST
 
                             If rs.Fields("NUMREQEX").Value IsNot DBNull.Value Then
                                 cfile.Reference = CStr(rs.Fields("NUMREQEX").Value)
+                            Else
+                                cfile.Reference = ""
                             End If
 
                             If CBool(cfile.Recv()) Then
