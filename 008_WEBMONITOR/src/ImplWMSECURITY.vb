@@ -29,6 +29,13 @@ Public Class ImplWMSECURITY
         Return String.Join(",", p_oIds)
     End Function
 
+    '********************************************************************************
+    ' Indique si un identifiant numerique figure tel quel dans une liste
+    '********************************************************************************
+    Private Shared Function m_HasId(ByVal p_strList As String, ByVal p_strId As String) As Boolean
+        Return Array.IndexOf(System.Text.RegularExpressions.Regex.Split(p_strList, "[^0-9]+"), p_strId) >= 0
+    End Function
+
     Private Sub m_GetField(ByRef p_objField As Hashtable, ByVal p_strDataType As String, ByVal p_strIdModel As String, ByRef p_strXml As System.Text.StringBuilder, ByRef p_strField As System.Text.StringBuilder)
             If (String.Compare(p_strDataType, "EBICS_T") = 0 AndAlso p_strIdModel Is Nothing) Then
             p_strXml.Append("<item n=""LIBELLE"" i=""5000""/>")
@@ -368,7 +375,7 @@ Public Class ImplWMSECURITY
                     '+ Si le graphique est coche, <a> sera a 1 si non 0.
                     If String.Compare(p_oVAlues.GetValue(7, r).ToString(), "0") = 0 AndAlso Not String.IsNullOrEmpty(p_strCurrentPage) Then
 
-                        If p_strNbRefRmv.Contains(p_oVAlues.GetValue(0, r).ToString()) Then
+                        If m_HasId(p_strNbRefRmv, p_oVAlues.GetValue(0, r).ToString()) Then
                             p_oXmlResp.Append("0")
                         ElseIf p_strVisitPage.Contains("(" & p_strCurrentPage & ")") Then
                             p_oXmlResp.Append("1")
@@ -421,6 +428,7 @@ Public Class ImplWMSECURITY
             ImplLstContractAccess = p_oXmlResp.ToString()
 
         Catch p_oErr As Exception
+            FreeDbContext(p_oRds, p_oCmd, p_oCnx, 0)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[27001]" & p_oErr.Message & "<!--" & p_oErr.StackTrace & "-->")
@@ -759,7 +767,7 @@ Public Class ImplWMSECURITY
                 While p_objListField.MoveNext()
                     If String.Compare(p_objListField.Value.ToString(), p_strFieldId) = 0 Then
                         'champs de la table EBICSUSERS_DEM
-                        If String.Compare(p_strFieldId, "5005") = 0 Then
+                        If p_strField.ToString().Contains("EBICSUSERS_DEM." & p_objListField.Key.ToString() & ",") Then
                             p_oXmlResp.Append(" order by EBICSUSERS_DEM.")
                             p_oXmlResp.Append(p_objListField.Key.ToString())
                             p_oXmlResp.Append(" ")
@@ -2096,7 +2104,7 @@ Public Class ImplWMSECURITY
                     '+ Si le graphique est coche, <a> sera a 1 si non 0.
                     If String.Compare(p_oVAlues.GetValue(7, r).ToString(), "0") = 0 AndAlso Not String.IsNullOrEmpty(p_strCurrentPage) Then
 
-                        If p_strNbRefRmv.Contains(p_oVAlues.GetValue(0, r).ToString()) Then
+                        If m_HasId(p_strNbRefRmv, p_oVAlues.GetValue(0, r).ToString()) Then
                             p_oXmlResp.Append("0")
                         ElseIf p_strVisitPage.Contains("(" & p_strCurrentPage & ")") Then
                             p_oXmlResp.Append("1")
@@ -2149,6 +2157,7 @@ Public Class ImplWMSECURITY
             ImplLstContractAccessAFrd = p_oXmlResp.ToString()
 
         Catch p_oErr As Exception
+            FreeDbContext(p_oRds, p_oCmd, p_oCnx, 0)
             If Not WriteStackTrace Then
                 WriteStackTrace = True
                 RaiseComException("[27011]" & p_oErr.Message & "<!--" & p_oErr.StackTrace & "-->")
