@@ -144,9 +144,9 @@ Partial Public Class ImplWMHST
                 If Dsn_FiType = DatabaseType.WM_ORACLE Then
                     l_sbSQL.Append("select to_number(decode(to_char(SYSDATE,'DY','NLS_DATE_LANGUAGE=AMERICAN'),'MON','1','TUE','2','WED','3','THU','4','FRI','5','SAT','6','SUN','7')) AS DAY_OF_WEEK from DUAL")
                 Else
-                    ' When the week starts on Sunday, DATEPART counts Monday as 2, so one is taken
-                    ' off to make Monday 1.
-                    l_sbSQL.Append("select CASE WHEN @@DATEFIRST = 7 THEN DATEPART( weekday, getdate()) - 1 ELSE DATEPART( weekday, getdate()) END AS DAY_OF_WEEK")
+                    ' When the week starts on Sunday, DATEPART counts Monday as 2 and Sunday as 1,
+                    ' so the value is shifted to make Monday 1 and Sunday 7.
+                    l_sbSQL.Append("select CASE WHEN @@DATEFIRST = 7 THEN ((DATEPART( weekday, getdate()) + 5) % 7) + 1 ELSE DATEPART( weekday, getdate()) END AS DAY_OF_WEEK")
                 End If
 
                 cmd.CommandText = l_sbSQL.ToString()

@@ -114,12 +114,8 @@ Public Class RulesTests
         Assert.Equal(fnRefs(Function(d) d >= l_dToday.AddDays(-7)), fnListed(o.ImplHstSignByUsr("7")))
         Assert.Equal(fnRefs(Function(d) d >= l_dToday.AddDays(-14)), fnListed(o.ImplHstSignByUsr("14")))
 
-        ' "*": DATEPART(weekday) - 1 under @@DATEFIRST 7 is 0 on Sundays, which the code refuses
-        Dim l_iDow As Integer = CInt(l_dToday.DayOfWeek)
-        If l_iDow = 0 Then
-            Assert.Contains("Day of week unknown.", Fails(Sub() o.ImplHstSignByUsr("*")))
-            Return
-        End If
+        ' "*": the days of this week from Monday (1) to Sunday (7), then weeks 1 to 3
+        Dim l_iDow As Integer = (CInt(l_dToday.DayOfWeek) + 6) Mod 7 + 1
         Dim l_lstCounts As New List(Of String)
         For i As Integer = 0 To l_iDow - 1
             l_lstCounts.Add((2 * fnRefs(Function(d) d = l_dToday.AddDays(-i)).Length).ToString())
