@@ -165,56 +165,56 @@ Public Class ImplPARAM
                 If p_oValues.Item("ACTIV_SCHEMA") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("ACTIV_SCHEMA").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIV_SCHEMA").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("ACTIV_SRC") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("ACTIV_SRC").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIV_SRC").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("ACTIV_MODE") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("ACTIV_MODE").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIV_MODE").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("ACTIV_TYPE") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("ACTIV_TYPE").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIV_TYPE").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("ACTIV_NAME_DEB") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("ACTIV_NAME_DEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIV_NAME_DEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("ACTIV_ACC_DEB") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("ACTIV_ACC_DEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIV_ACC_DEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("ACTIV_BANK_DEB") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("ACTIV_BANK_DEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIV_BANK_DEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("ACTIV_ID_CNT") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("ACTIV_ID_CNT").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIV_ID_CNT").ToString()))
                     l_strSql.Append(",")
                 End If
             End If
@@ -227,56 +227,56 @@ Public Class ImplPARAM
                 If p_oValues.Item("SIGN_SCHEMA") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("SIGN_SCHEMA").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGN_SCHEMA").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("SIGN_SRC") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("SIGN_SRC").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGN_SRC").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("SIGN_MODE") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("SIGN_MODE").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGN_MODE").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("SIGN_TYPE") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("SIGN_TYPE").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGN_TYPE").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("SIGN_NAME_DEB") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("SIGN_NAME_DEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGN_NAME_DEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("SIGN_ACC_DEB") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("SIGN_ACC_DEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGN_ACC_DEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("SIGN_BANK_DEB") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("SIGN_BANK_DEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGN_BANK_DEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("SIGN_ID_CNT") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("SIGN_ID_CNT").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGN_ID_CNT").ToString()))
                     l_strSql.Append(",")
                 End If
             End If
@@ -350,7 +350,7 @@ Public Class ImplPARAM
                     l_strSql.Append("ACTIV_SCHEMA=null,")
                 Else
                     l_strSql.Append("ACTIV_SCHEMA=")
-                    l_strSql.Append(p_oValues.Item("ACTIV_SCHEMA").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIV_SCHEMA").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -358,7 +358,7 @@ Public Class ImplPARAM
                     l_strSql.Append("ACTIV_SRC=null,")
                 Else
                     l_strSql.Append("ACTIV_SRC=")
-                    l_strSql.Append(p_oValues.Item("ACTIV_SRC").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIV_SRC").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -366,7 +366,7 @@ Public Class ImplPARAM
                     l_strSql.Append("ACTIV_MODE=null,")
                 Else
                     l_strSql.Append("ACTIV_MODE=")
-                    l_strSql.Append(p_oValues.Item("ACTIV_MODE").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIV_MODE").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -374,7 +374,7 @@ Public Class ImplPARAM
                     l_strSql.Append("ACTIV_TYPE=null,")
                 Else
                     l_strSql.Append("ACTIV_TYPE=")
-                    l_strSql.Append(p_oValues.Item("ACTIV_TYPE").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIV_TYPE").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -382,7 +382,7 @@ Public Class ImplPARAM
                     l_strSql.Append("ACTIV_NAME_DEB=null,")
                 Else
                     l_strSql.Append("ACTIV_NAME_DEB=")
-                    l_strSql.Append(p_oValues.Item("ACTIV_NAME_DEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIV_NAME_DEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -390,7 +390,7 @@ Public Class ImplPARAM
                     l_strSql.Append("ACTIV_ACC_DEB=null,")
                 Else
                     l_strSql.Append("ACTIV_ACC_DEB=")
-                    l_strSql.Append(p_oValues.Item("ACTIV_ACC_DEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIV_ACC_DEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -398,7 +398,7 @@ Public Class ImplPARAM
                     l_strSql.Append("ACTIV_BANK_DEB=null,")
                 Else
                     l_strSql.Append("ACTIV_BANK_DEB=")
-                    l_strSql.Append(p_oValues.Item("ACTIV_BANK_DEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIV_BANK_DEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -406,7 +406,7 @@ Public Class ImplPARAM
                     l_strSql.Append("ACTIV_ID_CNT=null,")
                 Else
                     l_strSql.Append("ACTIV_ID_CNT=")
-                    l_strSql.Append(p_oValues.Item("ACTIV_ID_CNT").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIV_ID_CNT").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -420,7 +420,7 @@ Public Class ImplPARAM
                     l_strSql.Append("SIGN_SCHEMA=null,")
                 Else
                     l_strSql.Append("SIGN_SCHEMA=")
-                    l_strSql.Append(p_oValues.Item("SIGN_SCHEMA").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGN_SCHEMA").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -428,7 +428,7 @@ Public Class ImplPARAM
                     l_strSql.Append("SIGN_SRC=null,")
                 Else
                     l_strSql.Append("SIGN_SRC=")
-                    l_strSql.Append(p_oValues.Item("SIGN_SRC").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGN_SRC").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -436,7 +436,7 @@ Public Class ImplPARAM
                     l_strSql.Append("SIGN_MODE=null,")
                 Else
                     l_strSql.Append("SIGN_MODE=")
-                    l_strSql.Append(p_oValues.Item("SIGN_MODE").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGN_MODE").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -444,7 +444,7 @@ Public Class ImplPARAM
                     l_strSql.Append("SIGN_TYPE=null,")
                 Else
                     l_strSql.Append("SIGN_TYPE=")
-                    l_strSql.Append(p_oValues.Item("SIGN_TYPE").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGN_TYPE").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -452,7 +452,7 @@ Public Class ImplPARAM
                     l_strSql.Append("SIGN_NAME_DEB=null,")
                 Else
                     l_strSql.Append("SIGN_NAME_DEB=")
-                    l_strSql.Append(p_oValues.Item("SIGN_NAME_DEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGN_NAME_DEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -460,7 +460,7 @@ Public Class ImplPARAM
                     l_strSql.Append("SIGN_ACC_DEB=null,")
                 Else
                     l_strSql.Append("SIGN_ACC_DEB=")
-                    l_strSql.Append(p_oValues.Item("SIGN_ACC_DEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGN_ACC_DEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -468,7 +468,7 @@ Public Class ImplPARAM
                     l_strSql.Append("SIGN_BANK_DEB=null,")
                 Else
                     l_strSql.Append("SIGN_BANK_DEB=")
-                    l_strSql.Append(p_oValues.Item("SIGN_BANK_DEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGN_BANK_DEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -476,7 +476,7 @@ Public Class ImplPARAM
                     l_strSql.Append("SIGN_ID_CNT=null")
                 Else
                     l_strSql.Append("SIGN_ID_CNT=")
-                    l_strSql.Append(p_oValues.Item("SIGN_ID_CNT").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGN_ID_CNT").ToString()))
                 End If
             End If
 
@@ -994,7 +994,7 @@ Public Class ImplPARAM
             If p_oValues.Item("ICS") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("ICS").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("ICS").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -1005,7 +1005,7 @@ Public Class ImplPARAM
                 If p_oValues.Item("SIGNACT") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("SIGNACT").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGNACT").ToString()))
                     l_strSql.Append(",")
                 End If
             End If
@@ -1013,28 +1013,28 @@ Public Class ImplPARAM
             If p_oValues.Item("SCHEMA") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("SCHEMA").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("SCHEMA").ToString()))
                 l_strSql.Append(",")
             End If
 
             If p_oValues.Item("TYPEMDTE") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("TYPEMDTE").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("TYPEMDTE").ToString()))
                 l_strSql.Append(",")
             End If
 
             If p_oValues.Item("TYPEPREL") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("TYPEPREL").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("TYPEPREL").ToString()))
                 l_strSql.Append(",")
             End If
 
             If p_oValues.Item("CREAICS") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("CREAICS").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("CREAICS").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -1046,28 +1046,28 @@ Public Class ImplPARAM
                 If p_oValues.Item("ACTIVDEB") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("ACTIVDEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIVDEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("CONVIBAN") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("CONVIBAN").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("CONVIBAN").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("DEDUCBIC") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("DEDUCBIC").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("DEDUCBIC").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("CREACODE") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("CREACODE").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("CREACODE").ToString()))
                     l_strSql.Append(",")
                 End If
             End If
@@ -1076,19 +1076,19 @@ Public Class ImplPARAM
             If p_oValues.Item("PRESRUM") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("PRESRUM").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("PRESRUM").ToString()))
                 l_strSql.Append(",")
             End If
 
             If p_oValues.Item("ABSRUM") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("ABSRUM").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("ABSRUM").ToString()))
                 l_strSql.Append(",")
             End If
 
             If Not String.Compare(p_oValues.Item("MODIMP").ToString, "1") = 0 Then
-                l_strSql.Append(p_oValues.Item("MODIMP").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("MODIMP").ToString()))
                 l_strSql.Append(",null,null,null,null,null,")
             Else
                 l_strSql.Append("1,")
@@ -1096,21 +1096,21 @@ Public Class ImplPARAM
                 If p_oValues.Item("MODCREAN") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("MODCREAN").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("MODCREAN").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("MODICS") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("MODICS").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("MODICS").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("MODRUM") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("MODRUM").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("MODRUM").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -1118,14 +1118,14 @@ Public Class ImplPARAM
                 If p_oValues.Item("MODBANKDEB") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("MODBANKDEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("MODBANKDEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
                 If p_oValues.Item("MODIBANDEB") Is Nothing Then
                     l_strSql.Append("null,")
                 Else
-                    l_strSql.Append(p_oValues.Item("MODIBANDEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("MODIBANDEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -1201,7 +1201,7 @@ Public Class ImplPARAM
                     l_strSql.Append("DBSIGNACT=null,")
                 Else
                     l_strSql.Append("DBSIGNACT=")
-                    l_strSql.Append(p_oValues.Item("SIGNACT").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("SIGNACT").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -1211,7 +1211,7 @@ Public Class ImplPARAM
                 l_strSql.Append("DBSCHEMA=null,")
             Else
                 l_strSql.Append("DBSCHEMA=")
-                l_strSql.Append(p_oValues.Item("SCHEMA").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("SCHEMA").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -1220,7 +1220,7 @@ Public Class ImplPARAM
                 l_strSql.Append("DBTYPEMDTE=null,")
             Else
                 l_strSql.Append("DBTYPEMDTE=")
-                l_strSql.Append(p_oValues.Item("TYPEMDTE").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("TYPEMDTE").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -1228,7 +1228,7 @@ Public Class ImplPARAM
                 l_strSql.Append("DBTYPEPREL=null,")
             Else
                 l_strSql.Append("DBTYPEPREL=")
-                l_strSql.Append(p_oValues.Item("TYPEPREL").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("TYPEPREL").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -1236,7 +1236,7 @@ Public Class ImplPARAM
                 l_strSql.Append("DBCREAICS=null,")
             Else
                 l_strSql.Append("DBCREAICS=")
-                l_strSql.Append(p_oValues.Item("CREAICS").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("CREAICS").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -1249,7 +1249,7 @@ Public Class ImplPARAM
                     l_strSql.Append("DBACTIVDEB=null,")
                 Else
                     l_strSql.Append("DBACTIVDEB=")
-                    l_strSql.Append(p_oValues.Item("ACTIVDEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("ACTIVDEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -1257,7 +1257,7 @@ Public Class ImplPARAM
                     l_strSql.Append("DBCONVIBAN=null,")
                 Else
                     l_strSql.Append("DBCONVIBAN=")
-                    l_strSql.Append(p_oValues.Item("CONVIBAN").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("CONVIBAN").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -1265,7 +1265,7 @@ Public Class ImplPARAM
                     l_strSql.Append("DBDEDUCBIC=null,")
                 Else
                     l_strSql.Append("DBDEDUCBIC=")
-                    l_strSql.Append(p_oValues.Item("DEDUCBIC").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("DEDUCBIC").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -1273,7 +1273,7 @@ Public Class ImplPARAM
                     l_strSql.Append("DBCREACODE=null,")
                 Else
                     l_strSql.Append("DBCREACODE=")
-                    l_strSql.Append(p_oValues.Item("CREACODE").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("CREACODE").ToString()))
                     l_strSql.Append(",")
                 End If
             End If
@@ -1283,7 +1283,7 @@ Public Class ImplPARAM
                 l_strSql.Append("DBPRESRUM=null,")
             Else
                 l_strSql.Append("DBPRESRUM=")
-                l_strSql.Append(p_oValues.Item("PRESRUM").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("PRESRUM").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -1291,7 +1291,7 @@ Public Class ImplPARAM
                 l_strSql.Append("DBABSRUM=null,")
             Else
                 l_strSql.Append("DBABSRUM=")
-                l_strSql.Append(p_oValues.Item("ABSRUM").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("ABSRUM").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -1306,7 +1306,7 @@ Public Class ImplPARAM
                     l_strSql.Append("DBMODCREAN=null,")
                 Else
                     l_strSql.Append("DBMODCREAN=")
-                    l_strSql.Append(p_oValues.Item("MODCREAN").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("MODCREAN").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -1314,7 +1314,7 @@ Public Class ImplPARAM
                     l_strSql.Append("DBMODICS=null,")
                 Else
                     l_strSql.Append("DBMODICS=")
-                    l_strSql.Append(p_oValues.Item("MODICS").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("MODICS").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -1322,7 +1322,7 @@ Public Class ImplPARAM
                     l_strSql.Append("DBMODRUM=null,")
                 Else
                     l_strSql.Append("DBMODRUM=")
-                    l_strSql.Append(p_oValues.Item("MODRUM").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("MODRUM").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -1330,7 +1330,7 @@ Public Class ImplPARAM
                     l_strSql.Append("DBMODBANKDEB=null,")
                 Else
                     l_strSql.Append("DBMODBANKDEB=")
-                    l_strSql.Append(p_oValues.Item("MODBANKDEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("MODBANKDEB").ToString()))
                     l_strSql.Append(",")
                 End If
 
@@ -1338,7 +1338,7 @@ Public Class ImplPARAM
                     l_strSql.Append("DBMODIBANDEB=null")
                 Else
                     l_strSql.Append("DBMODIBANDEB=")
-                    l_strSql.Append(p_oValues.Item("MODIBANDEB").ToString())
+                    l_strSql.Append(CLng(p_oValues.Item("MODIBANDEB").ToString()))
                 End If
             End If
 
@@ -1350,7 +1350,7 @@ Public Class ImplPARAM
                 l_strSql.Append(" AND MDTEOPTIMP.IDICS IS NULL")
             Else
                 l_strSql.Append(" AND MDTEOPTIMP.IDICS = ")
-                l_strSql.Append(p_oValues.Item("ICS").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("ICS").ToString()))
             End If
 
 
@@ -2902,30 +2902,30 @@ Public Class ImplPARAM
             If p_oValues.Item("MDTEREFUSSIGNCHOICE") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("MDTEREFUSSIGNCHOICE").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("MDTEREFUSSIGNCHOICE").ToString()))
                 l_strSql.Append(",")
             End If
 
             If p_oValues.Item("MDTEEXPSIGNCHOICE") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("MDTEEXPSIGNCHOICE").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("MDTEEXPSIGNCHOICE").ToString()))
                 l_strSql.Append(",")
             End If
 
             If p_oValues.Item("MDTEERRSIGNCHOICE") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("MDTEERRSIGNCHOICE").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("MDTEERRSIGNCHOICE").ToString()))
                 l_strSql.Append(",")
             End If
 
             If p_oValues.Item("MAXNBRESIGN") Is Nothing Then
                 l_strSql.Append("0,0,")
             Else
-                l_strSql.Append(p_oValues.Item("MAXNBRESIGN").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("MAXNBRESIGN").ToString()))
                 l_strSql.Append(",")
-                l_strSql.Append(p_oValues.Item("MAXNBRESIGN").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("MAXNBRESIGN").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -2956,35 +2956,35 @@ Public Class ImplPARAM
             If p_oValues.Item("ACTIVESIGN") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("ACTIVESIGN").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("ACTIVESIGN").ToString()))
                 l_strSql.Append(",")
             End If
 
             If p_oValues.Item("SIGNX") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("SIGNX").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("SIGNX").ToString()))
                 l_strSql.Append(",")
             End If
 
             If p_oValues.Item("SIGNY") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("SIGNY").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("SIGNY").ToString()))
                 l_strSql.Append(",")
             End If
 
             If p_oValues.Item("SIGNW") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("SIGNW").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("SIGNW").ToString()))
                 l_strSql.Append(",")
             End If
 
             If p_oValues.Item("SIGNH") Is Nothing Then
                 l_strSql.Append("null,")
             Else
-                l_strSql.Append(p_oValues.Item("SIGNH").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("SIGNH").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -3142,7 +3142,7 @@ Public Class ImplPARAM
                 l_strSql.Append("MDTEREFUSSIGNCHOICE=null,")
             Else
                 l_strSql.Append("MDTEREFUSSIGNCHOICE=")
-                l_strSql.Append(p_oValues.Item("MDTEREFUSSIGNCHOICE").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("MDTEREFUSSIGNCHOICE").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -3150,7 +3150,7 @@ Public Class ImplPARAM
                 l_strSql.Append("MDTEEXPSIGNCHOICE=null,")
             Else
                 l_strSql.Append("MDTEEXPSIGNCHOICE=")
-                l_strSql.Append(p_oValues.Item("MDTEEXPSIGNCHOICE").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("MDTEEXPSIGNCHOICE").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -3158,7 +3158,7 @@ Public Class ImplPARAM
                 l_strSql.Append("MDTEERRSIGNCHOICE=null,")
             Else
                 l_strSql.Append("MDTEERRSIGNCHOICE=")
-                l_strSql.Append(p_oValues.Item("MDTEERRSIGNCHOICE").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("MDTEERRSIGNCHOICE").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -3166,10 +3166,10 @@ Public Class ImplPARAM
                 l_strSql.Append("MAXNBRESIGN=0,MAXNBRESIGNORI=0,")
             Else
                 l_strSql.Append("MAXNBRESIGN=")
-                l_strSql.Append(p_oValues.Item("MAXNBRESIGN").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("MAXNBRESIGN").ToString()))
                 l_strSql.Append(",")
                 l_strSql.Append("MAXNBRESIGNORI=")
-                l_strSql.Append(p_oValues.Item("MAXNBRESIGN").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("MAXNBRESIGN").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -3201,7 +3201,7 @@ Public Class ImplPARAM
                 l_strSql.Append("ACTIVESIGN=null,")
             Else
                 l_strSql.Append("ACTIVESIGN=")
-                l_strSql.Append(p_oValues.Item("ACTIVESIGN").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("ACTIVESIGN").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -3209,7 +3209,7 @@ Public Class ImplPARAM
                 l_strSql.Append("SIGNX=null,")
             Else
                 l_strSql.Append("SIGNX=")
-                l_strSql.Append(p_oValues.Item("SIGNX").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("SIGNX").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -3217,7 +3217,7 @@ Public Class ImplPARAM
                 l_strSql.Append("SIGNY=null,")
             Else
                 l_strSql.Append("SIGNY=")
-                l_strSql.Append(p_oValues.Item("SIGNY").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("SIGNY").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -3225,7 +3225,7 @@ Public Class ImplPARAM
                 l_strSql.Append("SIGNW=null,")
             Else
                 l_strSql.Append("SIGNW=")
-                l_strSql.Append(p_oValues.Item("SIGNW").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("SIGNW").ToString()))
                 l_strSql.Append(",")
             End If
 
@@ -3233,7 +3233,7 @@ Public Class ImplPARAM
                 l_strSql.Append("SIGNH=null")
             Else
                 l_strSql.Append("SIGNH=")
-                l_strSql.Append(p_oValues.Item("SIGNH").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("SIGNH").ToString()))
             End If
 
             l_strSql.Append(" WHERE MDTESIGNELECT.VPNAME = '")
@@ -3244,7 +3244,7 @@ Public Class ImplPARAM
                 l_strSql.Append(" AND MDTESIGNELECT.IDICS IS NULL")
             Else
                 l_strSql.Append(" AND MDTESIGNELECT.IDICS = ")
-                l_strSql.Append(p_oValues.Item("ICS").ToString())
+                l_strSql.Append(CLng(p_oValues.Item("ICS").ToString()))
             End If
 
             l_oCmd.CommandText = l_strSql.ToString()
