@@ -203,6 +203,7 @@ Partial Public Class ImplMDTE
                         Else
                             m_sPdfFile = Get_TempFileName(Path.GetTempPath, "mdte" & m_aRows.GetValue(0, m_iLoop).ToString, "pdf")
                             'Téléchargement du pdf
+                            If Not m_IsHttpUrl(m_aRows.GetValue(2, m_iLoop).ToString) Then Throw New ArgumentException("URLGEN")
                             m_oWebClient.DownloadFile(m_aRows.GetValue(2, m_iLoop).ToString, m_sPdfFile)
                             m_oPdfReader = New BinaryReader(File.Open(m_sPdfFile, FileMode.Open))
                             m_lngFicLen = CInt(m_oPdfReader.BaseStream.Length)

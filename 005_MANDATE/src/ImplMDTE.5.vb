@@ -470,6 +470,7 @@ Partial Public Class ImplMDTE
             Else
                 Dim cltDoc As New System.Net.WebClient()
                 Try
+                    If Not m_IsHttpUrl(p_oValues.Item("INFOURLDOC").ToString) Then Throw New ArgumentException("INFOURLDOC")
                     sFileName = Get_TempFileName(System.IO.Path.GetTempPath(), "mdte" & p_oValues.Item("MDTID").ToString, "pdf")
                     cltDoc.DownloadFile(p_oValues.Item("INFOURLDOC").ToString, sFileName)
 
