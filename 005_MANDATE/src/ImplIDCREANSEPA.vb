@@ -970,7 +970,7 @@ Public Class ImplIDCREANSEPA
             cnxSPDB.Close()
             cnxSPDB = Nothing
 
-            ImplImport = False
+            ImplImport = True
 
         Catch e As Exception
             FreeDbContext(oLstFields, cmd, cnxSPDB, iTrans)
@@ -983,9 +983,11 @@ Public Class ImplIDCREANSEPA
         Finally
 
             If fp IsNot Nothing Then
+                fp.Dispose()
                 fp = Nothing
             End If
             If fpSuccess IsNot Nothing Then
+                fpSuccess.Dispose()
                 fpSuccess = Nothing
             End If
 

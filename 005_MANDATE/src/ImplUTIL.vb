@@ -805,7 +805,7 @@ Public Class ImplUTIL
             oConn.Close()
             oConn = Nothing
 
-            ImplImport = False
+            ImplImport = True
             Exit Function
 
         Catch exc As Exception
