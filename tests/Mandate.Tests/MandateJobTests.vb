@@ -189,6 +189,9 @@ Public Class MandateJobTests
         Assert.Contains("<id>TBENU</id><desc><![CDATA[TBENU - Tester Ann]]></desc><vp><![CDATA[Entity TBEN]]></vp><crea>1</crea><mod>0</mod>", xml)
         Assert.Contains("<id>TBENV</id>", xml)
         Assert.Equal(1, CInt(Scalar("SELECT CREA FROM MDTEMODCREABENEF WHERE VUNAME = 'TBENV'")))
+        ' An entity code with an underscore: the user name is what follows it.
+        NewMandate("TB_N").THIRDPARTY().SetUsrCreaModBenef(Request("UCREA_TB_N_TB_NU=on"))
+        Assert.Equal(0, CInt(Scalar("SELECT CREA FROM MDTEMODCREABENEF WHERE VUNAME = 'TB_NU'")))
     End Sub
 
 End Class

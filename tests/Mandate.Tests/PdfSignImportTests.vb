@@ -212,10 +212,10 @@ Public Class PdfSignImportTests
         ImportOptions("TPIMP")
         Dim dir As String = TempDir()
         Dim crea As Integer, modif As Integer, rej As Integer
-        m.MDT().Import(dir & "rej.xml", dir & "ok.xml", crea, modif, rej,
+        Assert.True(m.MDT().Import(dir & "rej.xml", dir & "ok.xml", crea, modif, rej,
                        XmlFile("mandate_list", MdtXml("TPIMP", "IMP-1", "D1", "Debtor One", "FR7630006000011234567890189", "AGRIFRPP"),
                                                MdtXml("TPIMP", "IMP-2", "D3", "Debtor Three", "FR7610107001011234567890129", "BREDFRPP"),
-                                               MdtXml("TPIMP", "IMP-3", "", "Nobody", "", "")))
+                                               MdtXml("TPIMP", "IMP-3", "", "Nobody", "", ""))))
         Assert.Equal({2, 0, 1}, {crea, modif, rej})
         Assert.Equal("IMP-1,IMP-2", Scalar("SELECT GROUP_CONCAT(REFERENCE ORDER BY REFERENCE) FROM MDTMASTER WHERE VPNAME = 'TPIMP' AND SOURCE = 1"))
         Assert.Equal("Debtor Three;5 rue Neuve, Bat B;10107001011234567890129;BREDFRPP;2;1", Scalar("SELECT CONCAT_WS(';', BENEF_LABEL, BENEF_ADDRESS, BENEF_RIB, BENEF_BIC_CODE, TYPE, VALIDTIERS) FROM BENEF WHERE VPNAME = 'TPIMP' AND BENEF_NAME = 'D3'"))
@@ -297,8 +297,8 @@ Public Class PdfSignImportTests
         Dim item As String = "<ics><creditor>TPICS</creditor><country>FR</country><key>{0}</key><business_code>ZZZ</business_code><id_beforemigration>123456</id_beforemigration><id_ics>{1}</id_ics><default_entity_ics>{2}</default_entity_ics></ics>"
         Dim dir As String = TempDir()
         Dim crea As Integer, modif As Integer, rej As Integer
-        m.ICS().Import(dir & "rej.xml", dir & "ok.xml", crea, modif, rej,
-                       XmlFile("ics_list", String.Format(item, "72", "123456", "1"), String.Format(item, "19", "654321", "0"), String.Format(item, "00", "111111", "0")))
+        Assert.True(m.ICS().Import(dir & "rej.xml", dir & "ok.xml", crea, modif, rej,
+                       XmlFile("ics_list", String.Format(item, "72", "123456", "1"), String.Format(item, "19", "654321", "0"), String.Format(item, "00", "111111", "0"))))
         Assert.Equal({2, 1}, {crea, rej})
         Assert.Equal("123456,654321", Scalar("SELECT GROUP_CONCAT(IDCREAN ORDER BY IDCREAN) FROM ICS WHERE VPNAME = 'TPICS'"))
         Assert.Contains("IDS_IMP_ICS_ERR11", File.ReadAllText(dir & "rej.xml"))
@@ -312,7 +312,7 @@ Public Class PdfSignImportTests
                              "<transaction><sequence>FIRST</sequence><reference>{1}</reference><date>12/10/2026</date><date_crea>12/09/2026 10:00:00</date_crea></transaction></use>"
         Dim dir As String = TempDir()
         Dim crea As Integer, modif As Integer, rej As Integer
-        m.USR().Import(dir & "rej.xml", dir & "ok.xml", crea, modif, rej, XmlFile("use_mandate_list", String.Format(item, "USE-1", "TRN-1"), String.Format(item, "USE-404", "TRN-2")))
+        Assert.True(m.USR().Import(dir & "rej.xml", dir & "ok.xml", crea, modif, rej, XmlFile("use_mandate_list", String.Format(item, "USE-1", "TRN-1"), String.Format(item, "USE-404", "TRN-2"))))
         Assert.Equal({1, 1}, {crea, rej})
         Assert.Equal("TRN-1;1", Scalar("SELECT CONCAT_WS(';', REFTRN, SEQ) FROM MDTEUTIL WHERE VPNAME = 'TPUSE'"))
         Assert.Contains("TRN-2", File.ReadAllText(dir & "rej.xml"))
