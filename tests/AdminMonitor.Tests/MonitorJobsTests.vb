@@ -13,6 +13,7 @@ Public Class MonitorJobsTests
         Dim o As Object = Create("WEBMONITOR.ImplWMHST")
         Assert.Matches("<lsthst><row>.*<col i=""3005""><!\[CDATA\[SVCIN\]\]></col>.*<col i=""3000""><!\[CDATA\[1\]\]></col>.*</row><admin/></lsthst>", o.ImplLstSession("1", "", "1", "10", ""))
         Assert.Contains("<col i=""3000""><![CDATA[2]]></col>", o.ImplLstSession("0", "3000", "1", "10", "asc"))
+        Assert.DoesNotContain("<relance/>", o.ImplLstSession("1", "", "1", "10", ""))
     End Sub
 
     <Fact>
@@ -93,6 +94,8 @@ Public Class MonitorJobsTests
         Assert.Contains("<row a=""1""><id>2</id><vpname><![CDATA[ENT1]]></vpname><vxname><![CDATA[SVCOUT]]></vxname><vcname><![CDATA[]]></vcname><lib><![CDATA[Payments out]]></lib>", r)
         Assert.Contains("<row a=""0""><id>5</id>", r)
         Assert.DoesNotContain("<id>4</id>", r)
+        ' Contract 5, unchecked on a visited page, stays checked when only contract 15 was removed.
+        Assert.Contains("<row a=""1""><id>5</id>", Create("WEBMONITOR.ImplWMSECURITY").ImplLstContractAccess("", "USER1", "1", "10", "", "µID=15", "", "(1)"))
     End Sub
 
     <Fact>
@@ -108,6 +111,7 @@ Public Class MonitorJobsTests
     Public Sub W15_ListsTheEbicsTContracts()
         Assert.Matches("<ebicstlist><row><LIBELLE><!\[CDATA\[Bank one EBICS-T\]\]></LIBELLE><VPNAME>ENT1</VPNAME>.*<HOSTID><!\[CDATA\[HOST1\]\]></HOSTID>",
                        Create("WEBMONITOR.ImplWMSECURITY").ImplLstContractEbicsT("1", "10", "", "", ""))
+        Assert.Contains("<HOSTID><![CDATA[HOST1]]></HOSTID>", Create("WEBMONITOR.ImplWMSECURITY").ImplLstContractEbicsT("1", "10", "", "5004", "asc"))
     End Sub
 
     <Fact>
