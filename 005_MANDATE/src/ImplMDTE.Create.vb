@@ -17,7 +17,7 @@ Partial Public Class ImplMDTE
         Dim oCmd As Command = New CommandClass()
         Dim sb As StringBuilder = New StringBuilder("", 4096)
         Dim oRs As Recordset
-        Dim x As Long = 0
+        Dim lngIdMandat As Long = 0
         Dim lngData As Integer = 0
         Dim sDate() As String
 
@@ -281,19 +281,19 @@ Partial Public Class ImplMDTE
                 If p_blnToDo Then
                     oCmd.CommandText = sb.ToString
                     oRs = oCmd.Execute
-                    x = CLng(oRs.Fields(0).Value)
+                    lngIdMandat = CLng(oRs.Fields(0).Value)
                 Else
                     p_oCmd.CommandText = sb.ToString
                     oRs = p_oCmd.Execute
-                    x = CLng(oRs.Fields(0).Value)
+                    lngIdMandat = CLng(oRs.Fields(0).Value)
                 End If
                 oRs.Close()
 
                 sb.Remove(0, sb.Length)
                 sb.Append("UPDATE MDTMASTER SET REFERENCE = replace(REFERENCE,N'$000SEQ000$',N'")
-                sb.Append(x)
+                sb.Append(lngIdMandat)
                 sb.Append("'), ID_LAST_ACTION = 18 WHERE IDMANDAT = ")
-                sb.Append(x)
+                sb.Append(lngIdMandat)
                 sb.Append(" AND VUNAME_CREA = '")
                 sb.Append(User_Name)
                 sb.Append("'")
@@ -311,7 +311,7 @@ Partial Public Class ImplMDTE
 
             End If
 
-            If x = 0 Then
+            If lngIdMandat = 0 Then
                 sb.Append("SELECT IDMANDAT FROM MDTMASTER WHERE DATE_TIME_CREA = ")
                 sb.Append(sDateTimeCrea)
                 sb.Append(" AND RANDOM = ")
@@ -319,11 +319,11 @@ Partial Public Class ImplMDTE
                 If p_blnToDo Then
                     oCmd.CommandText = sb.ToString
                     oRs = oCmd.Execute
-                    x = CLng(oRs.Fields(0).Value)
+                    lngIdMandat = CLng(oRs.Fields(0).Value)
                 Else
                     p_oCmd.CommandText = sb.ToString
                     oRs = p_oCmd.Execute
-                    x = CLng(oRs.Fields(0).Value)
+                    lngIdMandat = CLng(oRs.Fields(0).Value)
                 End If
                 oRs.Close()
 
@@ -332,17 +332,17 @@ Partial Public Class ImplMDTE
 
             If p_blnToDo Then
                 '2/ DONNEUR D'ORDRE 
-                Call m_UpdateBenef(True, True, oCmd, p_oValues, x.ToString)
+                Call m_UpdateBenef(True, True, oCmd, p_oValues, lngIdMandat.ToString)
             End If
 
             If p_oValues("INFOURLDOC") Is Nothing OrElse String.IsNullOrEmpty(p_oValues("INFOURLDOC").ToString()) Then
                 'MANDAT SANS URL DOCUMENT PDF DE RECOPIE
-                Call m_CreatePdf(strFilePdf, strFileNamej, x.ToString, If(p_blnToDo, oCmd, p_oCmd))
+                Call m_CreatePdf(strFilePdf, strFileNamej, lngIdMandat.ToString, If(p_blnToDo, oCmd, p_oCmd))
             Else
                 Dim oClientWEB As New System.Net.WebClient
                 Try
                     If Not m_IsHttpUrl(p_oValues("INFOURLDOC").ToString()) Then Throw New ArgumentException("INFOURLDOC")
-                    strFilePdf = Get_TempFileName(System.IO.Path.GetTempPath(), "mdte" & x.ToString, "pdf")
+                    strFilePdf = Get_TempFileName(System.IO.Path.GetTempPath(), "mdte" & lngIdMandat.ToString, "pdf")
 
 
                     oClientWEB.DownloadFile(p_oValues("INFOURLDOC").ToString(), strFilePdf) 'le pdf téléchargé est stocké sous le nom et lea chemin d'accès spécifiés dans temp File Pdf 
@@ -352,7 +352,7 @@ Partial Public Class ImplMDTE
                         'mandat en statut en validation sans référence au document
                         p_oValues("SELURLBASE") = "ERRORURL1"
                         If File.Exists(strFilePdf) Then File.Delete(strFilePdf)
-                        Call m_CreatePdf(strFilePdf, strFileNamej, x.ToString, If(p_blnToDo, oCmd, p_oCmd))
+                        Call m_CreatePdf(strFilePdf, strFileNamej, lngIdMandat.ToString, If(p_blnToDo, oCmd, p_oCmd))
                     End If
                     oClientWEB = Nothing
                 Catch ex As Exception
@@ -361,7 +361,7 @@ Partial Public Class ImplMDTE
                     'mandat en statut en validation sans référence au document
                     p_oValues("SELURLBASE") = "ERRORURL1"
                     If File.Exists(strFilePdf) Then File.Delete(strFilePdf)
-                    Call m_CreatePdf(strFilePdf, strFileNamej, x.ToString, If(p_blnToDo, oCmd, p_oCmd))
+                    Call m_CreatePdf(strFilePdf, strFileNamej, lngIdMandat.ToString, If(p_blnToDo, oCmd, p_oCmd))
                 End Try
             End If
 
@@ -371,7 +371,7 @@ Partial Public Class ImplMDTE
                 If iLen > 0 Then
 
                     sb.Append("UPDATE MDTMASTER SET PDF = ? , ID_LAST_ACTION = 17 WHERE IDMANDAT = ")
-                    sb.Append(x)
+                    sb.Append(lngIdMandat)
                     sb.Append(" AND VUNAME_CREA = '")
                     sb.Append(User_Name)
                     sb.Append("'")
@@ -405,8 +405,8 @@ Partial Public Class ImplMDTE
                 oCn.Close()
                 oCn = Nothing
             Else
-                p_oValues("IDMANDAT") = x.ToString
-                If p_oValues("REF") IsNot Nothing Then p_oValues("REF") = p_oValues("REF").ToString.Replace("$000SEQ000$", x.ToString)
+                p_oValues("IDMANDAT") = lngIdMandat.ToString
+                If p_oValues("REF") IsNot Nothing Then p_oValues("REF") = p_oValues("REF").ToString.Replace("$000SEQ000$", lngIdMandat.ToString)
             End If
             Return
 

@@ -539,7 +539,7 @@ Partial Public Class ImplWMHST
 
 	Public Function ImplConvertDateToJulian(ByVal p_oDate As String) As Integer
 
-		Dim p As Integer = 2440588
+		Dim l_iRefJulian As Integer = 2440588
 		Dim l_oTmpDate As DateTime = Nothing
 		Dim l_oRefDate As DateTime = Nothing
 		Dim l_tabTmp As String()
@@ -556,9 +556,9 @@ Partial Public Class ImplWMHST
 				l_oTmpDate = New DateTime(CInt(l_tabTmp(2)), CInt(l_tabTmp(1)), CInt(l_tabTmp(0)))
 			End If
 
-			Dim l_strDiffDay As TimeSpan = l_oTmpDate - l_oRefDate
+			Dim l_tsDiffDay As TimeSpan = l_oTmpDate - l_oRefDate
 
-			Return p + l_strDiffDay.Days
+			Return l_iRefJulian + l_tsDiffDay.Days
 
 		Catch e As Exception
 			If WriteStackTrace = False Then
