@@ -94,7 +94,7 @@ Public Class ImplBENEF
         Dim l_oCmd As ADODB.Command = New ADODB.Command
         Dim l_sbQuery As New StringBuilder("", 512)
         Dim l_enuValues As IEnumerator
-        Dim l_iErr As Integer = 0
+        Dim l_iTransLevel As Integer = 0
         Dim l_strVuName As String = Nothing
         Dim l_strKey As String = Nothing
         Dim l_lstVpNames As New System.Collections.Generic.List(Of String)
@@ -107,7 +107,7 @@ Public Class ImplBENEF
             ' BeginTrans returns the new nesting level, and the catch handler passes it to
             ' FreeDbContext, so a rollback happens only once a transaction has begun. All key
             ' updates below share this transaction and commit together at the end.
-            l_iErr = l_oConn.BeginTrans()
+            l_iTransLevel = l_oConn.BeginTrans()
 
             If Not IsMdtAccess(Entity_Name, l_oCmd, "MASTERMDTE") Then
                 Call RaiseComException("IDS_MDTEMASTER_ACCESS_ERROR")
@@ -178,7 +178,7 @@ Public Class ImplBENEF
             ' No recordset is open at this level; the variable exists only to satisfy
             ' FreeDbContext's ByRef parameter.
             Dim l_oRs As ADODB.Recordset = Nothing
-            FreeDbContext(l_oRs, l_oCmd, l_oConn, l_iErr)
+            FreeDbContext(l_oRs, l_oCmd, l_oConn, l_iTransLevel)
             ' Only the first handler that finds the flag false appends the stack trace. When a
             ' helper has already done so, this error adds only its code, as in
             ' "[62001][62003]message".

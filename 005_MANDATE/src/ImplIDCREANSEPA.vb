@@ -666,18 +666,18 @@ Public Class ImplIDCREANSEPA
     '--------------------------------------------------------------------------------
     Private Sub m_ViewAdd(ByRef p_strXml As StringBuilder,
                           ByRef p_oValues As REQUESTDATA)
-        Dim i As System.Collections.IEnumerator
+        Dim oEnum As System.Collections.IEnumerator
         Try
-            i = p_oValues.Keys.GetEnumerator
-            While i.MoveNext()
+            oEnum = p_oValues.Keys.GetEnumerator
+            While oEnum.MoveNext()
                 p_strXml.Append("<")
-                p_strXml.Append(i.Current.ToString)
+                p_strXml.Append(oEnum.Current.ToString)
                 p_strXml.Append("><![CDATA[")
-                If Not p_oValues.Item(i.Current.ToString) Is Nothing Then
-                    p_strXml.Append(p_oValues.Item(i.Current.ToString).ToString.Trim)
+                If Not p_oValues.Item(oEnum.Current.ToString) Is Nothing Then
+                    p_strXml.Append(p_oValues.Item(oEnum.Current.ToString).ToString.Trim)
                 End If
                 p_strXml.Append("]]></")
-                p_strXml.Append(i.Current.ToString)
+                p_strXml.Append(oEnum.Current.ToString)
                 p_strXml.Append(">")
             End While
 
@@ -689,7 +689,7 @@ Public Class ImplIDCREANSEPA
                 RaiseComException("[61002]" & e.Message)
             End If
         Finally
-            i = Nothing
+            oEnum = Nothing
         End Try
     End Sub
 
@@ -895,7 +895,7 @@ Public Class ImplIDCREANSEPA
                 blnSuccess = False
                 hCountValue = 0
 
-                strXml.Append(strHeader.ToString)
+                strXml.Append(strHeader)
 
                 strXml.Append("<ics_list>")
                 strXml.Append(crntIcs.ToString)
@@ -1502,7 +1502,7 @@ Public Class ImplIDCREANSEPA
         Dim oHList As IDictionaryEnumerator = Nothing
         Dim xSQL As New StringBuilder("", 4096)
         Dim oRs As ADODB.Recordset = Nothing
-        Dim iLogins As Long
+        Dim lngIdIcs As Long
         Dim strCrDate As String
         Dim strRandom As String
         Dim crDate As Date = New Date
@@ -1645,10 +1645,10 @@ Public Class ImplIDCREANSEPA
                             End If
                             FormatValue(strVal1, p_oHasIcsType(oHList.Key.ToString).ToString)
                             If strVal.Length = 0 Then
-                                strVal.Append(strVal1.ToString)
+                                strVal.Append(strVal1)
                             Else
                                 strVal.Append(",")
-                                strVal.Append(strVal1.ToString)
+                                strVal.Append(strVal1)
                             End If
                         End If
                     Else
@@ -1668,10 +1668,10 @@ Public Class ImplIDCREANSEPA
                             End If
                             FormatValue(strVal1, p_oHasIcsType(oHList.Key.ToString).ToString)
                             If strVal.Length = 0 Then
-                                strVal.Append(strVal1.ToString)
+                                strVal.Append(strVal1)
                             Else
                                 strVal.Append(",")
-                                strVal.Append(strVal1.ToString)
+                                strVal.Append(strVal1)
                             End If
                         End If
                     End If
@@ -1697,11 +1697,11 @@ Public Class ImplIDCREANSEPA
                     xSQL.Append(" AND RANDOM = ")
                     xSQL.Append(strRandom)
                     p_oCmd.CommandText = xSQL.ToString
-                    iLogins = p_oCmd.Execute().Fields(0).Value
+                    lngIdIcs = p_oCmd.Execute().Fields(0).Value
                     xSQL.Remove(0, xSQL.Length)
 
                     xSQL.Append("UPDATE ICS SET ICSLOGO = ? WHERE IDICS = ")
-                    xSQL.Append(iLogins)
+                    xSQL.Append(lngIdIcs)
                     xSQL.Append(" AND VUNAME_CREA = '")
                     xSQL.Append(Me.User_Name)
                     xSQL.Append("'")

@@ -18,7 +18,7 @@ Partial Public Class ImplMDTE
         Dim sb As StringBuilder = New StringBuilder("", 4096)
         Dim oRs As Recordset
         Dim lngIdMandat As Long = 0
-        Dim lngData As Integer = 0
+        Dim iTransLevel As Integer = 0
         Dim sDate() As String
 
         Dim oFile As BinaryReader = Nothing
@@ -46,7 +46,7 @@ Partial Public Class ImplMDTE
                 InitConnection(oCn)
 
                 ' Debuter une transaction
-                lngData = oCn.BeginTrans()
+                iTransLevel = oCn.BeginTrans()
 
                 oCmd.ActiveConnection = oCn
 
@@ -412,7 +412,7 @@ Partial Public Class ImplMDTE
 
         Catch ex As Exception
             If p_blnToDo Then
-                FreeDbContext(oRs, oCmd, oCn, lngData)
+                FreeDbContext(oRs, oCmd, oCn, iTransLevel)
             End If
             If Not WriteStackTrace Then
                 WriteStackTrace = True

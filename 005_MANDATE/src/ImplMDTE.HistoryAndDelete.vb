@@ -84,7 +84,7 @@ Partial Public Class ImplMDTE
             '-------------------------------------------------------
             'Call build XML to Build XML result 
             '-------------------------------------------------------
-            l_objRecordset = l_objCommand.Execute(, , -1)
+            l_objRecordset = l_objCommand.Execute(, , ExecuteOptionEnum.adOptionUnspecified)
 
             l_strSQL.Append("<hstmdt id=""")
             l_strSQL.Append(p_strIdMandat)
@@ -544,7 +544,7 @@ Partial Public Class ImplMDTE
     End Sub
 
     Public Sub m_SetDefaultValue(ByRef p_oHashMandatValue As Hashtable, ByRef p_objXmlDoc As XPathNavigator)
-        Dim l_datTommorow As Date = System.DateTime.Now
+        Dim l_datMigr As Date = System.DateTime.Now
         Dim l_datNow As Date = System.DateTime.Now
         Dim l_strVal As String = Nothing
 
@@ -556,11 +556,11 @@ Partial Public Class ImplMDTE
             SetTagValue(p_oHashMandatValue, "DATE_MIGR", "//mandate_list/mandate/default_data/caracteristics/migration_date", p_objXmlDoc, True)
             l_strVal = p_oHashMandatValue.Item("DATE_MIGR").ToString.Replace(" ", "")
             If l_strVal.ToUpperInvariant = "J" Then
-                p_oHashMandatValue.Item("DATE_MIGR") = l_datTommorow.ToString("MM/dd/yyyy", DateTimeFormatInfo.InvariantInfo)
+                p_oHashMandatValue.Item("DATE_MIGR") = l_datMigr.ToString("MM/dd/yyyy", DateTimeFormatInfo.InvariantInfo)
             ElseIf l_strVal.Length > 2 Then
                 If String.Compare(l_strVal.Substring(1, 1), "+") = 0 OrElse String.Compare(l_strVal.Substring(1, 1), "-") = 0 Then
-                    l_datTommorow = l_datTommorow.AddDays(CType(l_strVal.Substring(1), Double))
-                    p_oHashMandatValue.Item("DATE_MIGR") = l_datTommorow.ToString("MM/dd/yyyy", DateTimeFormatInfo.InvariantInfo)
+                    l_datMigr = l_datMigr.AddDays(CType(l_strVal.Substring(1), Double))
+                    p_oHashMandatValue.Item("DATE_MIGR") = l_datMigr.ToString("MM/dd/yyyy", DateTimeFormatInfo.InvariantInfo)
                 End If
             Else
                 p_oHashMandatValue.Item("DATE_MIGR") = "" 'no action
@@ -588,7 +588,7 @@ Partial Public Class ImplMDTE
 
         If String.IsNullOrEmpty(p_oHashMandatValue.Item("DATE_SIGN_WHERE").ToString) Then SetTagValue(p_oHashMandatValue, "DATE_SIGN_WHERE", "//mandate_list/mandate/default_data/caracteristics/signature/place", p_objXmlDoc, True)
 
-        l_datTommorow = Nothing : l_datNow = Nothing : l_strVal = Nothing
+        l_datMigr = Nothing : l_datNow = Nothing : l_strVal = Nothing
     End Sub
 
 End Class

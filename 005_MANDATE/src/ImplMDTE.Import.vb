@@ -54,7 +54,7 @@ Partial Public Class ImplMDTE
                 If m_GetOptImpElement("DBSCHEMA", p_oHashOptImp.Item("0").ToString()).Contains(p_oHashMandatValue.Item("SCHEMASDD").ToString()) OrElse m_GetOptImpElement("DBTYPEMDTE", p_oHashOptImp.Item("0").ToString).Contains(p_oHashMandatValue.Item("DATE_MIGR_FLAG").ToString()) OrElse m_GetOptImpElement("DBTYPEPREL", p_oHashOptImp.Item("0").ToString).Contains(p_oHashMandatValue.Item("RECURRENCE").ToString()) Then
                     ' Only the generic options can create the creditor identifier; the
                     ' ICS-specific branch below has no such step because its id already exists.
-                    If String.Compare(m_GetOptImpElement("DBCREAICS", p_oHashOptImp.Item("0").ToString).ToString(), "1") = 0 Then
+                    If String.Compare(m_GetOptImpElement("DBCREAICS", p_oHashOptImp.Item("0").ToString), "1") = 0 Then
                         With objIcs
                             .Dsn_Fi = Dsn_Fi
                             .Dsn_FiType = Dsn_FiType
@@ -92,13 +92,13 @@ Partial Public Class ImplMDTE
                                         .SetDeductBic = CShort(m_GetOptImpElement("DBDEDUCBIC", p_oHashOptImp.Item("0").ToString()))
                                         .SetUpdateBenefFromMdtheque = nUpdateBenefFromMdtheque
                                         .SetCreateBenefFromMdtheque = nCreateBenefFromMdtheque
-                                        Dim blnConvIBAN As Integer = CInt(m_GetOptImpElement("DBCONVIBAN", p_oHashOptImp.Item("0").ToString))
+                                        Dim iConvIBAN As Integer = CInt(m_GetOptImpElement("DBCONVIBAN", p_oHashOptImp.Item("0").ToString))
                                         If String.Compare(m_GetOptImpElement("DBACTIVDEB", p_oHashOptImp.Item("0").ToString()), "1") = 0 Then
                                             ' Only ever switched on here; oImp is new for each
                                             ' mandate, so otherwise it keeps its default.
                                             .SetCreateBenefValidFromMdtheque = CShort(1)
                                         End If
-                                        .RecordBenef(p_oCmd, p_hwdRptRejectFile, p_blnSuccess, p_intI, blnConvIBAN, p_oHashMandatValue, p_oHashMandatType, lBenefId, lCodeDebtorExist, nBenefIdExist, nDebtorIdExist, nAddrIdExist, nSequence)
+                                        .RecordBenef(p_oCmd, p_hwdRptRejectFile, p_blnSuccess, p_intI, iConvIBAN, p_oHashMandatValue, p_oHashMandatType, lBenefId, lCodeDebtorExist, nBenefIdExist, nDebtorIdExist, nAddrIdExist, nSequence)
                                     End With
                                     If p_blnSuccess Then
                                         blnIcsTreated = True
@@ -134,13 +134,13 @@ Partial Public Class ImplMDTE
                                     .User_Name = User_Name
                                     .FullUser_Name = FullUser_Name
                                     .SetDeductBic = CShort(m_GetOptImpElement("DBDEDUCBIC", p_oHashOptImp.Item("0").ToString()))
-                                    Dim blnConvIBAN As Integer = CInt(m_GetOptImpElement("DBCONVIBAN", p_oHashOptImp.Item("0").ToString))
+                                    Dim iConvIBAN As Integer = CInt(m_GetOptImpElement("DBCONVIBAN", p_oHashOptImp.Item("0").ToString))
                                     .SetUpdateBenefFromMdtheque = nUpdateBenefFromMdtheque
                                     .SetCreateBenefFromMdtheque = nCreateBenefFromMdtheque
                                     If String.Compare(m_GetOptImpElement("DBACTIVDEB", p_oHashOptImp.Item("0").ToString()), "1") = 0 Then
                                         .SetCreateBenefValidFromMdtheque = CShort(1)
                                     End If
-                                    .RecordBenef(p_oCmd, p_hwdRptRejectFile, p_blnSuccess, p_intI, blnConvIBAN, p_oHashMandatValue, p_oHashMandatType, lBenefId, lCodeDebtorExist, nBenefIdExist, nDebtorIdExist, nAddrIdExist, nSequence)
+                                    .RecordBenef(p_oCmd, p_hwdRptRejectFile, p_blnSuccess, p_intI, iConvIBAN, p_oHashMandatValue, p_oHashMandatType, lBenefId, lCodeDebtorExist, nBenefIdExist, nDebtorIdExist, nAddrIdExist, nSequence)
                                 End With
                                 If p_blnSuccess Then
                                     blnIcsTreated = True
@@ -179,13 +179,13 @@ Partial Public Class ImplMDTE
                                 .User_Name = User_Name
                                 .FullUser_Name = FullUser_Name
                                 .SetDeductBic = CShort(m_GetOptImpElement("DBDEDUCBIC", p_oHashOptImp.Item(strIcsKey).ToString()))
-                                Dim blnConvIBAN As Integer = CInt(m_GetOptImpElement("DBCONVIBAN", p_oHashOptImp.Item(strIcsKey).ToString))
+                                Dim iConvIBAN As Integer = CInt(m_GetOptImpElement("DBCONVIBAN", p_oHashOptImp.Item(strIcsKey).ToString))
                                 .SetUpdateBenefFromMdtheque = nUpdateBenefFromMdtheque
                                 .SetCreateBenefFromMdtheque = nCreateBenefFromMdtheque
                                 If String.Compare(m_GetOptImpElement("DBACTIVDEB", p_oHashOptImp.Item(strIcsKey).ToString()), "1") = 0 Then
                                     .SetCreateBenefValidFromMdtheque = CShort(1)
                                 End If
-                                .RecordBenef(p_oCmd, p_hwdRptRejectFile, p_blnSuccess, p_intI, blnConvIBAN, p_oHashMandatValue, p_oHashMandatType, lBenefId, lCodeDebtorExist, nBenefIdExist, nDebtorIdExist, nAddrIdExist, nSequence)
+                                .RecordBenef(p_oCmd, p_hwdRptRejectFile, p_blnSuccess, p_intI, iConvIBAN, p_oHashMandatValue, p_oHashMandatType, lBenefId, lCodeDebtorExist, nBenefIdExist, nDebtorIdExist, nAddrIdExist, nSequence)
                             End With
                             If p_blnSuccess Then
                                 blnIcsTreated = True

@@ -264,10 +264,10 @@ Partial Public Class ImplMDTE
                             FormatValue(l_strCurrentValue, p_oHashMandatType(l_enuHashEnumerator.Key.ToString()).ToString)
                         End If
                         If l_objValues.Length = 0 Then
-                            l_objValues.Append(l_strCurrentValue.ToString)
+                            l_objValues.Append(l_strCurrentValue)
                         Else
                             l_objValues.Append(",")
-                            l_objValues.Append(l_strCurrentValue.ToString)
+                            l_objValues.Append(l_strCurrentValue)
                         End If
 
                     End If

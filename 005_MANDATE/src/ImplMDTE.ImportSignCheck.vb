@@ -31,9 +31,9 @@ Partial Public Class ImplMDTE
                 m_StrIDICS = p_oHashMandatValue("IDICS").ToString
             End If
 
-            If String.Compare(m_GetOptImpElement("DBSIGN", p_oHashOptImp(m_StrIDICS).ToString).ToString, "1") = 0 Then 'If signing mandate is authlorized in this ICS
+            If String.Compare(m_GetOptImpElement("DBSIGN", p_oHashOptImp(m_StrIDICS).ToString), "1") = 0 Then 'If signing mandate is authlorized in this ICS
 
-                If String.Compare(m_GetOptImpElement("DBSIGNACT", p_oHashOptImp(m_StrIDICS).ToString).ToString, "1") = 0 Then
+                If String.Compare(m_GetOptImpElement("DBSIGNACT", p_oHashOptImp(m_StrIDICS).ToString), "1") = 0 Then
                     p_oHashMandatValue("STATUS") = "1"
                 End If
 

@@ -50,7 +50,7 @@ Partial Public Class ImplMDTE
         Dim sDate() As String
         Dim oCnxDB As New ADODB.Connection
         Dim oCmdDB As New ADODB.Command
-        Dim ErrNumber As Integer = 0
+        Dim iTransLevel As Integer = 0
         Dim sFileName As String = ""
         Dim sFileNameLogo As String = ""
 
@@ -86,7 +86,7 @@ Partial Public Class ImplMDTE
             ' Date de modification du mandat
             drModifMndat = DateTime.Now
 
-            ErrNumber = oCnxDB.BeginTrans()
+            iTransLevel = oCnxDB.BeginTrans()
 
 
             'PRIVIVAN-982
@@ -474,9 +474,9 @@ Partial Public Class ImplMDTE
                     sFileName = Get_TempFileName(System.IO.Path.GetTempPath(), "mdte" & p_oValues.Item("MDTID").ToString, "pdf")
                     cltDoc.DownloadFile(p_oValues.Item("INFOURLDOC").ToString, sFileName)
 
-                    Dim bFile As System.IO.FileInfo = New System.IO.FileInfo(sFileName)
+                    Dim oFileInfo As System.IO.FileInfo = New System.IO.FileInfo(sFileName)
 
-                    If bFile.Length = 0 Then
+                    If oFileInfo.Length = 0 Then
                         p_oValues.Item("SELURLBASE") = "ERRORURL1"
                         If File.Exists(sFileName) Then
                             File.Delete(sFileName)
@@ -544,7 +544,7 @@ Partial Public Class ImplMDTE
             ImplModif = False
 
         Catch ex As Exception
-            FreeDbContext(drRecord, oCmdDB, oCnxDB, ErrNumber)
+            FreeDbContext(drRecord, oCmdDB, oCnxDB, iTransLevel)
             If WriteStackTrace = False Then
                 WriteStackTrace = True
                 RaiseComException("[61007]" & ex.Message & "<!--" & ex.StackTrace & "-->")
@@ -598,8 +598,8 @@ Partial Public Class ImplMDTE
 
         Dim oCnxDB As New ADODB.Connection
         Dim oCmdDB As New ADODB.Command
-        Dim II, II2 As Integer
-        Dim ErrNumber As Integer = 0
+        Dim II, iPosEqual As Integer
+        Dim iTransLevel As Integer = 0
         Dim sTargetStatus As String = ""
         Dim sSrcStatus As String = ""
         Dim sActionRubrique As String = ""
@@ -672,7 +672,7 @@ Partial Public Class ImplMDTE
 
             goAsyncMode(sNB_REF_ALL, sNB_REF_RQ, sNB_REF_RMV, sNB_REF, sLstCod, TabValRet, oCmdDB, "MDTMASTER", "MDTMASTER.IDMANDAT", "", False)
 
-            ErrNumber = oCnxDB.BeginTrans()
+            iTransLevel = oCnxDB.BeginTrans()
 
             'plus de traitement en mode synchrone
             If (String.Compare(sNB_REF_ALL, "ALL") = 0) Then
@@ -720,12 +720,12 @@ Partial Public Class ImplMDTE
             Else 'ajax
 
                 For II = 1 To TabValRet.GetLength(0) - 1
-                    II2 = TabValRet(II).IndexOf("="c)
+                    iPosEqual = TabValRet(II).IndexOf("="c)
                     If sLstCod.Length = 0 Then
-                        sLstCod.Append(TabValRet(II).Substring(II2 + 1, TabValRet(II).Length - 1 - II2))
+                        sLstCod.Append(TabValRet(II).Substring(iPosEqual + 1, TabValRet(II).Length - 1 - iPosEqual))
                     Else
                         sLstCod.Append(",")
-                        sLstCod.Append(TabValRet(II).Substring(II2 + 1, TabValRet(II).Length - 1 - II2))
+                        sLstCod.Append(TabValRet(II).Substring(iPosEqual + 1, TabValRet(II).Length - 1 - iPosEqual))
                     End If
                     'construction de l'expression SQL par groupe de clés primaires
                     If sLstCod.Length > 2500 Or II = TabValRet.GetLength(0) - 1 Then
@@ -770,7 +770,7 @@ Partial Public Class ImplMDTE
             oCnxDB = Nothing
             ImplChgStatus = False
         Catch ex As Exception
-            FreeDbContext(Nothing, oCmdDB, oCnxDB, ErrNumber)
+            FreeDbContext(Nothing, oCmdDB, oCnxDB, iTransLevel)
             If WriteStackTrace = False Then
                 WriteStackTrace = True
                 RaiseComException("[61009]" & ex.Message & "<!--" & ex.StackTrace & "-->")

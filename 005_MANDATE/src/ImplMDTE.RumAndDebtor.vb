@@ -12,7 +12,7 @@ Partial Public Class ImplMDTE
         Dim pRs As Recordset = Nothing
         ' A CREAN value in the request takes precedence over the current entity when choosing the
         ' numbering rule.
-        Dim ivpname As String = If(p_oValues.Item("CREAN") Is Nothing, MyBase.Entity_Name, p_oValues.Item("CREAN").ToString())
+        Dim strVpName As String = If(p_oValues.Item("CREAN") Is Nothing, MyBase.Entity_Name, p_oValues.Item("CREAN").ToString())
 
         ' The flag is cleared on every call so that an "AUTO" left by an earlier mandate does not
         ' carry over. It becomes "AUTO" only when the custom rule gives nothing and automatic
@@ -25,10 +25,10 @@ Partial Public Class ImplMDTE
 
         ' The database is queried only for entities not yet cached. Only the first row is read. No
         ' row, or COMPTYPE 0, caches "0"; COMPTYPE 1 caches COMPVAL.
-        If (Not m_HashCalculRum.ContainsKey(ivpname)) Then
+        If (Not m_HashCalculRum.ContainsKey(strVpName)) Then
             sSQL.Append("SELECT MDTECOMPRUM.COMPTYPE, MDTECOMPRUM.COMPVAL FROM MDTECOMPRUM WHERE MDTECOMPRUM.VPNAME = '")
             ' Single quotes are doubled because the name is placed inside a SQL string literal.
-            sSQL.Append(ivpname.Replace("'", "''"))
+            sSQL.Append(strVpName.Replace("'", "''"))
             sSQL.Append("'")
 
             p_oCmd.CommandText = sSQL.ToString()
@@ -37,13 +37,13 @@ Partial Public Class ImplMDTE
 
             If Not pRs.EOF() Then
                 If (CInt(pRs.Fields("COMPTYPE").Value) = 0) Then
-                    m_HashCalculRum.Add(ivpname, "0")
+                    m_HashCalculRum.Add(strVpName, "0")
                 End If
                 If (CInt(pRs.Fields("COMPTYPE").Value) = 1) Then
-                    m_HashCalculRum.Add(ivpname, pRs.Fields("COMPVAL").Value.ToString())
+                    m_HashCalculRum.Add(strVpName, pRs.Fields("COMPVAL").Value.ToString())
                 End If
             Else
-                m_HashCalculRum.Add(ivpname, "0")
+                m_HashCalculRum.Add(strVpName, "0")
             End If
 
             pRs.Close()
@@ -52,12 +52,12 @@ Partial Public Class ImplMDTE
 
         ' An empty or Nothing result from the custom rule falls back to automatic numbering, so a
         ' reference is still produced.
-        If (String.Compare(m_HashCalculRum.Item(ivpname).ToString(), "0") = 0) Then
+        If (String.Compare(m_HashCalculRum.Item(strVpName).ToString(), "0") = 0) Then
             'CALCULRUMAUTO
             strRum = m_CalCulRumAuto(p_oValues, p_objDateTime)
         Else
             'Calcul perso
-            strRum = m_CalCulRumPerso(m_HashCalculRum.Item(ivpname).ToString(), p_oValues, p_objDateTime)
+            strRum = m_CalCulRumPerso(m_HashCalculRum.Item(strVpName).ToString(), p_oValues, p_objDateTime)
             If String.IsNullOrEmpty(strRum) Then
                 p_oValues.Item("CALCULRUMAUTO") = "AUTO"
                 strRum = m_CalCulRumAuto(p_oValues, p_objDateTime)
@@ -65,7 +65,7 @@ Partial Public Class ImplMDTE
         End If
 
         sSQL = Nothing
-        ivpname = Nothing
+        strVpName = Nothing
 
         Return strRum
 

@@ -42,7 +42,7 @@ Partial Public Class ImplMDTE
         Dim m_cnADODB As New ADODB.Connection
         Dim m_cmADODB As New ADODB.Command
         Dim m_rsADODB As ADODB.Recordset = Nothing
-        Dim m_IngI As Integer
+        Dim m_iRow As Integer
 
         ImplListTrnSus = ""
 
@@ -112,41 +112,41 @@ Partial Public Class ImplMDTE
                 '-- Reads the results and formats them in an XML buffer
                 Call m_sbResult.Append("<list>")
                 'Reads the results and formats them in an XML buffer
-                For m_IngI = 0 To p_oRows.GetLength(1) - 1
+                For m_iRow = 0 To p_oRows.GetLength(1) - 1
                     Call m_sbResult.Append("<item>")
 
                     '-- Ajout du numéro
                     Call m_sbResult.Append("<num>")
-                    Call m_sbResult.Append(p_oRows.GetValue(0, m_IngI))
+                    Call m_sbResult.Append(p_oRows.GetValue(0, m_iRow))
                     Call m_sbResult.Append("</num>")
 
                     '-- Ajout du label
                     Call m_sbResult.Append("<label><![CDATA[")
                     ' Text columns go in CDATA so "&" or "<" in names does not break the XML; the
                     ' numeric id does not need it.
-                    Call m_sbResult.Append(p_oRows.GetValue(1, m_IngI))
+                    Call m_sbResult.Append(p_oRows.GetValue(1, m_iRow))
                     Call m_sbResult.Append("]]></label>")
 
                     '-- Ajout de la banque du bénéficiare
                     Call m_sbResult.Append("<bnk><![CDATA[")
-                    Call m_sbResult.Append(p_oRows.GetValue(2, m_IngI))
+                    Call m_sbResult.Append(p_oRows.GetValue(2, m_iRow))
                     Call m_sbResult.Append("]]></bnk>")
 
                     '-- Ajout du nom du bénéficiaire
                     Call m_sbResult.Append("<cpt><![CDATA[")
-                    Call m_sbResult.Append(p_oRows.GetValue(3, m_IngI))
+                    Call m_sbResult.Append(p_oRows.GetValue(3, m_iRow))
                     Call m_sbResult.Append("]]></cpt>")
 
                     '-- Ajout de la date de paiement
                     Call m_sbResult.Append("<date>")
                     ' A null date leaves an empty <date></date> element.
-                    If p_oRows.GetValue(4, m_IngI) IsNot DBNull.Value Then
+                    If p_oRows.GetValue(4, m_iRow) IsNot DBNull.Value Then
                         ' LCID 1033 gets month-first dates and every other locale gets day-first.
                         ' For example, 31 January 2009 becomes 01/31/2009 or 31/01/2009.
                         If GetThreadLocale() = 1033 Then
-                            Call m_sbResult.Append(CType(p_oRows.GetValue(4, m_IngI), Date).ToString("MM/dd/yyyy"))
+                            Call m_sbResult.Append(CType(p_oRows.GetValue(4, m_iRow), Date).ToString("MM/dd/yyyy"))
                         Else
-                            Call m_sbResult.Append(CType(p_oRows.GetValue(4, m_IngI), Date).ToString("dd/MM/yyyy"))
+                            Call m_sbResult.Append(CType(p_oRows.GetValue(4, m_iRow), Date).ToString("dd/MM/yyyy"))
                         End If
 
                     End If
@@ -154,19 +154,19 @@ Partial Public Class ImplMDTE
 
                     '-- Ajout de la référence
                     Call m_sbResult.Append("<ref><![CDATA[")
-                    Call m_sbResult.Append(p_oRows.GetValue(5, m_IngI))
+                    Call m_sbResult.Append(p_oRows.GetValue(5, m_iRow))
                     Call m_sbResult.Append("]]></ref>")
 
                     '-- Ajout du montant
-                    If p_oRows.GetValue(6, m_IngI) IsNot DBNull.Value AndAlso
-                    p_oRows.GetValue(7, m_IngI) IsNot DBNull.Value Then
+                    If p_oRows.GetValue(6, m_iRow) IsNot DBNull.Value AndAlso
+                    p_oRows.GetValue(7, m_iRow) IsNot DBNull.Value Then
                         ' The whole <a> element is left out when either the amount or the currency
                         ' is null. The amount is rounded to 3 decimals before formatting and
                         ' followed by the currency code.
                         Call m_sbResult.Append("<a><![CDATA[")
-                        Call m_sbResult.Append(Me.FormatISOAmount(p_oRows.GetValue(7, m_IngI).ToString, Math.Round(Me.AmountToDbl(p_oRows.GetValue(6, m_IngI).ToString), 3)))
+                        Call m_sbResult.Append(Me.FormatISOAmount(p_oRows.GetValue(7, m_iRow).ToString, Math.Round(Me.AmountToDbl(p_oRows.GetValue(6, m_iRow).ToString), 3)))
                         Call m_sbResult.Append(" ")
-                        Call m_sbResult.Append(p_oRows.GetValue(7, m_IngI))
+                        Call m_sbResult.Append(p_oRows.GetValue(7, m_iRow))
                         Call m_sbResult.Append("]]></a>")
                     End If
 

@@ -51,7 +51,7 @@ Partial Public Class ImplMDTE
         Dim oRs As ADODB.Recordset = Nothing
         Dim oElements As Array
         Dim iCount As Integer
-        Dim lErrNumber As Integer = 0
+        Dim iTransLevel As Integer = 0
         Dim sSelectAll As New StringBuilder("", 256)
         Dim bList As Boolean
         Dim bPag As Boolean
@@ -103,7 +103,7 @@ Partial Public Class ImplMDTE
                 p_strPageSize = "20"
             End If
             'Starts transaction
-            lErrNumber = oCnx.BeginTrans()
+            iTransLevel = oCnx.BeginTrans()
 
             If p_iFilterId > 0 Then
                 'Add Where conditions
@@ -276,7 +276,7 @@ Partial Public Class ImplMDTE
             'We send back the result to component result
             ImplList = sXml.ToString()
         Catch exc As Exception
-            FreeDbContext(oRs, oCmd, oCnx, lErrNumber)
+            FreeDbContext(oRs, oCmd, oCnx, iTransLevel)
             If Not (Me.WriteStackTrace) Then
                 WriteStackTrace = True
                 RaiseComException("[61000]" + exc.Message + "<!--" + exc.StackTrace + "-->")

@@ -547,7 +547,7 @@ Public Class ImplPARAM
         Dim l_oCmd As New ADODB.Command
 
         Dim i, eg As Integer
-        Dim l_lngErrNumber As Integer = 0
+        Dim l_iTransLevel As Integer = 0
 
         Dim l_bolAllFromList As Boolean = False
 
@@ -603,7 +603,7 @@ Public Class ImplPARAM
 
                 goAsyncMode(l_strSpRefAllMode, l_strSpRefRaised, l_strspRef_DelimIns, l_strspRef_DelimBeg, l_strAggregate, l_strSplitArray, l_oCmd, "MDTECYCLEVIE", "MDTECYCLEVIE.IDICS", "", False)
 
-                l_lngErrNumber = l_oCnx.BeginTrans()
+                l_iTransLevel = l_oCnx.BeginTrans()
 
                 If String.Compare(l_strSpRefAllMode, "ALL") = 0 Then
 
@@ -663,7 +663,7 @@ Public Class ImplPARAM
         Catch e As System.Exception
 
             Dim l_rs As Recordset = Nothing
-            FreeDbContext(l_rs, l_oCmd, l_oCnx, l_lngErrNumber)
+            FreeDbContext(l_rs, l_oCmd, l_oCnx, l_iTransLevel)
 
             If (Me.WriteStackTrace = False) Then
                 WriteStackTrace = True
@@ -1409,7 +1409,7 @@ Public Class ImplPARAM
         Dim l_oCmd As New ADODB.Command
 
         Dim i, eg As Integer
-        Dim l_lngErrNumber As Integer = 0
+        Dim l_iTransLevel As Integer = 0
 
 
         Dim l_bolAllFromList As Boolean = False
@@ -1465,7 +1465,7 @@ Public Class ImplPARAM
 
                 goAsyncMode(l_strSpRefAllMode, l_strSpRefRaised, l_strspRef_DelimIns, l_strspRef_DelimBeg, l_strAggregate, l_strSplitArray, l_oCmd, "MDTEOPTIMP", "MDTEOPTIMP.IDICS", "", False)
 
-                l_lngErrNumber = l_oCnx.BeginTrans()
+                l_iTransLevel = l_oCnx.BeginTrans()
 
                 If String.Compare(l_strSpRefAllMode, "ALL") = 0 Then
 
@@ -1525,7 +1525,7 @@ Public Class ImplPARAM
         Catch e As System.Exception
 
             Dim l_rs As Recordset = Nothing
-            FreeDbContext(l_rs, l_oCmd, l_oCnx, l_lngErrNumber)
+            FreeDbContext(l_rs, l_oCmd, l_oCnx, l_iTransLevel)
 
             If (Me.WriteStackTrace = False) Then
                 WriteStackTrace = True
@@ -1734,7 +1734,7 @@ Public Class ImplPARAM
         Dim l_oCnx As New ADODB.Connection
         Dim l_oCmd As New ADODB.Command
         Dim l_strSql As New StringBuilder("", 1024)
-        Dim l_lngErrNumber As Integer = 0
+        Dim l_iTransLevel As Integer = 0
 
         Try
             'init command with active connection
@@ -1745,7 +1745,7 @@ Public Class ImplPARAM
             InitConnection(l_oCnx)
             l_oCmd.ActiveConnection = l_oCnx
 
-            l_lngErrNumber = l_oCnx.BeginTrans()
+            l_iTransLevel = l_oCnx.BeginTrans()
 
             If IsMdtAccess(Entity_Name, l_oCmd, "MASTERMDTE") = False Then
                 RaiseComException("IDS_MDTEMASTER_ACCESS_ERROR")
@@ -1779,7 +1779,7 @@ Public Class ImplPARAM
         Catch ex As System.Exception
 
             Dim l_rs As Recordset = Nothing
-            FreeDbContext(l_rs, l_oCmd, l_oCnx, l_lngErrNumber)
+            FreeDbContext(l_rs, l_oCmd, l_oCnx, l_iTransLevel)
 
             If (Me.WriteStackTrace = False) Then
                 WriteStackTrace = True
@@ -1912,7 +1912,7 @@ Public Class ImplPARAM
 
         Dim l_oCnx As New ADODB.Connection
         Dim l_oCmd As New ADODB.Command
-        Dim l_lngErrNumber As Integer = 0
+        Dim l_iTransLevel As Integer = 0
 
         ImplDelBaseUrl = True
 
@@ -1941,12 +1941,12 @@ Public Class ImplPARAM
                 l_strSpRefRaised = Base64ToTxt(p_oValues.Item("NB_REF_RQ").ToString())
             End If
 
-            ImplDelBaseUrl = DeleteBaseUrl(l_oCmd, l_oCnx, l_lngErrNumber, l_strSpRef_DelimBeg, l_strSpRef_DelimIns, l_strSpRefAllMode, l_strSpRefRaised, "MANDATFR", Entity_Name)
+            ImplDelBaseUrl = DeleteBaseUrl(l_oCmd, l_oCnx, l_iTransLevel, l_strSpRef_DelimBeg, l_strSpRef_DelimIns, l_strSpRefAllMode, l_strSpRefRaised, "MANDATFR", Entity_Name)
 
         Catch e As System.Exception
 
             Dim l_rs As Recordset = Nothing
-            FreeDbContext(l_rs, l_oCmd, l_oCnx, l_lngErrNumber)
+            FreeDbContext(l_rs, l_oCmd, l_oCnx, l_iTransLevel)
 
             If (Me.WriteStackTrace = False) Then
                 WriteStackTrace = True
@@ -2525,7 +2525,7 @@ Public Class ImplPARAM
         Dim l_oCnx As New ADODB.Connection
         Dim l_oCmd As New ADODB.Command
         Dim l_strSql As New StringBuilder("", 4096)
-        Dim l_lngErrNumber As Integer = 0
+        Dim l_iTransLevel As Integer = 0
 
 
         Try
@@ -2539,7 +2539,7 @@ Public Class ImplPARAM
             End If
 
             'on demarre la transaction
-            l_lngErrNumber = l_oCnx.BeginTrans()
+            l_iTransLevel = l_oCnx.BeginTrans()
 
             l_strSql.Append("DELETE FROM MDTOPTPDF WHERE VPNAME = '")
             l_strSql.Append(Entity_Name)
@@ -2631,7 +2631,7 @@ Public Class ImplPARAM
         Catch e As System.Exception
 
             Dim l_rs As Recordset = Nothing
-            FreeDbContext(l_rs, l_oCmd, l_oCnx, l_lngErrNumber)
+            FreeDbContext(l_rs, l_oCmd, l_oCnx, l_iTransLevel)
 
             If (Me.WriteStackTrace = False) Then
                 WriteStackTrace = True
@@ -3302,7 +3302,7 @@ Public Class ImplPARAM
         Dim l_oCmd As New ADODB.Command
 
         Dim i, eg As Integer
-        Dim l_lngErrNumber As Integer = 0
+        Dim l_iTransLevel As Integer = 0
 
         Dim l_bolAllFromList As Boolean = False
 
@@ -3358,7 +3358,7 @@ Public Class ImplPARAM
 
                 goAsyncMode(l_strSpRefAllMode, l_strSpRefRaised, l_strspRef_DelimIns, l_strspRef_DelimBeg, l_strAggregate, l_strSplitArray, l_oCmd, "MDTESIGNELECT", "MDTESIGNELECT.IDICS", "", False)
 
-                l_lngErrNumber = l_oCnx.BeginTrans()
+                l_iTransLevel = l_oCnx.BeginTrans()
 
                 If String.Compare(l_strSpRefAllMode, "ALL") = 0 Then
 
@@ -3418,7 +3418,7 @@ Public Class ImplPARAM
         Catch e As System.Exception
 
             Dim l_rs As Recordset = Nothing
-            FreeDbContext(l_rs, l_oCmd, l_oCnx, l_lngErrNumber)
+            FreeDbContext(l_rs, l_oCmd, l_oCnx, l_iTransLevel)
 
             If (Me.WriteStackTrace = False) Then
                 WriteStackTrace = True

@@ -48,7 +48,7 @@ Public Class ImplUTIL
 
         Dim bRight As Boolean 'Consultation de la fiche autorisée
         Dim bCrypted As Boolean 'Cryptage du RIB à réaliser
-        Dim iMDTRight As Boolean 'Visibilite du mandataire
+        Dim bMDTRight As Boolean 'Visibilite du mandataire
         Dim hshArgsException As New Hashtable(2)
         Dim csmo As New SERVEROBRLib.currency
         'Niveau d'isolation
@@ -72,13 +72,13 @@ Public Class ImplUTIL
             End If
 
             'Détermine si le mandant doit voir le RIB complet ou bien si tous les RIBs doivent être cachés
-            Call OptionViewList("MANDATFR", "1", Entity_Name, oCmd, bCrypted, iMDTRight)
+            Call OptionViewList("MANDATFR", "1", Entity_Name, oCmd, bCrypted, bMDTRight)
             If bCrypted AndAlso Dsn_FiType = 1 Then
                 'Necessary BEFORE the list is loaded to avoid the locking of the table (Lock  UPDATE ON INVOICE)
                 objConn.IsolationLevel = IsolationLevelEnum.adXactReadUncommitted
             End If
             'Retourne un fichier vide si le mandant ne dispose pas des droits de consultation, rappel, [manipulation]
-            If iMDTRight AndAlso String.IsNullOrEmpty(p_strPageSize) Then
+            If bMDTRight AndAlso String.IsNullOrEmpty(p_strPageSize) Then
                 StrReturn.Append(Me.GetPagination(p_strCurrentPage, "20", If(Dsn_FiType = 1, "SELECT 0 AS NUMELMNT", "SELECT 0 AS NUMELMNT FROM DUAL"), oCmd, ""))
                 oCmd = Nothing
                 objConn.Close()
@@ -318,9 +318,9 @@ Public Class ImplUTIL
             '-----------------------------------------------------
             If Not WriteStackTrace Then
                 WriteStackTrace = True
-                RaiseComException("[" & CStr(63000) & "]" & oExcept.Message & "<!--" & oExcept.StackTrace & "-->")
+                RaiseComException("[63000]" & oExcept.Message & "<!--" & oExcept.StackTrace & "-->")
             Else
-                RaiseComException("[" & CStr(63000) & "]" & oExcept.Message)
+                RaiseComException("[63000]" & oExcept.Message)
             End If
 
         Finally
@@ -585,9 +585,9 @@ Public Class ImplUTIL
             '--- lève l'erreur, avec optionnellement l'erreur d'origine
             If Not WriteStackTrace Then
                 WriteStackTrace = True
-                RaiseComException("[" & CStr(63001) & "]" & oExcept.Message & "<!--" & oExcept.StackTrace & "-->")
+                RaiseComException("[63001]" & oExcept.Message & "<!--" & oExcept.StackTrace & "-->")
             Else
-                RaiseComException("[" & CStr(63001) & "]" & oExcept.Message)
+                RaiseComException("[63001]" & oExcept.Message)
             End If
 
         Finally
@@ -707,7 +707,7 @@ Public Class ImplUTIL
 
                 bBlocTransactionOk = False
                 intMode = 0
-                strTmpBloctransaction.Append(strXmlHeader.ToString)
+                strTmpBloctransaction.Append(strXmlHeader)
                 strTmpBloctransaction.Append("<use_mandate_list>")
                 strTmpBloctransaction.Append(strSubBloctransaction.ToString)
                 strTmpBloctransaction.Append("</use_mandate_list>")
@@ -820,9 +820,9 @@ Public Class ImplUTIL
 
             If Not WriteStackTrace Then
                 WriteStackTrace = True
-                RaiseComException("[" & CStr(63002) & "]" & exc.Message & "<!--" & exc.StackTrace & "-->")
+                RaiseComException("[63002]" & exc.Message & "<!--" & exc.StackTrace & "-->")
             Else
-                RaiseComException("[" & CStr(63002) & "]" & exc.Message)
+                RaiseComException("[63002]" & exc.Message)
             End If
         Finally
             If Not hwdRptRejectFile Is Nothing Then
@@ -910,9 +910,9 @@ Public Class ImplUTIL
             '-----------------------------------------------------
             If Not WriteStackTrace Then
                 WriteStackTrace = True
-                RaiseComException("[" & CStr(63003) & "]" & excp.Message & "<!--" & excp.StackTrace & "-->")
+                RaiseComException("[63003]" & excp.Message & "<!--" & excp.StackTrace & "-->")
             Else
-                RaiseComException("[" & CStr(63003) & "]" & excp.Message)
+                RaiseComException("[63003]" & excp.Message)
             End If
         End Try
 
@@ -959,9 +959,9 @@ Public Class ImplUTIL
             '-----------------------------------------------------
             If Not WriteStackTrace Then
                 WriteStackTrace = True
-                RaiseComException("[" & CStr(63004) & "]" & excp.Message & "<!--" & excp.StackTrace & "-->")
+                RaiseComException("[63004]" & excp.Message & "<!--" & excp.StackTrace & "-->")
             Else
-                RaiseComException("[" & CStr(63004) & "]" & excp.Message)
+                RaiseComException("[63004]" & excp.Message)
             End If
         End Try
 
@@ -1189,9 +1189,9 @@ Public Class ImplUTIL
             '-----------------------------------------------------
             If Not WriteStackTrace Then
                 WriteStackTrace = True
-                RaiseComException("[" & CStr(63005) & "]" & excp.Message & "<!--" & excp.StackTrace & "-->")
+                RaiseComException("[63005]" & excp.Message & "<!--" & excp.StackTrace & "-->")
             Else
-                RaiseComException("[" & CStr(63005) & "]" & excp.Message)
+                RaiseComException("[63005]" & excp.Message)
             End If
         Finally
             Call Me.FreeDbContext(rs, Nothing, Nothing, 0)
@@ -1240,9 +1240,9 @@ Public Class ImplUTIL
             '-----------------------------------------------------
             If Not WriteStackTrace Then
                 WriteStackTrace = True
-                RaiseComException("[" & CStr(63006) & "]" & excp.Message & "<!--" & excp.StackTrace & "-->")
+                RaiseComException("[63006]" & excp.Message & "<!--" & excp.StackTrace & "-->")
             Else
-                RaiseComException("[" & CStr(63006) & "]" & excp.Message)
+                RaiseComException("[63006]" & excp.Message)
             End If
         End Try
 
@@ -1289,9 +1289,9 @@ Public Class ImplUTIL
             '-----------------------------------------------------
             If Not WriteStackTrace Then
                 WriteStackTrace = True
-                RaiseComException("[" & CStr(63007) & "]" & excp.Message & "<!--" & excp.StackTrace & "-->")
+                RaiseComException("[63007]" & excp.Message & "<!--" & excp.StackTrace & "-->")
             Else
-                RaiseComException("[" & CStr(63007) & "]" & excp.Message)
+                RaiseComException("[63007]" & excp.Message)
             End If
         End Try
 
@@ -1336,9 +1336,9 @@ Public Class ImplUTIL
             '-----------------------------------------------------
             If Not WriteStackTrace Then
                 WriteStackTrace = True
-                RaiseComException("[" & CStr(63008) & "]" & excp.Message & "<!--" & excp.StackTrace & "-->")
+                RaiseComException("[63008]" & excp.Message & "<!--" & excp.StackTrace & "-->")
             Else
-                RaiseComException("[" & CStr(63008) & "]" & excp.Message)
+                RaiseComException("[63008]" & excp.Message)
             End If
         End Try
 
@@ -1476,10 +1476,10 @@ Public Class ImplUTIL
                         Call Me.FormatValue(strTmp, p_oHashUtilType.Item(hdlEnum.Key.ToString()).ToString)
 
                         If hdlSQLVal.Length = 0 Then
-                            hdlSQLVal.Append(strTmp.ToString())
+                            hdlSQLVal.Append(strTmp)
                         Else
                             hdlSQLVal.Append(",")
-                            hdlSQLVal.Append(strTmp.ToString())
+                            hdlSQLVal.Append(strTmp)
                         End If
 
                     End If
@@ -1511,9 +1511,9 @@ Public Class ImplUTIL
 
             If Not WriteStackTrace Then
                 WriteStackTrace = True
-                RaiseComException("[" & CStr(63009) & "]" & excp.Message & "<!--" & excp.StackTrace & "-->")
+                RaiseComException("[63009]" & excp.Message & "<!--" & excp.StackTrace & "-->")
             Else
-                RaiseComException("[" & CStr(63009) & "]" & excp.Message)
+                RaiseComException("[63009]" & excp.Message)
             End If
         Finally
             hdlSQLCol = Nothing

@@ -462,7 +462,7 @@ Partial Public Class ImplWMHST
         Dim m_objTempValues As System.Array
         Dim m_intTempValuesDimIndex As Integer
         Dim m_strTempWork As String
-        Dim m_iIsoLevel As Integer = 0
+        Dim m_iTransLevel As Integer = 0
 
         ImplPayLstHstRm = ""
         Try
@@ -479,7 +479,7 @@ Partial Public Class ImplWMHST
             Call InitConnection(m_AdoConnection)
             m_AdoCommand.ActiveConnection = m_AdoConnection
 
-            m_iIsoLevel = m_AdoConnection.BeginTrans()
+            m_iTransLevel = m_AdoConnection.BeginTrans()
 
             Call m_TestSecurity(m_AdoCommand, p_strHstId, "", "")
 
@@ -567,7 +567,7 @@ Partial Public Class ImplWMHST
             ImplPayLstHstRm = m_objXmlRmReply.ToString
 
         Catch objException As Exception
-            Call FreeDbContext(m_AdoRs, m_AdoCommand, m_AdoConnection, m_iIsoLevel)
+            Call FreeDbContext(m_AdoRs, m_AdoCommand, m_AdoConnection, m_iTransLevel)
             If WriteStackTrace = False Then
                 WriteStackTrace = True
                 Call RaiseComException("[26006]" & objException.Message & "<!--" & objException.StackTrace & "-->")

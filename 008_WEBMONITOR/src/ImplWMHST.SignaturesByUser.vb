@@ -26,7 +26,7 @@ Partial Public Class ImplWMHST
         Dim cn As Connection = New Connection
         Dim cmd As Command = New Command
         Dim i As Integer
-        Dim l_lngAmount As Double
+        Dim l_dblAmount As Double
         Dim l_iNbDay As Integer = -1
 
         ' Stays empty in "-1" mode if the count query returns no row.
@@ -56,7 +56,7 @@ Partial Public Class ImplWMHST
                 m_GetDayRq(0, l_sbSQL, True)
 
                 Dim l_iCN As Integer = 0
-                l_lngAmount = 0
+                l_dblAmount = 0
 
                 cmd.CommandText = l_sbSQL.ToString()
                 l_sbSQL.Remove(0, l_sbSQL.Length)
@@ -68,11 +68,11 @@ Partial Public Class ImplWMHST
                     ' SUM over no rows is NULL, so TOTAL is read only when the count is nonzero.
                     ' Otherwise the Double stays 0 and the output is "0;0".
                     If l_iCN <> 0 Then
-                        l_lngAmount = l_rs.Fields.Item("TOTAL").Value
+                        l_dblAmount = l_rs.Fields.Item("TOTAL").Value
                     End If
                     l_sbResult.Append(l_iCN)
                     l_sbResult.Append(";")
-                    l_sbResult.Append(l_lngAmount)
+                    l_sbResult.Append(l_dblAmount)
                 End If
 
                 l_rs.Close()

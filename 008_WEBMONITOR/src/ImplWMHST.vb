@@ -275,7 +275,7 @@ Partial Public Class ImplWMHST
         Dim rs As ADODB.Recordset = Nothing
         Dim arrNb() As String
         Dim lngIndex As Integer
-        Dim lngId As String
+        Dim strHstId As String
         Dim cfile As New SERVERCOMLib.File
 
         ImplRetryRecv = 0
@@ -304,14 +304,14 @@ Partial Public Class ImplWMHST
 
                 For lngIndex = 1 To arrNb.Length - 1
 
-                    lngId = arrNb(lngIndex).Substring(arrNb(lngIndex).IndexOf("=") + 1, arrNb(lngIndex).Length - arrNb(lngIndex).IndexOf("=") - 1)
+                    strHstId = arrNb(lngIndex).Substring(arrNb(lngIndex).IndexOf("=") + 1, arrNb(lngIndex).Length - arrNb(lngIndex).IndexOf("=") - 1)
 
-                    If System.Text.RegularExpressions.Regex.IsMatch(lngId, "^[0-9]+$") Then
+                    If System.Text.RegularExpressions.Regex.IsMatch(strHstId, "^[0-9]+$") Then
 
                         If Entity_Name = "$AA$" Then
 
                             strSQL.Append("SELECT NOMDOM,VPNAME,VFNAME,TYPE_PTC,VCNAME,NUMREQEX FROM HST_TRF WHERE MODETRF=0 AND ACCES=1 AND HSTID=")
-                            strSQL.Append(lngId)
+                            strSQL.Append(strHstId)
 
                         Else
 
@@ -324,7 +324,7 @@ Partial Public Class ImplWMHST
                             strSQL.Append(" AND WMRIGHTENTITY.WMREID in ")
                             m_AddCloison(strSQL)
                             strSQL.Append(" AND HST_TRF.MODETRF=0 And HST_TRF.ACCES=1 And HST_TRF.HSTID=")
-                            strSQL.Append(lngId)
+                            strSQL.Append(strHstId)
                         End If
 
                         cmd.CommandText = strSQL.ToString
@@ -374,7 +374,7 @@ Partial Public Class ImplWMHST
                             If CBool(cfile.Recv()) Then
 
                                 strSQL.Append("INSERT INTO COMRELANCE (HSTID,ASKDATE,CHILDNUMREQINT) VALUES (")
-                                strSQL.Append(lngId)
+                                strSQL.Append(strHstId)
                                 strSQL.Append(",{fn now()},'")
                                 strSQL.Append(cfile.RequestID)
                                 strSQL.Append("')")
@@ -419,7 +419,7 @@ Partial Public Class ImplWMHST
 
         Finally
 
-            lngId = Nothing
+            strHstId = Nothing
             cfile = Nothing
 
         End Try
@@ -434,7 +434,7 @@ Partial Public Class ImplWMHST
         Dim rs As ADODB.Recordset = Nothing
         Dim arrNb() As String
         Dim lngIndex As Integer
-        Dim lngId As String
+        Dim strHstId As String
         Dim cfile As New SERVERCOMLib.File
 
         ImplRetrySend = 0
@@ -463,14 +463,14 @@ Partial Public Class ImplWMHST
 
                 For lngIndex = 1 To arrNb.Length - 1
 
-                    lngId = arrNb(lngIndex).Substring(arrNb(lngIndex).IndexOf("=") + 1, arrNb(lngIndex).Length - arrNb(lngIndex).IndexOf("=") - 1)
+                    strHstId = arrNb(lngIndex).Substring(arrNb(lngIndex).IndexOf("=") + 1, arrNb(lngIndex).Length - arrNb(lngIndex).IndexOf("=") - 1)
 
-                    If System.Text.RegularExpressions.Regex.IsMatch(lngId, "^[0-9]+$") Then
+                    If System.Text.RegularExpressions.Regex.IsMatch(strHstId, "^[0-9]+$") Then
 
                         If Entity_Name = "$AA$" Then
 
                             strSQL.Append("SELECT NOMDOM,VPNAME,VFNAME,TYPE_PTC,VCNAME,NUMREQEX,IDFICVFS FROM HST_TRF WHERE MODETRF=0 AND ACCES=0 AND HSTID=")
-                            strSQL.Append(lngId)
+                            strSQL.Append(strHstId)
 
                         Else
 
@@ -483,7 +483,7 @@ Partial Public Class ImplWMHST
                             strSQL.Append(" AND WMRIGHTENTITY.WMREID in ")
                             m_AddCloison(strSQL)
                             strSQL.Append(" AND HST_TRF.MODETRF=0 And HST_TRF.ACCES=0 And HST_TRF.HSTID=")
-                            strSQL.Append(lngId)
+                            strSQL.Append(strHstId)
                         End If
 
                         cmd.CommandText = strSQL.ToString
@@ -537,7 +537,7 @@ Partial Public Class ImplWMHST
                             If CBool(cfile.ReSend()) Then
 
                                 strSQL.Append("INSERT INTO COMRELANCE (HSTID,ASKDATE,CHILDNUMREQINT) VALUES (")
-                                strSQL.Append(lngId)
+                                strSQL.Append(strHstId)
                                 strSQL.Append(",{fn now()},'")
                                 strSQL.Append(cfile.RequestID)
                                 strSQL.Append("')")
@@ -583,7 +583,7 @@ Partial Public Class ImplWMHST
 
         Finally
 
-            lngId = Nothing
+            strHstId = Nothing
             cfile = Nothing
 
         End Try
