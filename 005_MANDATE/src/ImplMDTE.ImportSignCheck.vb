@@ -305,13 +305,11 @@ Partial Public Class ImplMDTE
             m_strFileName = Get_TempFileName(Path.GetTempPath(), "mdte" & p_oHashMandatValue("IDMANDAT").ToString, "pdf")
 
             Try
-                Dim m_oUrlGen As Uri = Nothing
-                If Not Uri.TryCreate(p_oHashMandatValue("URLGEN").ToString, UriKind.Absolute, m_oUrlGen) OrElse _
-                   (m_oUrlGen.Scheme <> Uri.UriSchemeHttp AndAlso m_oUrlGen.Scheme <> Uri.UriSchemeHttps) Then
+                If Not m_IsHttpUrl(p_oHashMandatValue("URLGEN").ToString) Then
                     m_SignMandatRptRej(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, "IDS_MTECSIGN_ERR6", "", p_iNbOfRej)
                     Exit Function
                 End If
-                m_oWebClient.DownloadFile(m_oUrlGen, m_strFileName)
+                m_oWebClient.DownloadFile(p_oHashMandatValue("URLGEN").ToString, m_strFileName)
             Catch ex As Exception
                 m_SignMandatRptRej(p_oHashMandatValue, p_hwdRptRejectFile, p_intI, "IDS_MTECSIGN_ERR6", ex.Message, p_iNbOfRej)
                 Exit Function
