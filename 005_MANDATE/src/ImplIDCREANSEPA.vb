@@ -307,7 +307,7 @@ Public Class ImplIDCREANSEPA
             xTemp.Append(Me.Entity_Name)
             xTemp.Append("' AND ")
             xTemp.Append(p_strWhere)
-            xml.Append(Me.TxtToBase64(xTemp.ToString))
+            xml.Append(Me.TxtToBase64Enc(xTemp.ToString))
             xml.Append("]]></nb_ref_rq>")
 
             xml.Append("<EntityName><![CDATA[")
@@ -1810,7 +1810,7 @@ Public Class ImplIDCREANSEPA
                 strNbRefAll = p_oValues.Item("NB_REF_ALL").ToString
             End If
             If Not p_oValues.Item("NB_REF_RQ") Is Nothing Then
-                strNbRefRq = Base64ToTxt(p_oValues.Item("NB_REF_RQ").ToString)
+                strNbRefRq = Base64ToTxtEnc(p_oValues.Item("NB_REF_RQ").ToString)
             End If
 
             ' ---------- RECUPERATION DU SQL FROM LES VALEURS -----------------------------------------------------

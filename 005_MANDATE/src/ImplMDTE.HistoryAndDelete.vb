@@ -273,7 +273,7 @@ Partial Public Class ImplMDTE
             End If
 
             If Not p_oValues.Item("NB_REF_RQ") Is Nothing Then
-                l_NB_REF_RQ = Me.Base64ToTxt(p_oValues.Item("NB_REF_RQ").ToString)
+                l_NB_REF_RQ = Me.Base64ToTxtEnc(p_oValues.Item("NB_REF_RQ").ToString)
             End If
 
             'Call base function of operations 

@@ -667,7 +667,7 @@ Partial Public Class ImplMDTE
             End If
 
             If p_oValues.Item("NB_REF_RQ") IsNot Nothing Then
-                sNB_REF_RQ = Base64ToTxt(p_oValues.Item("NB_REF_RQ").ToString)
+                sNB_REF_RQ = Base64ToTxtEnc(p_oValues.Item("NB_REF_RQ").ToString)
             End If
 
             goAsyncMode(sNB_REF_ALL, sNB_REF_RQ, sNB_REF_RMV, sNB_REF, sLstCod, TabValRet, oCmdDB, "MDTMASTER", "MDTMASTER.IDMANDAT", "", False)

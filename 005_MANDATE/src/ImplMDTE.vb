@@ -159,7 +159,7 @@ Partial Public Class ImplMDTE
             sSelectAll.Append(Entity_Name)
             sSelectAll.Append("' ")
             sSelectAll.Append(p_strWhere)
-            sXml.Append(TxtToBase64(sSelectAll.ToString()))
+            sXml.Append(TxtToBase64Enc(sSelectAll.ToString()))
             sXml.Append("]]></nb_ref_rq>")
             sXml.Append("<EntityName><![CDATA[")
             sXml.Append(Entity_Name.Trim)

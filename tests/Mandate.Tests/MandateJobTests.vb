@@ -69,7 +69,8 @@ Public Class MandateJobTests
         Dim active As Integer = NewMdt(m, ics, "D2")
         m.MDT().Supp(id1.ToString())
         ' Every mandate of the search but the unchecked id3; only incomplete ones (status 3) go.
-        Dim query As String = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("SELECT IDMANDAT AS NUMELMNT FROM MDTMASTER WHERE VPNAME = 'TDEL'"))
+        ' The search's query is the one the list hands out.
+        Dim query As String = Text.RegularExpressions.Regex.Match(m.MDT().List("1", "20"), "<nb_ref_rq><!\[CDATA\[(.*?)\]\]>").Groups(1).Value
         Dim affected As Long = 0
         m.MDT().DelMasse(Request("NB_REF=", "NB_REF_ALL=ALL", "NB_REF_RMV=µREF_" & id3 & "=" & id3, "NB_REF_RQ=" & query), affected)
         Assert.Equal(1L, affected)
