@@ -600,6 +600,9 @@ Public Class ImplPARAM
                 If Not (p_oValues.Item("NB_REF_RQ") Is Nothing) Then
                     l_strSpRefRaised = Base64ToTxt(p_oValues.Item("NB_REF_RQ").ToString())
                 End If
+                If Not String.IsNullOrEmpty(l_strSpRefRaised) Then
+                    l_strSpRefRaised = "SELECT IDICS FROM MDTECYCLEVIE WHERE VPNAME = '" & Entity_Name & "'"
+                End If
 
                 goAsyncMode(l_strSpRefAllMode, l_strSpRefRaised, l_strspRef_DelimIns, l_strspRef_DelimBeg, l_strAggregate, l_strSplitArray, l_oCmd, "MDTECYCLEVIE", "MDTECYCLEVIE.IDICS", "", False)
 
@@ -1462,6 +1465,9 @@ Public Class ImplPARAM
                 If Not (p_oValues.Item("NB_REF_RQ") Is Nothing) Then
                     l_strSpRefRaised = Base64ToTxt(p_oValues.Item("NB_REF_RQ").ToString())
                 End If
+                If Not String.IsNullOrEmpty(l_strSpRefRaised) Then
+                    l_strSpRefRaised = "SELECT IDICS FROM MDTEOPTIMP WHERE VPNAME = '" & Entity_Name & "'"
+                End If
 
                 goAsyncMode(l_strSpRefAllMode, l_strSpRefRaised, l_strspRef_DelimIns, l_strspRef_DelimBeg, l_strAggregate, l_strSplitArray, l_oCmd, "MDTEOPTIMP", "MDTEOPTIMP.IDICS", "", False)
 
@@ -1939,6 +1945,9 @@ Public Class ImplPARAM
             End If
             If Not (p_oValues.Item("NB_REF_RQ") Is Nothing) Then
                 l_strSpRefRaised = Base64ToTxt(p_oValues.Item("NB_REF_RQ").ToString())
+            End If
+            If Not String.IsNullOrEmpty(l_strSpRefRaised) Then
+                l_strSpRefRaised = "SELECT BASEURL FROM LSTURLBASE WHERE VPNAME = '" & Entity_Name & "'"
             End If
 
             ImplDelBaseUrl = DeleteBaseUrl(l_oCmd, l_oCnx, l_iTransLevel, l_strSpRef_DelimBeg, l_strSpRef_DelimIns, l_strSpRefAllMode, l_strSpRefRaised, "MANDATFR", Entity_Name)
@@ -3354,6 +3363,9 @@ Public Class ImplPARAM
 
                 If Not (p_oValues.Item("NB_REF_RQ") Is Nothing) Then
                     l_strSpRefRaised = Base64ToTxt(p_oValues.Item("NB_REF_RQ").ToString())
+                End If
+                If Not String.IsNullOrEmpty(l_strSpRefRaised) Then
+                    l_strSpRefRaised = "SELECT IDICS FROM MDTESIGNELECT WHERE VPNAME = '" & Entity_Name & "'"
                 End If
 
                 goAsyncMode(l_strSpRefAllMode, l_strSpRefRaised, l_strspRef_DelimIns, l_strspRef_DelimBeg, l_strAggregate, l_strSplitArray, l_oCmd, "MDTESIGNELECT", "MDTESIGNELECT.IDICS", "", False)
