@@ -64,7 +64,7 @@ Partial Public Class ImplMDTE : Inherits BASE
             l_strNbRef = p_objValues.item("NB_REF").ToString
             l_strNbRefRmv = p_objValues.item("NB_REF_RMV").ToString
             l_strNbRefAll = p_objValues.item("NB_REF_ALL").ToString.Trim
-            l_strNbRefRq = p_objValues.item("NB_REF_RQ").ToString
+            l_strNbRefRq = m_ToIdList(p_objValues.item("NB_REF_RQ").ToString)
 
             'BUG CONNEXION CLIENTE EN PLUS DANS LE POOL ---- CLOSE CONNEXION
             InitCommand(l_objCommand, False)
