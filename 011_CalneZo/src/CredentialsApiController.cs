@@ -269,12 +269,12 @@ namespace CalneZo
                 if (this.SelectCertificate(_Certificate) != null)
                 {
                     var SAD = Guid.NewGuid().ToString();
-                    var ExpiresIn = DateTime.Now;
 
                     Output.SAD = SAD;
                     Output.expiresIn = 60;
                     var Key = $"SAD:{SAD}";
-                    MemoryCache.Default.Set(key: Key, value: ExpiresIn, absoluteExpiration: DateTimeOffset.Now.AddSeconds(60));
+                    // the SAD authorizes this credential and these hashes only
+                    MemoryCache.Default.Set(key: Key, value: Tuple.Create(oQuery.credentialID, oQuery.hash), absoluteExpiration: DateTimeOffset.Now.AddSeconds(60));
                 }
                 else
                 {
@@ -347,8 +347,7 @@ namespace CalneZo
             {
                 throw new Exception("oQuery.SAD invalid or expired");
             }
-            var SAD = DateTime.Now;
-            MemoryCache.Default.Remove(SADKey);
+            var SAD = MemoryCache.Default.Remove(SADKey);
             #endregion
 
             SADKey = Guid.NewGuid().ToString();

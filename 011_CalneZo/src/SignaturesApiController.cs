@@ -100,8 +100,8 @@ namespace CalneZo
 
             // SAD validation
             var TokenKey = string.Format("SAD:{0}", oQuery.SAD);
-            var status = MemoryCache.Default.Contains(TokenKey);
-            if (status == false)
+            var Authorized = MemoryCache.Default.Get(TokenKey) as Tuple<string, List<string>>;
+            if (Authorized == null || Authorized.Item1 != oQuery.credentialID || oQuery.hash.Except(Authorized.Item2).Any())
             {
                 throw new Exception("oQuery.SAD invalid or expired");
             }

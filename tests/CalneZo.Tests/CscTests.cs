@@ -166,6 +166,8 @@ namespace CalneZo.Tests
             Ok(Post("signatures/signHash", Sign(sad2)));
             Assert.Equal("oQuery.SAD invalid or expired", Error(Post("signatures/signHash", Sign(sad2))));
             Assert.Equal("oQuery.SAD invalid or expired", Error(Post("credentials/extendTransaction", new { SAD = Guid.NewGuid().ToString() })));
+            // a SAD signs only the credential and hashes it was authorized for
+            Assert.Equal("oQuery.SAD invalid or expired", Error(Post("signatures/signHash", new { credentialID = credentials[0], SAD = Authorize(hashes), hash = new[] { Hash("c") }, hashAlgo = "2.16.840.1.101.3.4.2.1", signAlgo = "1.2.840.113549.1.1.1" })));
             string sad3 = Authorize(hashes);
             Assert.Equal("oQuery.hashAlgo not supported", Error(Post("signatures/signHash", new { credentialID = credentials[0], SAD = sad3, hash = hashes, hashAlgo = "1.2.3", signAlgo = "1.2.840.113549.1.1.1" })));
         }
