@@ -222,6 +222,7 @@ AND WMFILE.SENS = 0";
                 oConnection.MyOpen();
                 UserEntity user = new UserEntity();
                 user.Check(ActionContext, oConnection, oQuery.entitycode, oQuery.holdercode, oQuery.fncode);
+                bool bsup = oQuery.entitycode.Equals("$AA$", StringComparison.InvariantCultureIgnoreCase);
 
                 string sIds = "?";
                 if (oQuery.ids.Count > 1)
@@ -232,6 +233,14 @@ AND WMFILE.SENS = 0";
                 OleDbCommand cmd = new OleDbCommand();
                 cmd.Connection = oConnection;
 
+                if (!bsup)
+                {
+                    sIds = @"SELECT F.ID_FIC FROM TRF_FIC F INNER JOIN WMRIGHTENTITY WE ON RTRIM(WE.VPNAME)=F.VPNAMEFIC AND RTRIM(WE.VXNAME)=F.VXNAMEFIC
+AND WE.PROTOCOLE=F.TYPE_PTC AND WE.CONTRACTMODE=F.MODEFIC
+AND WE.WMREID IN(SELECT DISTINCT WMREID FROM WMRIGHTUSER WHERE VUNAME IN(SELECT IUT.VUNAME FROM IUT, UTILS WHERE IUT.VUNAME=UTILS.VUNAME
+AND IUT.ID_UTIL=(SELECT ID_UTIL FROM IUT WHERE VUNAME=?))) WHERE F.ID_FIC IN(" + sIds + ")";
+                    cmd.Parameters.Add("?", OleDbType.VarChar, 8).Value = oQuery.holdercode;
+                }
                 foreach (int nId in oQuery.ids)
                 {
                     cmd.Parameters.Add("?", OleDbType.Integer).Value = nId;

@@ -200,6 +200,12 @@ namespace CalneZo.Tests
             var after = Post("v1/supea/getfilelist", Holder + filter).First(f => (int)f["id"] == a);
             Assert.Equal(("RENAMED", 0), ((string)after["aliasfic"], (int)after["ackcount"]));
 
+            // a file's transfer ids are deleted within the user's rights: none on ENT1, all as supervisor
+            Scalar("INSERT INTO FIDEBICS (TRF_ID_FIC, ORDERID) VALUES (?, 'O1')", a);
+            Assert.Equal(HttpStatusCode.BadRequest, Call("v1/supea/deletefilefid", Holder.Replace("$AA$", "ENT1") + $",\"ids\":[{a}]").StatusCode);
+            Post("v1/supea/deletefilefid", Holder + $",\"ids\":[{a}]");
+            Assert.Null(Scalar("SELECT ORDERID FROM FIDEBICS WHERE TRF_ID_FIC=?", a));
+
             Post("v1/supea/deletesrvfile", Holder + $",\"ids\":[{b}]");
             Assert.Equal(new[] { a }, Post("v1/supea/getfilelist", Holder + filter).Select(f => (int)f["id"]));
             Assert.Equal(HttpStatusCode.BadRequest, Call("v1/supea/getfilelist", Holder).StatusCode);
