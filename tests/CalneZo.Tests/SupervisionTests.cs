@@ -170,6 +170,10 @@ namespace CalneZo.Tests
             Assert.True((bool)((JArray)Ok("getmodellist", Holder + type)["models"]).Single(m => ((string)m["id"]).Equals(id, StringComparison.OrdinalIgnoreCase))["selected"]);
             Ok("deletemodel", Holder + ",\"id\":\"" + id + "\"");
             Assert.DoesNotContain((JArray)Ok("getmodellist", Holder + type)["models"], m => ((string)m["id"]).Equals(id, StringComparison.OrdinalIgnoreCase));
+            // another holder's model stays theirs
+            string theirs = Guid.NewGuid().ToString().ToUpper();
+            Sql("INSERT INTO FILTERPAY(VUNAME,VPNAME,TYPE,UTILISATION) VALUES('OTHER','ENT1',150,0); INSERT INTO MODEL_SETTINGS(IDMODEL,IDFILTER,PID,LABEL) VALUES('" + theirs + "',LAST_INSERT_ID(),0,'Theirs');");
+            Assert.Equal(HttpStatusCode.Forbidden, Call("deletemodel", Holder + ",\"id\":\"" + theirs + "\"").StatusCode);
 
             Ok("savepreferences", Holder + ",\"preferences\":\"{\\\"theme\\\":\\\"dark\\\"}\"");
             Assert.Equal("dark", (string)Ok("getpreferences", Holder)["theme"]);

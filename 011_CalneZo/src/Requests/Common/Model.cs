@@ -219,6 +219,7 @@ namespace CalneZo.Requests.Common
             public string filterType { get; set; } = "";
             public string patternType { get; set; } = "";
             public bool shared { get; set; } = false;
+            public string owner { get; set; }
         }
         public Model()
         {
@@ -601,6 +602,9 @@ AND FILTERPAY.UTILISATION=1)))";
 
                         string id = oQuery.id.ToUpper();
                         ModelIds ids = GetIds(command, id);
+                        // a model is saved or deleted by the holder who made it
+                        if (ids.exists && ids.owner != null && !ids.owner.Equals(oQuery.holdercode.Trim(), StringComparison.OrdinalIgnoreCase))
+                            throw new ForbiddenException("Model of another holder");
                         int random = RandomNumber(1, 999999999);
                         DateTime creatDate = DateTime.Now;
                         creatDate = creatDate.Truncate(TimeSpan.FromSeconds(1));
@@ -916,6 +920,9 @@ AND FILTERPAY.UTILISATION=1)))";
                     command.Transaction = transaction;
                     string id = oQuery.id.ToUpper();
                     ModelIds ids = GetIds(command, id);
+                    // a model is saved or deleted by the holder who made it
+                    if (ids.exists && ids.owner != null && !ids.owner.Equals(oQuery.holdercode.Trim(), StringComparison.OrdinalIgnoreCase))
+                        throw new ForbiddenException("Model of another holder");
                     if (ids.exists == true)
                     {
                         command.Parameters.Clear();
@@ -997,7 +1004,8 @@ CASE WHEN MODEL_SETTINGS.PID=0 THEN ''
 WHEN PATTERNEXP.TYPEDATA=1000 THEN 'legacy' 
 ELSE 'model' 
 END AS PATTERNTYPE,
-FILTERPAY.UTILISATION
+FILTERPAY.UTILISATION,
+COALESCE(FILTERPAY.VUNAME,PATTERNEXP.VUNAME) AS OWNER
 FROM MODEL_SETTINGS
 LEFT OUTER JOIN FILTERPAY ON MODEL_SETTINGS.IDFILTER=FILTERPAY.IDFILTER 
 LEFT OUTER JOIN PATTERNEXP ON MODEL_SETTINGS.PID=PATTERNEXP.PID 
@@ -1030,6 +1038,10 @@ WHERE IDMODEL=?";
                 if (!reader.IsDBNull(5))
                 {
                     ids.shared = reader.GetInteger(5) == 1;
+                }
+                if (!reader.IsDBNull(6))
+                {
+                    ids.owner = reader.GetString(6).Trim();
                 }
             }
             reader.Close();
