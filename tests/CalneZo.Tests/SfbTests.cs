@@ -114,6 +114,11 @@ namespace CalneZo.Tests
             var list = Db.Ok<SfbcommController.JobStatusListResponse>(comm.getjobstatuslist(new SfbcommController.JobID { id = sent.Content.id })).jobstatus;
             Assert.Equal(SfbcommController.Jobstatus.Terminated, Assert.Single(list).state);
             Assert.Equal(status.timestate, list[0].timestate);
+            // a job of the signature workflow of an entity the user is not of is not shown
+            Db.Exec("INSERT INTO S_TFI(REF_TFI,VC_TFI) VALUES (990001,'SFBOTHER')");
+            Db.Exec("INSERT INTO SRVCOM_JOB(REQUESTID,KIND,STATE,PERCENT,PTCRC,REF_TFI,DATETIME) VALUES ('PDS990001','PDS','AddforInternalSignature',0,0,990001,NOW())");
+            Assert.Equal(HttpStatusCode.Forbidden, Assert.IsType<StatusCodeResult>(comm.getjobstatus(new SfbcommController.JobID { id = "PDS990001" })).StatusCode);
+            Assert.Equal(HttpStatusCode.Forbidden, Assert.IsType<StatusCodeResult>(comm.getjobstatuslist(new SfbcommController.JobID { id = "PDS990001" })).StatusCode);
             Assert.Equal("unknown socid " + Guid.Empty, Db.Refused(comm.Sendex(new SfbcommController.SendCommQuery
             { octaveid = Bank, socid = Guid.Empty.ToString(), service = "VIRSEPA", bic = "SFBKFRPP", filename = "x", filedata = "eA==" })));
         }

@@ -424,6 +424,12 @@ namespace Sage.Eb.SboApi
                 var node = doc.SelectNodes("//jobstatus");
                 if (node.Count == 1)
                 {
+                    if ((node[0]["timestate"]) != null)
+                    {
+                        // a job of the signature workflow is shown to the users of its entity only, as deljob checks
+                        string entitycode = "", holdercode = "", guid = "";
+                        GetAliasFromRef(reftfi: node[0]["ref"].InnerText, entitycode: ref entitycode, holdercode: ref holdercode, guid: ref guid);
+                    }
                     r.state = (Jobstatus)Enum.Parse(typeof(Jobstatus), node[0]["state"].InnerText);
 
                     if (node[0]["idcomm"] != null)
@@ -534,6 +540,7 @@ namespace Sage.Eb.SboApi
             o.ServerName = (this.ActionContext.ActionArguments["Tenant"] as string);
             try
             {
+                getjobstatus2(oQuery);
                 // retour status liste
                 string t_sJobStatus = o.GetPDSListStatus(RequestID: oQuery.id);
                 var xmldoc = new XmlDocument { XmlResolver = null };
