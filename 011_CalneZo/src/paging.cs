@@ -51,6 +51,7 @@ namespace CalneZo
                 _from = 0;
                 if (bRes) bRes = reader.Read();
                 if (bRes) count++;
+                if (bRes && _limit > 0) _limit--;
 
                 if (bRes == false)
                     _limit = 0;
@@ -62,7 +63,7 @@ namespace CalneZo
                 bRes = reader.Read();
                 if (bRes) count++;
             }
-            else if (_limit > 0)
+            else if (_limit >= 0)
             {
                 if (_limit-- > 0)
                 {

@@ -1,6 +1,8 @@
+extern alias calnezo;
 using System;
 using System.Collections.Generic;
 using Xunit;
+using OleDb = calnezo::System.Data.OleDb;
 
 namespace CalneZo.Tests
 {
@@ -71,6 +73,25 @@ namespace CalneZo.Tests
             // Julian day columns: a named period compares the stored day from its start onward.
             Assert.Equal(" AND S_TFI.DATEEXEC_TFI >= " + today.ToJulianDate() + " ",
                 Sql(new S_TFI_Filter(), C("vexecutiondate", "eq", "today")));
+        }
+
+        // Paging reads one page of a result and counts all its rows.
+        [Fact]
+        public void PagingReadsOnePageAndCountsEveryRow()
+        {
+            foreach (var (from, page) in new[] { (1, new[] { 1, 2 }), (3, new[] { 3, 4 }) })
+            {
+                using (var cn = new OleDb.OleDbConnection("Provider=SQLOLEDB;Data Source=127.0.0.1," + (Environment.GetEnvironmentVariable("DB_PORT") ?? "3307") + ";Initial Catalog=backend;User ID=backend;Password=backend").MyOpen())
+                {
+                    var reader = new OleDb.OleDbCommand("SELECT 1 UNION ALL SELECT 2 UNION ALL SELECT 3 UNION ALL SELECT 4 UNION ALL SELECT 5", cn).ExecuteReader();
+                    var paging = new Paging { from = from, limit = 2 };
+                    var rows = new List<int>();
+                    while (paging.dbRecord(ref reader))
+                        rows.Add(Convert.ToInt32(reader[0]));
+                    Assert.Equal(page, rows);
+                    Assert.Equal(5, paging.dbGetRecordCount());
+                }
+            }
         }
     }
 }
