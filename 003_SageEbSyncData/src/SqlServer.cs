@@ -850,11 +850,14 @@ namespace Sage.Eb.Sync.Data
 						}
 					}
 
-					// This UPDATE is written even when the SET list is empty. Only the SET list is
+					// No UPDATE is written when the SET list is empty. Only the SET list is
 					// cleared here, so the WHERE clause carries on to any following group.
 					if (l_intLoop == l_intRecordsetCount-1)
 					{
-						p_oStreamWriter.WriteLine("UPDATE "+ p_strSchema + "." + l_strTableName +" SET "+ l_strUpdateField +" WHERE "+l_strUpdateWhere);
+						if (!string.IsNullOrEmpty(l_strUpdateField))
+						{
+							p_oStreamWriter.WriteLine("UPDATE "+ p_strSchema + "." + l_strTableName +" SET "+ l_strUpdateField +" WHERE "+l_strUpdateWhere);
+						}
 						l_strUpdateField="";
 						p_oStreamWriter.WriteLine("FETCH curTi"+ l_strRandom +" INTO "+ l_strUpdForm);
 						p_oStreamWriter.WriteLine("END");
@@ -1026,7 +1029,6 @@ namespace Sage.Eb.Sync.Data
 				{
 					// Each INSERT has its own TRY/CATCH, so a failing row is logged and the loop
 					// continues. The log row is written inside a named transaction.
-					p_oStreamWriter.WriteLine("BEGIN TRY");
 					p_oStreamWriter.WriteLine(" INSERT INTO "+ p_strSchema + "." + l_strTableName + "("+ l_strInsertField +") VALUES ("+ l_strInsertValue +")");
 					p_oStreamWriter.WriteLine("END TRY");
 					p_oStreamWriter.WriteLine("BEGIN CATCH");
@@ -1039,6 +1041,11 @@ namespace Sage.Eb.Sync.Data
 					l_strInsertValue="";
 				}
 
+				// the RESTRICT rules write their check at once: the group's TRY begins first, so a value too long is logged with its row
+				if (string.Compare(l_strTableName,p_oRs.get_Collect("NAME").ToString()) != 0 && p_oRs.get_Collect("FORMULITE") == System.DBNull.Value)
+				{
+					p_oStreamWriter.WriteLine("BEGIN TRY");
+				}
 				l_strTableName = p_oRs.get_Collect("NAME").ToString();
 
 				if (p_oRs.get_Collect("FORMULITE") == System.DBNull.Value)
@@ -1107,7 +1114,6 @@ namespace Sage.Eb.Sync.Data
 					}
 					if (l_intLoop == l_intRecordsetCount -1)
 					{
-						p_oStreamWriter.WriteLine("BEGIN TRY");
 						p_oStreamWriter.WriteLine("INSERT INTO "+ p_strSchema + "." + l_strTableName + "("+ l_strInsertField +") VALUES ("+ l_strInsertValue +")");
 						p_oStreamWriter.WriteLine("END TRY");
 						p_oStreamWriter.WriteLine("BEGIN CATCH");
@@ -1353,7 +1359,6 @@ namespace Sage.Eb.Sync.Data
 			{
 				if (!string.IsNullOrEmpty(l_strTableName) && string.Compare(l_strTableName,p_oRs.get_Collect("NAME").ToString()) != 0)
 				{
-					p_oStreamWriter.WriteLine("BEGIN TRY");
 					p_oStreamWriter.WriteLine(" INSERT INTO "+ p_strSchema + "." + l_strTableName + "("+ l_strInsertField +") VALUES ("+ l_strInsertValue +")");
 					p_oStreamWriter.WriteLine("END TRY");
 					p_oStreamWriter.WriteLine("BEGIN CATCH");
@@ -1366,6 +1371,11 @@ namespace Sage.Eb.Sync.Data
 					l_strInsertValue="";
 				}
 
+				// the RESTRICT rules write their check at once: the group's TRY begins first, so a value too long is logged with its row
+				if (string.Compare(l_strTableName,p_oRs.get_Collect("NAME").ToString()) != 0 && p_oRs.get_Collect("FORMULITE") == System.DBNull.Value)
+				{
+					p_oStreamWriter.WriteLine("BEGIN TRY");
+				}
 				l_strTableName = p_oRs.get_Collect("NAME").ToString();
 
 				if (p_oRs.get_Collect("FORMULITE") == System.DBNull.Value)
@@ -1434,7 +1444,6 @@ namespace Sage.Eb.Sync.Data
 					}
 					if (l_intLoop == l_intRecordsetCount -1)
 					{
-						p_oStreamWriter.WriteLine("BEGIN TRY");
 						p_oStreamWriter.WriteLine("INSERT INTO "+ p_strSchema + "." + l_strTableName + "("+ l_strInsertField +") VALUES ("+ l_strInsertValue +")");
 						p_oStreamWriter.WriteLine("END TRY");
 						p_oStreamWriter.WriteLine("BEGIN CATCH");

@@ -158,6 +158,8 @@ namespace Libraries.Tests
             Assert.Contains("CREATE PROCEDURE UP_CLI_MIGR", sql);
             Assert.Contains("FROM CLIENT New WHERE New.ETAT <> 'S'", sql);
             Assert.Equal(3, sql.Split(new[] { "INSERT INTO LOG.UP_MIGR_LOG" }, StringSplitOptions.None).Length - 1);
+            // the RESTRICT check runs inside its row's TRY (the procedure's own TRY is the first)
+            Assert.Equal(2, sql.Substring(0, sql.IndexOf("IF LEN(@CLIENT_DEVISE) > 3")).Split(new[] { "BEGIN TRY" }, StringSplitOptions.None).Length - 1);
             Assert.Contains("GRANT EXECUTE ON OBJECT::dbo.UP_CLI_MIGR TO SBEUSER", sql);
         }
 
@@ -214,6 +216,9 @@ namespace Libraries.Tests
             string keysOnly = Trigger("UPDATE", Mapping("CLIENT", new[] { Client[0], Client[3], Client[10] }));
             AssertTSql(keysOnly);
             Assert.DoesNotContain("UPDATE SBE.", keysOnly);
+            string formulaKeysOnly = Trigger("UPDATE", Mapping("CLIENT", new[] { Client[16], Client[17] }));
+            AssertTSql(formulaKeysOnly);
+            Assert.DoesNotContain("UPDATE SBE.", formulaKeysOnly);
 
             rs.MoveFirst();
             string delete = Trigger("DELETE", rs);
