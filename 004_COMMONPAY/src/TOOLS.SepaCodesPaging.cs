@@ -350,7 +350,7 @@ namespace COMMONPAY
             strXmlModel.Append(longNumElmt.ToString());
             strXmlModel.Append("</numelmt>");
 
-            longMaxPages = m_GetMaxPage(longNumElmt, Conversions.ToLong(p_strPageSize));
+            longMaxPages = m_GetMaxPage(longNumElmt, Conversions.ToLong(string.IsNullOrEmpty(p_strPageSize) ? "20" : p_strPageSize));
             if (longMaxPages == 1L)
             {
                 strXmlModel.Append("<maxpages>1</maxpages>");

@@ -26,10 +26,10 @@ namespace Libraries.Tests
             }
         }
 
-        static string Pagination(string currentPage)
+        static string Pagination(string currentPage, string pageSize = "2")
         {
             ADODB.Command cmd = null;
-            return new COMMONPAY.TOOLS().GetPagination(currentPage, "2", "SELECT COUNT(*) AS NUMELMNT FROM COURS_DEVISE_WEB WHERE VPNAME = 'PAGENT'", ref cmd, Dsn);
+            return new COMMONPAY.TOOLS().GetPagination(currentPage, pageSize, "SELECT COUNT(*) AS NUMELMNT FROM COURS_DEVISE_WEB WHERE VPNAME = 'PAGENT'", ref cmd, Dsn);
         }
 
         [Fact]
@@ -37,6 +37,8 @@ namespace Libraries.Tests
         {
             Assert.Equal("<pagination><pagesize>2</pagesize><numelmt>3</numelmt><maxpages>2</maxpages><currentpage>1</currentpage><nextpage>2</nextpage></pagination>", Pagination(""));
             Assert.Equal("<pagination><pagesize>2</pagesize><numelmt>3</numelmt><maxpages>2</maxpages><currentpage>2</currentpage><prepage>1</prepage></pagination>", Pagination("2"));
+            // no page size: the lists' default of 20 rows
+            Assert.Equal("<pagination><pagesize></pagesize><numelmt>3</numelmt><maxpages>1</maxpages><currentpage>1</currentpage></pagination>", Pagination("", ""));
         }
     }
 }
