@@ -11,10 +11,29 @@ Imports System.Reflection
 ''' parameters in order (left-out optional ones keep their defaults); KEY=value arguments go into
 ''' the REQUESTDATA handed as the method's request parameter, when the method takes one. Prints what the method returns
 ''' (bytes are written to the file named by /Out=), then its ByRef outputs.
+''' With no call on the command line, the calls come from standard input, one a line in the same
+''' words (split at spaces, "" an empty word), all in this one process, as in the long-running host
+''' the components were made for (a selection one call encrypts can be handed to the next).
 ''' </summary>
 Module Program
 
     Function Main(ByVal p_aArgs() As String) As Integer
+        If Array.Exists(p_aArgs, Function(a) Not (a.StartsWith("/") AndAlso a.IndexOf("="c) > 0)) Then Return Run(p_aArgs)
+        Dim l_iResult As Integer = 0
+        Dim l_strLine As String = Console.ReadLine()
+        Do While l_strLine IsNot Nothing
+            Dim l_lstWords As New List(Of String)(p_aArgs)
+            For Each l_strWord As String In l_strLine.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+                l_lstWords.Add(If(l_strWord = """""", "", l_strWord))
+            Next
+            If l_lstWords.Count > p_aArgs.Length Then l_iResult = Math.Max(l_iResult, Run(l_lstWords.ToArray()))
+            Console.Out.Flush()
+            l_strLine = Console.ReadLine()
+        Loop
+        Return l_iResult
+    End Function
+
+    Function Run(ByVal p_aArgs() As String) As Integer
         Dim l_oContext As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Dim l_strCall As String = Nothing
         Dim l_lstArgs As New List(Of String)
