@@ -21,7 +21,7 @@ namespace COMMONPAY
 		/// into p_arrKey, entry 0 is what precedes the first µ). With p_strNbRefAll "ALL" the
 		/// selection is every row of p_strNbRefRq (a SELECT of ids or an id list) except the rows
 		/// unchecked in p_strNbRefRmv, which are put in p_strConditionValues as a NOT IN list (each
-		/// value in p_strQuote, or decoded by GetIdToStr and quoted when p_blnStrId).
+		/// value in p_strQuote, or decoded by GetIdToStr and quoted when p_blnStrId; unquoted, a number).
 		/// Returns true when the selection is larger than ASYNC_THRESHOLD.
 		/// </summary>
 		public bool goAsyncMode(string p_strNbRefAll, string p_strNbRefRq, string p_strNbRefRmv, string p_strNbRef,
@@ -62,7 +62,7 @@ namespace COMMONPAY
 				}
 				string l_strQuote = p_blnStrId ? "'" : (p_strQuote ?? "");
 				p_strConditionValues.Append(l_strQuote);
-				p_strConditionValues.Append(l_strQuote.Length == 0 ? l_strValue : l_strValue.Replace("'", "''"));
+				p_strConditionValues.Append(l_strQuote.Length == 0 ? long.Parse(l_strValue).ToString() : l_strValue.Replace("'", "''"));
 				p_strConditionValues.Append(l_strQuote);
 
 				Array.Resize(ref l_arrParams, l_arrParams.Length + 1);

@@ -1838,10 +1838,10 @@ Public Class ImplIDCREANSEPA
                 For i = 1 To realVal.GetLength(0) - 1
                     j = realVal(i).IndexOf("="c)
                     If strNbRefs.Length = 0 Then
-                        strNbRefs.Append((realVal(i).Substring(j + 1, realVal(i).Length - 1 - j)))
+                        strNbRefs.Append(CLng(realVal(i).Substring(j + 1, realVal(i).Length - 1 - j)))
                     Else
                         strNbRefs.Append(",")
-                        strNbRefs.Append((realVal(i).Substring(j + 1, realVal(i).Length - 1 - j)))
+                        strNbRefs.Append(CLng(realVal(i).Substring(j + 1, realVal(i).Length - 1 - j)))
                     End If
 
                     If strNbRefs.Length > 2500 Or i = realVal.GetLength(0) - 1 Then

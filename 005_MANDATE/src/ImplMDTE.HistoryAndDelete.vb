@@ -312,10 +312,10 @@ Partial Public Class ImplMDTE
                     l_pos = l_tabRecords(l_i).IndexOf("="c)
 
                     If l_IDMANDAT_NOT_TO_DO.Length = 0 Then
-                        l_IDMANDAT_NOT_TO_DO.Append(l_tabRecords(l_i).Substring(l_pos + 1, l_tabRecords(l_i).Length - 1 - l_pos))
+                        l_IDMANDAT_NOT_TO_DO.Append(CLng(l_tabRecords(l_i).Substring(l_pos + 1, l_tabRecords(l_i).Length - 1 - l_pos)))
                     Else
                         l_IDMANDAT_NOT_TO_DO.Append(",")
-                        l_IDMANDAT_NOT_TO_DO.Append(l_tabRecords(l_i).Substring(l_pos + 1, l_tabRecords(l_i).Length - 1 - l_pos))
+                        l_IDMANDAT_NOT_TO_DO.Append(CLng(l_tabRecords(l_i).Substring(l_pos + 1, l_tabRecords(l_i).Length - 1 - l_pos)))
                     End If
 
                     ' Test of size of the list of values 

@@ -243,10 +243,10 @@ Partial Public Class ImplMDTE : Inherits BASE
                     For l_intLoop = 1 To l_arrParam.GetLength(0) - 1
                         l_intIdx = l_arrParam(l_intLoop).IndexOf("="c)
                         If l_strMandat.Length = 0 Then
-                            l_strMandat.Append(l_arrParam(l_intLoop).Substring(l_intIdx + 1, l_arrParam(l_intLoop).Length - 1 - l_intIdx))
+                            l_strMandat.Append(CLng(l_arrParam(l_intLoop).Substring(l_intIdx + 1, l_arrParam(l_intLoop).Length - 1 - l_intIdx)))
                         Else
                             l_strMandat.Append(",")
-                            l_strMandat.Append(l_arrParam(l_intLoop).Substring(l_intIdx + 1, l_arrParam(l_intLoop).Length - 1 - l_intIdx))
+                            l_strMandat.Append(CLng(l_arrParam(l_intLoop).Substring(l_intIdx + 1, l_arrParam(l_intLoop).Length - 1 - l_intIdx)))
                         End If
 
                         If l_strMandat.Length > 2500 OrElse l_intLoop = l_arrParam.GetLength(0) - 1 Then

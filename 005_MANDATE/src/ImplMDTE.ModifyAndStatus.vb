@@ -722,10 +722,10 @@ Partial Public Class ImplMDTE
                 For II = 1 To TabValRet.GetLength(0) - 1
                     iPosEqual = TabValRet(II).IndexOf("="c)
                     If sLstCod.Length = 0 Then
-                        sLstCod.Append(TabValRet(II).Substring(iPosEqual + 1, TabValRet(II).Length - 1 - iPosEqual))
+                        sLstCod.Append(CLng(TabValRet(II).Substring(iPosEqual + 1, TabValRet(II).Length - 1 - iPosEqual)))
                     Else
                         sLstCod.Append(",")
-                        sLstCod.Append(TabValRet(II).Substring(iPosEqual + 1, TabValRet(II).Length - 1 - iPosEqual))
+                        sLstCod.Append(CLng(TabValRet(II).Substring(iPosEqual + 1, TabValRet(II).Length - 1 - iPosEqual)))
                     End If
                     'construction de l'expression SQL par groupe de clés primaires
                     If sLstCod.Length > 2500 Or II = TabValRet.GetLength(0) - 1 Then

@@ -630,10 +630,10 @@ Public Class ImplPARAM
                     For i = 1 To l_strSplitArray.GetLength(0) - 1
                         eg = l_strSplitArray(i).IndexOf("="c)
                         If l_strAggregate.Length = 0 Then
-                            l_strAggregate.Append(l_strSplitArray(i).Substring(eg + 1, l_strSplitArray(i).Length - 1 - eg))
+                            l_strAggregate.Append(CLng(l_strSplitArray(i).Substring(eg + 1, l_strSplitArray(i).Length - 1 - eg)))
                         Else
                             l_strAggregate.Append(",")
-                            l_strAggregate.Append(l_strSplitArray(i).Substring(eg + 1, l_strSplitArray(i).Length - 1 - eg))
+                            l_strAggregate.Append(CLng(l_strSplitArray(i).Substring(eg + 1, l_strSplitArray(i).Length - 1 - eg)))
                         End If
                         If l_strAggregate.Length > 2500 Or i = l_strSplitArray.GetLength(0) - 1 Then
 
@@ -1495,10 +1495,10 @@ Public Class ImplPARAM
                     For i = 1 To l_strSplitArray.GetLength(0) - 1
                         eg = l_strSplitArray(i).IndexOf("="c)
                         If l_strAggregate.Length = 0 Then
-                            l_strAggregate.Append(l_strSplitArray(i).Substring(eg + 1, l_strSplitArray(i).Length - 1 - eg))
+                            l_strAggregate.Append(CLng(l_strSplitArray(i).Substring(eg + 1, l_strSplitArray(i).Length - 1 - eg)))
                         Else
                             l_strAggregate.Append(",")
-                            l_strAggregate.Append(l_strSplitArray(i).Substring(eg + 1, l_strSplitArray(i).Length - 1 - eg))
+                            l_strAggregate.Append(CLng(l_strSplitArray(i).Substring(eg + 1, l_strSplitArray(i).Length - 1 - eg)))
                         End If
                         If l_strAggregate.Length > 2500 Or i = l_strSplitArray.GetLength(0) - 1 Then
 
@@ -3394,10 +3394,10 @@ Public Class ImplPARAM
                     For i = 1 To l_strSplitArray.GetLength(0) - 1
                         eg = l_strSplitArray(i).IndexOf("="c)
                         If l_strAggregate.Length = 0 Then
-                            l_strAggregate.Append(l_strSplitArray(i).Substring(eg + 1, l_strSplitArray(i).Length - 1 - eg))
+                            l_strAggregate.Append(CLng(l_strSplitArray(i).Substring(eg + 1, l_strSplitArray(i).Length - 1 - eg)))
                         Else
                             l_strAggregate.Append(",")
-                            l_strAggregate.Append(l_strSplitArray(i).Substring(eg + 1, l_strSplitArray(i).Length - 1 - eg))
+                            l_strAggregate.Append(CLng(l_strSplitArray(i).Substring(eg + 1, l_strSplitArray(i).Length - 1 - eg)))
                         End If
                         If l_strAggregate.Length > 2500 Or i = l_strSplitArray.GetLength(0) - 1 Then
 
