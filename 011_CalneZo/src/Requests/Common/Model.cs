@@ -219,7 +219,6 @@ namespace CalneZo.Requests.Common
             public string filterType { get; set; } = "";
             public string patternType { get; set; } = "";
             public bool shared { get; set; } = false;
-            public string owner { get; set; }
         }
         public Model()
         {
@@ -601,10 +600,7 @@ AND FILTERPAY.UTILISATION=1)))";
                         command.Transaction = transaction;
 
                         string id = oQuery.id.ToUpper();
-                        ModelIds ids = GetIds(command, id);
-                        // a model is saved or deleted by the holder who made it
-                        if (ids.exists && ids.owner != null && !ids.owner.Equals(oQuery.holdercode.Trim(), StringComparison.OrdinalIgnoreCase))
-                            throw new ForbiddenException("Model of another holder");
+                        ModelIds ids = GetIds(command, id, oQuery.holdercode);
                         int random = RandomNumber(1, 999999999);
                         DateTime creatDate = DateTime.Now;
                         creatDate = creatDate.Truncate(TimeSpan.FromSeconds(1));
@@ -919,10 +915,7 @@ AND FILTERPAY.UTILISATION=1)))";
                     transaction = connection.BeginTransaction(IsolationLevel.ReadCommitted);
                     command.Transaction = transaction;
                     string id = oQuery.id.ToUpper();
-                    ModelIds ids = GetIds(command, id);
-                    // a model is saved or deleted by the holder who made it
-                    if (ids.exists && ids.owner != null && !ids.owner.Equals(oQuery.holdercode.Trim(), StringComparison.OrdinalIgnoreCase))
-                        throw new ForbiddenException("Model of another holder");
+                    ModelIds ids = GetIds(command, id, oQuery.holdercode);
                     if (ids.exists == true)
                     {
                         command.Parameters.Clear();
@@ -989,9 +982,11 @@ AND FILTERPAY.UTILISATION=1)))";
             reader.Close();
             return id;
         }
-        private ModelIds GetIds(OleDbCommand command, string id)
+        // The ids of model id, which is saved or deleted by the holder who made it only.
+        private ModelIds GetIds(OleDbCommand command, string id, string holdercode)
         {
             ModelIds ids = new ModelIds();
+            string owner = null;
             command.CommandText =
 @"SELECT CAST(MODEL_SETTINGS.IDFILTER AS INTEGER), 
 CAST(MODEL_SETTINGS.PID AS INTEGER), 
@@ -1041,10 +1036,12 @@ WHERE IDMODEL=?";
                 }
                 if (!reader.IsDBNull(6))
                 {
-                    ids.owner = reader.GetString(6).Trim();
+                    owner = reader.GetString(6).Trim();
                 }
             }
             reader.Close();
+            if (owner != null && !owner.Equals(holdercode.Trim(), StringComparison.OrdinalIgnoreCase))
+                throw new ForbiddenException("Model of another holder");
             return ids;
         }
     }
