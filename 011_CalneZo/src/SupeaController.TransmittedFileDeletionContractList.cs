@@ -215,6 +215,12 @@ AND WMFILE.SENS = 0";
             }
         }
 
+        // The files (TRF_FIC F) within the contract rights of the holder given as its parameter.
+        private const string m_strFileRightsJoin = @" INNER JOIN WMRIGHTENTITY WE ON RTRIM(WE.VPNAME)=F.VPNAMEFIC AND RTRIM(WE.VXNAME)=F.VXNAMEFIC
+AND WE.PROTOCOLE=F.TYPE_PTC AND WE.CONTRACTMODE=F.MODEFIC
+AND WE.WMREID IN(SELECT DISTINCT WMREID FROM WMRIGHTUSER WHERE VUNAME IN(SELECT IUT.VUNAME FROM IUT, UTILS WHERE IUT.VUNAME=UTILS.VUNAME
+AND IUT.ID_UTIL=(SELECT ID_UTIL FROM IUT WHERE VUNAME=?)))";
+
         private void deletefilefid2(DeleteFileFIDQuery oQuery)
         {
             using (OleDbConnection oConnection = new OleDbConnection(ActionContext.ActionArguments["ConnectionString"] as string))
@@ -235,10 +241,7 @@ AND WMFILE.SENS = 0";
 
                 if (!bsup)
                 {
-                    sIds = @"SELECT F.ID_FIC FROM TRF_FIC F INNER JOIN WMRIGHTENTITY WE ON RTRIM(WE.VPNAME)=F.VPNAMEFIC AND RTRIM(WE.VXNAME)=F.VXNAMEFIC
-AND WE.PROTOCOLE=F.TYPE_PTC AND WE.CONTRACTMODE=F.MODEFIC
-AND WE.WMREID IN(SELECT DISTINCT WMREID FROM WMRIGHTUSER WHERE VUNAME IN(SELECT IUT.VUNAME FROM IUT, UTILS WHERE IUT.VUNAME=UTILS.VUNAME
-AND IUT.ID_UTIL=(SELECT ID_UTIL FROM IUT WHERE VUNAME=?))) WHERE F.ID_FIC IN(" + sIds + ")";
+                    sIds = "SELECT F.ID_FIC FROM TRF_FIC F" + m_strFileRightsJoin + " WHERE F.ID_FIC IN(" + sIds + ")";
                     cmd.Parameters.Add("?", OleDbType.VarChar, 8).Value = oQuery.holdercode;
                 }
                 foreach (int nId in oQuery.ids)
@@ -306,10 +309,7 @@ AND IUT.ID_UTIL=(SELECT ID_UTIL FROM IUT WHERE VUNAME=?))) WHERE F.ID_FIC IN(" +
                 string join = string.Empty;
                 if (!bsup)
                 {
-                    join = @" INNER JOIN WMRIGHTENTITY WE ON RTRIM(WE.VPNAME)=F.VPNAMEFIC AND RTRIM(WE.VXNAME)=F.VXNAMEFIC
-AND WE.PROTOCOLE=F.TYPE_PTC AND WE.CONTRACTMODE=F.MODEFIC
-AND WE.WMREID IN(SELECT DISTINCT WMREID FROM WMRIGHTUSER WHERE VUNAME IN(SELECT IUT.VUNAME FROM IUT, UTILS WHERE IUT.VUNAME=UTILS.VUNAME
-AND IUT.ID_UTIL=(SELECT ID_UTIL FROM IUT WHERE VUNAME=?)))";
+                    join = m_strFileRightsJoin;
                     cmd.Parameters.Add("?", OleDbType.VarChar, 8).Value = oQuery.holdercode;
                 }
                 cmd.CommandText = string.Format(@"DELETE FROM TRF_FIC WHERE ID_FIC IN(SELECT F.ID_FIC FROM TRF_FIC F {0} WHERE F.MODEFIC=1 AND F.ID_FIC IN({1}))",
